@@ -1,0 +1,193 @@
+using System;
+using System.ComponentModel;
+using System.Drawing;
+using System.Windows.Forms;
+
+
+/// <summary>Form that hosts the update notification panel.</summary>
+internal class ContentForm : DropDownHostForm
+{
+    /// <summary>Initializes a new instance of the form with the panel's view model, status button and application.</summary>
+    public ContentForm(UpdateViewModel viewModel, StatusButton statusButton, IUpdateApplication application)
+    {
+      InitializeComponent();
+
+      loginControl = new UpdateNotificationPanel(viewModel, statusButton, application);
+      loginControl.UseGradientBackground = true;
+
+      MinimumSize = loginControl.MinimumSize;
+
+      Controls.Add(loginControl);
+
+      loginControl.CloseRequested += new EventHandler(OnLoginControlDialogCanceling);
+
+      loginControl.Dock = DockStyle.Fill;
+
+      AutoSize = true;
+
+      AutoSizeMode = AutoSizeMode.GrowAndShrink;
+
+      loginControl.WidthChanged += OnLoginControlDialogSettingsChanging;
+      HideOnClose = true;
+    }
+
+    /// <summary>Releases all resources used by the form.</summary>
+    /// <param name="disposing"></param>
+    protected override void Dispose(bool disposing)
+    {
+      if (disposing)
+      {
+        if (loginControl != null)
+        {
+          loginControl.Dispose();
+        }
+        if (components != null)
+        {
+          components.Dispose();
+        }
+      }
+      base.Dispose(disposing);
+    }
+
+    private void OnLoginControlDialogSettingsChanging(object sender, ValueEventArgs e)
+    {
+      AutoSize = false;
+      int deltaWidth = Width - loginControl.Width + e.Value;
+      Width = deltaWidth;
+
+      loginControl.MinimumSize = new Size(e.Value, loginControl.MinimumSize.Height);
+      loginControl.Width = e.Value;
+
+      MinimumSize = loginControl.MinimumSize;
+      AutoSize = true;
+    }
+
+    /// <summary>Gets or sets the summary text shown in the panel.</summary>
+    internal string Title
+    {
+      get
+      {
+        return loginControl.SummaryText;
+      }
+      set
+      {
+        loginControl.SummaryText = value;
+      }
+    }
+
+    /// <summary>Gets or sets the summary HTML shown in the panel.</summary>
+    internal string Caption
+    {
+      get
+      {
+        return loginControl.SummaryHtml;
+      }
+      set
+      {
+        loginControl.SummaryHtml = value;
+      }
+    }
+
+    /// <summary>Gets or sets whether the panel uses its expanded layout.</summary>
+    internal bool ResizeToContent
+    {
+      get
+      {
+        return loginControl.ExpandedLayout;
+      }
+      set
+      {
+        loginControl.ExpandedLayout = value;
+        MinimumSize = loginControl.MinimumSize;
+        loginControl.Size = loginControl.MinimumSize;
+      }
+    }
+
+
+    protected override void OnClosing(CancelEventArgs e)
+    {
+      base.OnClosing(e);
+
+      if (!allowClose)
+      {
+        e.Cancel = true;
+        HideDropDown();
+      }
+    }
+
+
+
+    internal void ForceClose()
+    {
+      allowClose = true;
+      Close();
+      Dispose();
+    }
+
+    private void OnLoginControlDialogCanceling(object sender, EventArgs e)
+    {
+      Close();
+    }
+
+    internal void RefreshContent()
+    {
+      loginControl.RefreshContent();
+    }
+
+
+    protected override void WndProc(ref Message m)
+    {
+      if (m.Msg == 17)
+      {
+        OnSessionEnding(EventArgs.Empty);
+      }
+
+      base.WndProc(ref m);
+    }
+
+    /// <summary>Raises the <see cref="SessionEnding"/> event.</summary>
+    protected virtual void OnSessionEnding(EventArgs e)
+    {
+      EventHandler eventHandler = (EventHandler)base.Events[SessionEndingEventKey];
+      if (eventHandler == null)
+      {
+        return;
+      }
+      eventHandler(this, e);
+    }
+
+
+    /// <summary>Occurs when Windows asks whether the session may end.</summary>
+    public event EventHandler SessionEnding
+    {
+      add
+      {
+        base.Events.AddHandler(SessionEndingEventKey, value);
+      }
+      remove
+      {
+        base.Events.RemoveHandler(SessionEndingEventKey, value);
+      }
+    }
+
+    private void InitializeComponent()
+    {
+      ComponentResourceManager resources = new ComponentResourceManager(typeof(ContentForm));
+      base.SuspendLayout();
+      resources.ApplyResources(this, "$this");
+      base.AutoScaleMode = AutoScaleMode.Dpi;
+      this.BackColor = SystemColors.Control;
+      this.ForeColor = SystemColors.ControlText;
+      base.Name = "LoginForm";
+      base.ResumeLayout(false);
+    }
+
+
+    private UpdateNotificationPanel loginControl;
+
+    private IContainer components = null;
+
+    private bool allowClose;
+
+    private static readonly object SessionEndingEventKey = new object();
+}

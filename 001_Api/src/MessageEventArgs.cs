@@ -1,0 +1,6 @@
+using System;
+
+internal class MessageEventArgs : EventArgs
+{
+    public string Message { get; set; }
+}

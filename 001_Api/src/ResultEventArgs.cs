@@ -1,0 +1,6 @@
+using System;
+
+internal class ResultEventArgs : EventArgs
+{
+    public PipeRequest Result { get; set; }
+}

@@ -1,0 +1,6 @@
+using System;
+
+internal class StatusEventArgs : EventArgs
+{
+    public string Status { get; set; }
+}
