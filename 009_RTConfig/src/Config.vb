@@ -203,7 +203,7 @@ Public Class Config
                     Dim descrizione As String = Traduzioni.Traduci("configurazione.servizio.descrizione", LinguaAttiva)
                     procInfo.UseShellExecute = False
                     procInfo.FileName = "sc.exe"
-                    procInfo.Arguments = "description BLogServiceRT """ & descrizione & ""
+                    procInfo.Arguments = "description BLogServiceRT """ & descrizione & """"
                     Process.Start(procInfo)
                     Thread.Sleep(2000)
                 End If
