@@ -165,10 +165,11 @@ Public Class Config
         If tempScript = True Then
             Globals.RunPowerShellScript()
         End If
-        ' With both IP and port given, no user input is needed, so the wizard is marked finished.
+        ' With both IP and port given, no user input is needed, so the wizard is marked finished
+        ' and the program ends without showing the window (the settings are already saved).
         If (Not String.IsNullOrEmpty(tempIP)) AndAlso (Not String.IsNullOrEmpty(tempPort)) Then
             WizFinito = True
-            Me.Close()
+            Environment.Exit(0)
         End If
 
     End Sub
