@@ -112,7 +112,7 @@ Partial Public Class Traduzioni
 <glo.nomel.avveseguib.bl it=""Login: Nuove credenziali"" en=""Login: New credentials""/>
 <glo.nomel.blocscreens.bl it=""Screensaver avviato"" en=""Screen saver started""/>
 <glo.nomel.blocutente.bl it=""Workstation bloccata"" en=""Workstation locked""/>
-<glo.nomel.fileimport.bl it=""Script PowerShell: "" en=""PowerShell script: ""/>
+<glo.nomel.fileimport.bl it=""Log importato da file: "" en=""Log imported from file: ""/>
 <glo.nomel.logaccfall.bl it=""Login: Accesso fallito"" en=""Login: Failed logon""/>
 <glo.nomel.logservizio.bl it=""Login: Servizio"" en=""Login: Service""/>
 <glo.nomel.sblocscreens.bl it=""Screensaver chiuso"" en=""Screen saver stopped""/>

@@ -1,5 +1,5 @@
 Imports System.Text.RegularExpressions
-Imports Blog.ConfigManager.BusinessLog.Configuration.ConfigManager
+Imports BLogServiceRT
 Imports Blog.Localizer
 
 Public Class TransEvents
@@ -8,7 +8,7 @@ Public Class TransEvents
     ''' directory.
     ''' </summary>
     Public Shared ReadOnly FileConfigurazione As String = System.IO.Path.Combine(AppContext.BaseDirectory, "config.xml")
-    Private Shared CR As New Blog.ConfigManager.BusinessLog.Configuration.ConfigManager(FileConfigurazione, True, False)
+    Private Shared CR As New ConfigManager(FileConfigurazione, True)
     ''' <summary>
     ''' Shared fields initialize in declaration order and LinguaAttiva reads CR, so this line must
     ''' stay below CR. If CR were still Nothing, the Catch would quietly return "it". The value is
