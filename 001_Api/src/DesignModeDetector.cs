@@ -3,6 +3,8 @@ using System.Diagnostics;
 
 internal static class DesignModeDetector
 {
+    public static bool IsDesignMode(IComponent component) => IsInDesignMode(component);
+
     public static bool IsInDesignMode(IComponent component)
     {
         var siteDesignMode = (null != component && null != component.Site) && component.Site.DesignMode;

@@ -34,6 +34,8 @@ internal class PipeServer : IUpdateNotifier, IPipeService
 
     public readonly string Id;
 
+    string IUpdateNotifier.Channel => this.Id;
+
     public PipeServer(string pipeName, int maximumNumberOfServerInstances)
     {
         this.serverPipe = new NamedPipeServerStream(pipeName, PipeDirection.InOut, maximumNumberOfServerInstances, PipeTransmissionMode.Message, PipeOptions.Asynchronous);
@@ -188,4 +190,6 @@ internal class PipeRequest
 
     public string Name { get => name; set => name = value; }
     public string Payload { get => payload; set => payload = value; }
+    public string MessageType => name;
+    public string Content => payload;
 }

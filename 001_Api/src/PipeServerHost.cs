@@ -48,6 +48,8 @@ internal class PipeServerHost : IUpdateNotifier, IPipeService
 
     public string PipeName => this.name;
 
+    string IUpdateNotifier.Channel => this.name;
+
     public void Start()
     {
         this.CreateNewPipeServerStream();

@@ -27,7 +27,7 @@ internal sealed class StatusButton {
 	private Color m_borderColor;
 	private Font m_textFont;
 	private Boolean m_ownsTextFont;
-	private ControllerDisplayMode m_displayMode;
+	private ControllerDisplayMode m_displayMode = ControllerDisplayMode.ImageAndLongText;
 	private BorderStyle m_borderStyle;
 	private Padding m_padding;
 

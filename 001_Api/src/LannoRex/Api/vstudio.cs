@@ -12,32 +12,32 @@ internal static class AssemblyIdentity
 internal enum ModeFlags
 {
     None = 0,
-    First = 1,
-    Second = 2,
+    ReadOnly = 1,
+    Hidden = 2,
 }
 
 internal enum AlignmentMode
 {
-    Default = 0,
-    Left = 1,
-    Right = 2,
+    CloseCalled = 0,
+    AppFocusChange = 1,
+    Keyboard = 2,
 }
 
 internal delegate bool ChildWindowCallback(Control control, System.Drawing.Point point, nint lParam);
 
 internal enum DisplayStyle
 {
-    Standard = 0,
-    Compact = 1,
-    Wide = 2,
-    Custom = 3,
+    None = 0, Idle = None, NoAction = None,
+    Checking = 1, CheckingForUpdate = Checking,
+    Downloading = 2, DownloadingUpdate = Downloading,
+    Applying = 3, ApplyingUpdate = Applying,
 }
 
 internal enum ScaleMode
 {
-    Auto = 0,
-    Fixed = 1,
-    Manual = 2,
+    File = 0,
+    Memory = 1, Catalog = Memory,
+    Update = 2, Full = Update,
 }
 
 internal interface IControlInvoker
@@ -55,17 +55,20 @@ internal interface IControlInvoker
 
 internal enum LayoutMode
 {
-    Normal = 0,
-    Stretched = 1,
-    Centered = 2,
+    Standard = 0,
+    Elevated = 1,
+    Service = 2,
 }
 
 internal enum ItemKind
 {
-    Empty = 0,
-    Folder = 1,
-    File = 2,
-    Link = 3,
+    None = 0,
+    Standard = 1,
+    Restricted = 2,
+    Blocked = 3,
+    Full = 4,
+    Snapshot = 5,
+    Local = 6,
 }
 
 internal interface IPipeService
@@ -102,6 +105,7 @@ internal enum ErrorSeverity
     Info = 0,
     Warning = 1,
     Error = 2,
+    File = 3,
 }
 
 internal enum UpdateState2
@@ -112,6 +116,8 @@ internal enum UpdateState2
     Downloading = 3,
     ReadyToApply = 4,
     Updating = 5,
+    Unchecked = 6,
+    TerminatingInstance = 7,
 }
 
 internal interface IUpdateApplication
@@ -171,9 +177,9 @@ namespace LannoRex.Api
     public enum ControllerDisplayMode
     {
         /// <summary>
-        /// Indicates the <see cref="UpdateController"/> is bound to an image and a status description.
+        /// Indicates the <see cref="UpdateController"/> is bound to nothing.
         /// </summary>
-        ImageAndLongText,
+        None,
         /// <summary>
         /// Indicates the <see cref="UpdateController"/> is bound to an image and a short status description.
         /// </summary>
@@ -189,7 +195,23 @@ namespace LannoRex.Api
         /// <summary>
         /// Indicates the <see cref="UpdateController"/> is bound to a short status description.
         /// </summary>
-        ShortTextOnly
+        ShortTextOnly,
+        /// <summary>
+        /// Indicates the <see cref="UpdateController"/> is bound to a status description and a timer.
+        /// </summary>
+        LongTextAndTimer,
+        /// <summary>
+        /// Indicates the <see cref="UpdateController"/> is bound to a short status description and a timer.
+        /// </summary>
+        ShortTextAndTimer,
+        /// <summary>
+        /// Indicates the <see cref="UpdateController"/> is bound to an image and a status description.
+        /// </summary>
+        ImageAndLongText,
+        /// <summary>
+        /// Same as <see cref="LongTextOnly"/>.
+        /// </summary>
+        TextOnly = LongTextOnly
     }
 
     /// <summary>

@@ -48,18 +48,18 @@ namespace LannoRex.Api.Wpf
 
         public override void OnApplyTemplate()
         {
-            DetailsActionButton = Template.FindName("PART_DetailsActionButton", this) as Button;
+            detailsActionButton = Template.FindName("PART_DetailsActionButton", this) as Button;
 
-            if (DetailsActionButton != null)
+            if (detailsActionButton != null)
             {
-                DetailsActionButton.Click += new RoutedEventHandler(DetailsButton_Click);
+                detailsActionButton.Click += new RoutedEventHandler(OnActionButtonClick);
             }
 
-            _closeButton = Template.FindName("PART_CloseButton", this) as Button;
-            if (_closeButton == null)
+            closeButton = Template.FindName("PART_CloseButton", this) as Button;
+            if (closeButton == null)
                 return;
 
-            _closeButton.Click += new RoutedEventHandler(CloseButton_Click);
+            closeButton.Click += new RoutedEventHandler(CloseButton_Click);
         }
 
         private void CloseButton_Click(object sender, RoutedEventArgs e)
