@@ -190,7 +190,7 @@ namespace NORLANIA.VELTEFEN.ScaleControl
 
             if (!Enum.TryParse(scale.portType, out _port)) _port = UniversalPortType.TCP;
             UniversalParity _parity;
-            if (!Enum.TryParse(scale.parity, out _parity)) _parity = UniversalParity.NONE;
+            if (!Enum.TryParse(scale.parity, out _parity)) _parity = UniversalParity.None;
             WriteInfoLog("Magic Scale Data:", "Magic Scale");
 
             // The public ActivateScale always passes true, so GenericScale is the type used.

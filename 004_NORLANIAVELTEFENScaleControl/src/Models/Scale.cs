@@ -19,7 +19,7 @@ namespace NORLANIA.VELTEFEN.ScaleControl.Models
         /// </summary>
         public string? portType { get; set; }
         /// <summary>
-        /// Parsed as a UniversalParity name; unparseable or null values fall back to NONE.
+        /// Parsed as a UniversalParity name; unparseable or null values fall back to None.
         /// </summary>
         public string? parity { get; set; }
         public int stopBits { get; set; }
