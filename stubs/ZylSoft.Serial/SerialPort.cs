@@ -18,8 +18,8 @@ namespace ZylSoft.Serial
 
     public enum SerialDataWidth { Bits5 = 5, Bits6 = 6, Bits7 = 7, Bits8 = 8 }
 
-    /// <summary>COM port number; any other value is cast from the number.</summary>
-    public enum SerialCommPort { None = 0, Com1 = 1, Com2 = 2, Com3 = 3, Com4 = 4 }
+    /// <summary>COM port number, cast from the number; None (0) means no port.</summary>
+    public enum SerialCommPort { None = 0 }
 
     public class ConnectionEventArgs : EventArgs { }
 
