@@ -25,6 +25,10 @@ internal class PipeClient : IUpdateChecker, IPipeService
         {
             this.clientPipe.WaitForPipeDrain();
         }
+        catch (PlatformNotSupportedException)
+        {
+            // no drain on byte-mode pipes outside Windows; the data is written by then
+        }
         finally
         {
             this.clientPipe.Dispose();

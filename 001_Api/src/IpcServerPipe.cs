@@ -38,7 +38,9 @@ internal class PipeServer : IUpdateNotifier, IPipeService
 
     public PipeServer(string pipeName, int maximumNumberOfServerInstances)
     {
-        this.serverPipe = new NamedPipeServerStream(pipeName, PipeDirection.InOut, maximumNumberOfServerInstances, PipeTransmissionMode.Message, PipeOptions.Asynchronous);
+        // message-mode pipes exist only on Windows; elsewhere a byte-mode pipe carries one message per connection
+        this.serverPipe = new NamedPipeServerStream(pipeName, PipeDirection.InOut, maximumNumberOfServerInstances,
+            Environment.OSVersion.Platform == PlatformID.Win32NT ? PipeTransmissionMode.Message : PipeTransmissionMode.Byte, PipeOptions.Asynchronous);
         this.Id = Guid.NewGuid().ToString();
     }
 
@@ -118,7 +120,7 @@ internal class PipeServer : IUpdateNotifier, IPipeService
         {
             var state = (ReadState)asyncResult.AsyncState;
             state.text.Append(Encoding.UTF8.GetString(state.buffer, 0, read));
-            if (!this.serverPipe.IsMessageComplete)
+            if (!this.IsMessageComplete(state))
             {
                 this.BeginRead(state);
             }
@@ -142,6 +144,21 @@ internal class PipeServer : IUpdateNotifier, IPipeService
                 this.OnConnectionClosed();
                 this.Stop();
             }
+        }
+    }
+
+    private bool IsMessageComplete(ReadState state)
+    {
+        if (this.serverPipe.ReadMode == PipeTransmissionMode.Message)
+            return this.serverPipe.IsMessageComplete;
+        try
+        {
+            JsonDocument.Parse(state.text.ToString()).Dispose();
+            return true;
+        }
+        catch (JsonException)
+        {
+            return false;
         }
     }
 

@@ -221,11 +221,11 @@ namespace LannoRex.Api {
                 return;
 
             foreach (string loggedUpdateFilePath in allLogFiles) {
-                string fileNameWithoutExtension = Path.GetFileNameWithoutExtension(loggedUpdateFilePath);
-                if (fileNameWithoutExtension.Length == 40 &&
+                string fileNameWithoutExtension = Path.GetFileNameWithoutExtension(Path.GetFileNameWithoutExtension(loggedUpdateFilePath));
+                if (fileNameWithoutExtension.Length == 44 &&
                     !loggedUpdatesDictionary.ContainsKey(fileNameWithoutExtension)) {
                     bool isSimpleGuidString = true;
-                    for (int i = 28; i < 40; i++) {
+                    for (int i = 28; i < 44; i++) {
                         if (fileNameWithoutExtension[i] < '0' || fileNameWithoutExtension[i] > '9') {
                             isSimpleGuidString = false;
                             break;
