@@ -1,4 +1,4 @@
-Imports System.ServiceProcess
+﻿Imports System.ServiceProcess
 Imports System.Threading
 Imports System.IO
 Imports System.Runtime.InteropServices
@@ -59,7 +59,8 @@ Public Class Blog
             ss.dwControlsAccepted = SERVICE_ACCEPT_STOP
             ss.dwWaitHint = 0
 
-            SetServiceStatus(Me.ServiceHandle, ss)
+            ' advapi32 exists only on Windows; elsewhere the service host reports the state.
+            If Environment.OSVersion.Platform = PlatformID.Win32NT Then SetServiceStatus(Me.ServiceHandle, ss)
 
             serviceStopEvent.Reset()
             serviceThread = New Thread(New ThreadStart(AddressOf ServiceLoop))
@@ -190,9 +191,9 @@ Public Class Blog
     Private Shared Sub KillaIstanza(ByVal NomeModulo As String)
 
         Try
-            ' GetProcessesByName expects the name without ".exe". Kill does not wait for the
+            ' ProcessiModulo takes the name with or without ".exe". Kill does not wait for the
             ' process to exit.
-            Dim rProc() As Process = Process.GetProcessesByName(LCase(Path.GetFileNameWithoutExtension(LCase(NomeModulo))))
+            Dim rProc() As Process = ProcessiModulo(NomeModulo)
             Dim p As Process
             For Each p In rProc
                 ' Each Kill has its own Try, so a process that cannot be ended does not stop the
@@ -210,9 +211,26 @@ Public Class Blog
 
     Private Shared Function ControllaAltreIstanze(ByVal modulo As String) As Boolean
         'Controllo che non ci sia già un'altra istanza
-        Dim rProc() As Process = Process.GetProcessesByName(LCase(Path.GetFileNameWithoutExtension(LCase(modulo))))
+        Dim rProc() As Process = ProcessiModulo(modulo)
         ' Returns True when at least one process of that name exists in any session.
         Return rProc.Length > 0
+    End Function
+
+    Private Shared Function ProcessiModulo(ByVal modulo As String) As Process()
+        Dim nome As String = LCase(Path.GetFileNameWithoutExtension(LCase(modulo)))
+        If Environment.OSVersion.Platform = PlatformID.Win32NT Then Return Process.GetProcessesByName(nome)
+        ' Under Mono a started .exe runs as a mono process: the program is the first .exe of its command line.
+        Dim trovati As New List(Of Process)
+        For Each p As Process In Process.GetProcesses()
+            Try
+                Dim argomenti() As String = File.ReadAllText("/proc/" & p.Id & "/cmdline").Split(Chr(0))
+                Dim exe As String = argomenti.FirstOrDefault(Function(a) LCase(a).EndsWith(".exe"))
+                If Path.GetFileName(argomenti(0)).StartsWith("mono") AndAlso exe IsNot Nothing AndAlso LCase(Path.GetFileNameWithoutExtension(exe)) = nome Then trovati.Add(p)
+            Catch ex As System.Exception
+                ' The process ended while the list was read.
+            End Try
+        Next
+        Return trovati.ToArray()
     End Function
 
     'UserService esegue l'override del metodo Dispose per pulire l'elenco dei componenti.
