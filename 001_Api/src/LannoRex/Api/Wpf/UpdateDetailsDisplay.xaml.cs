@@ -48,6 +48,8 @@ namespace LannoRex.Api.Wpf
 
         public override void OnApplyTemplate()
         {
+            base.OnApplyTemplate();
+
             detailsActionButton = Template.FindName("PART_DetailsActionButton", this) as Button;
 
             if (detailsActionButton != null)

@@ -3,6 +3,7 @@ namespace LannoRex.Api.Wpf.Internal
     using System;
     using System.ComponentModel;
     using System.Diagnostics;
+    using System.Reflection;
     using System.Text;
     using System.Threading;
     using System.Windows;
@@ -138,6 +139,18 @@ namespace LannoRex.Api.Wpf.Internal
 
         private void Navigate()
         {
+            // Once ready, WebBrowser_Navigating cancels every navigation, so the HTML is written into the loaded page.
+            object document = this.webBrowser.Document;
+            if (document != null)
+            {
+                Type documentType = document.GetType();
+                documentType.InvokeMember("open", BindingFlags.InvokeMethod, null, document, null);
+                documentType.InvokeMember("write", BindingFlags.InvokeMethod, null, document, new object[] { this.richText });
+                documentType.InvokeMember("close", BindingFlags.InvokeMethod, null, document, null);
+            }
+            this.unreadyImage.Visibility = Visibility.Collapsed;
+            this.textBox.Visibility = Visibility.Hidden;
+            this.webBrowser.Visibility = Visibility.Visible;
         }
 
         private void WebBrowser_Navigating(object sender, NavigatingCancelEventArgs e)
