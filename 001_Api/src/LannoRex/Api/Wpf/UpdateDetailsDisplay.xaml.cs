@@ -38,12 +38,9 @@ namespace LannoRex.Api.Wpf
                 typeof(UpdateDetailsDisplay),
                 new FrameworkPropertyMetadata(typeof(UpdateDetailsDisplay)));
 
+            // The same event as the base's: a second one here would leave handlers added before on UpdateDisplays unraised.
             UpdateDisplay.UpdateReadyEvent =
-                EventManager.RegisterRoutedEvent(
-                    "UpdateReady",
-                    RoutingStrategy.Bubble,
-                    typeof(RoutedEventHandler),
-                    typeof(UpdateDetailsDisplay));
+                UpdateDisplay.UpdateReadyEvent.AddOwner(typeof(UpdateDetailsDisplay));
         }
 
         public override void OnApplyTemplate()
