@@ -165,10 +165,11 @@ Public Class Config
         If tempScript = True Then
             Globals.RunPowerShellScript()
         End If
-        ' With both IP and port given, no user input is needed, so the wizard is marked finished.
+        ' With both IP and port given, no user input is needed, so the wizard is marked finished
+        ' and the program ends without showing the window (the settings are already saved).
         If (Not String.IsNullOrEmpty(tempIP)) AndAlso (Not String.IsNullOrEmpty(tempPort)) Then
             WizFinito = True
-            Me.Close()
+            Environment.Exit(0)
         End If
 
     End Sub
@@ -203,7 +204,7 @@ Public Class Config
                     Dim descrizione As String = Traduzioni.Traduci("configurazione.servizio.descrizione", LinguaAttiva)
                     procInfo.UseShellExecute = False
                     procInfo.FileName = "sc.exe"
-                    procInfo.Arguments = "description BLogServiceRT """ & descrizione & ""
+                    procInfo.Arguments = "description BLogServiceRT """ & descrizione & """"
                     Process.Start(procInfo)
                     Thread.Sleep(2000)
                 End If
