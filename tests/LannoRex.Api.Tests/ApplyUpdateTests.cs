@@ -132,6 +132,18 @@ namespace LannoRex.Api.Tests
         }
 
         [Fact]
+        public void SaveUpdatesToLocalCopiesTheDownloadedPackage()
+        {
+            var controller = AppliedUpdate.NewController(Guid.NewGuid(), applied.PublicKey);
+            AppliedUpdate.SetCurrentUpdate(controller, applied.Update);
+            string folder = Path.Combine(Path.GetTempPath(), "lrx-offline-" + Guid.NewGuid().ToString("N"));
+
+            Assert.Throws<DirectoryNotFoundException>(() => controller.SaveUpdatesToLocal(folder, false));
+            Assert.True(controller.SaveUpdatesToLocal(folder, true));
+            Assert.Equal(File.ReadAllBytes(applied.Package), File.ReadAllBytes(Path.Combine(folder, "update_1.1.0.0.exe")));
+        }
+
+        [Fact]
         public void OtherInstanceIsAskedAndCanRefuse()
         {
             Assert.False(applied.OtherInstanceAsked.IsInitiatingController);
