@@ -221,7 +221,7 @@ internal sealed class PackageEntry {
         if (!_hashChecked) {
             this.CheckFileHash(result);
         }
-        if (this.IsCompressed) {
+        if (!this.IsCompressed) {
             return result;
         }else {
             return CreateCompressionStream(result);
