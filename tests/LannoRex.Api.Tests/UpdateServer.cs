@@ -63,7 +63,7 @@ namespace LannoRex.Api.Tests
         }
 
         // A controller set up as a host does it. The test thread gets no synchronization context, as in a host without
-        // a UI thread (xunit's own would wait for the controller's never-ending component operation).
+        // a UI thread (xunit's own waits for every asynchronous operation started on it to end).
         public UpdateController CreateController(string feed, Guid applicationId, Version version)
         {
             SynchronizationContext.SetSynchronizationContext(null);
