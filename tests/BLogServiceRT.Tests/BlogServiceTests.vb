@@ -90,8 +90,11 @@ Public Class BlogServiceTests
             Assert.True(Attendi(Function() ProcessiRT().Count = 0))
 
             controllo.Invoke(Nothing, New Object() {Cartella, "BlogRT.exe", "RT AutoStart"})
-            controllo.Invoke(Nothing, New Object() {Cartella, "BlogRT.exe", "RT AutoStart"})
             Assert.True(Attendi(Function() ProcessiRT().Count = 1))
+            ' the next minute's check finds it running (the loop's checks are a minute apart)
+            controllo.Invoke(Nothing, New Object() {Cartella, "BlogRT.exe", "RT AutoStart"})
+            Threading.Thread.Sleep(500)
+            Assert.Single(ProcessiRT())
             Assert.NotEqual(primo, ProcessiRT()(0))
             Assert.Single(TestoLog().Split(New String() {"RT AutoStart"}, StringSplitOptions.None).Skip(1))
         Finally
