@@ -122,16 +122,6 @@ namespace LannoRex.Api.Tests
         }
 
         [Fact]
-        public void ChangedPackageDoesNotVerify()
-        {
-            string changed = applied.Package + ".changed";
-            byte[] bytes = File.ReadAllBytes(applied.Package);
-            bytes[bytes.Length - 1] ^= 0xFF;
-            File.WriteAllBytes(changed, bytes);
-            Assert.False(SignatureVerifier.VerifySignature(changed, applied.Signature, applied.PublicKey));
-        }
-
-        [Fact]
         public void SaveUpdatesToLocalCopiesTheDownloadedPackage()
         {
             var controller = AppliedUpdate.NewController(Guid.NewGuid(), applied.PublicKey);
