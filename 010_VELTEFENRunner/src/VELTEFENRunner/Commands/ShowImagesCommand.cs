@@ -3,7 +3,6 @@ using System;
 using System.Diagnostics;
 using System.Windows;
 using VELTEFENRunner.ViewModels;
-using VELTEFENRunner.Views.Utility;
 using wcfDataService;
 
 namespace VELTEFENRunner.Commands

@@ -11,5 +11,9 @@ namespace VELTEFENRunner.Config
 
         public string wcfDTOUrl { get; set; }
         public string wcfDTOSecKey { get; set; }
+        /// <summary>
+        /// Where Update.RequestUpdates looks for updates.
+        /// </summary>
+        public string updateLocation { get; set; }
     }
 }

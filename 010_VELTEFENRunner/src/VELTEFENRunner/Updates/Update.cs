@@ -16,12 +16,12 @@ namespace VELTEFENRunner.Updates
             {
                 update.ApplicationId = new Guid("00000000-0000-0000-0000-000000000000");
                 update.PublicKeyToken = "<RSAKeyValue><Modulus>YOUR_PUBLIC_KEY_MODULUS</Modulus><Exponent>AQAB</Exponent></RSAKeyValue>";
-                update.UpdateLocation = "http://updates.example/SolleNia/VELTEFEN"; 
+                update.UpdateLocation = Config.AppConfig.getConfigData().updateLocation;
                 update.UseHostAssemblyVersion = false;
                 update.Version = new Version(1, 0, 2, 0);
-                // ForceReactivate makes the updater restart the application after it applies an
-                // update.
-                update.ElevationType = UpdateElevationType.ForceReactivate;
+                // No elevation; UpdateInteractive's default options (no NoRestart) make the updater
+                // restart the application after it applies an update.
+                update.ElevationType = UpdateElevationType.None;
                 
                 if (update.CheckForUpdate())
                     update.UpdateInteractive();

@@ -1,5 +1,3 @@
-using LannoRex.Api.EventArgs;
-using LannoRex.Api.Persistence;
 using System.Windows;
 using System.Windows.Controls;
 
