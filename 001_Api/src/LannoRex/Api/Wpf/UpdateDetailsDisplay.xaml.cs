@@ -38,28 +38,27 @@ namespace LannoRex.Api.Wpf
                 typeof(UpdateDetailsDisplay),
                 new FrameworkPropertyMetadata(typeof(UpdateDetailsDisplay)));
 
+            // The same event as the base's: a second one here would leave handlers added before on UpdateDisplays unraised.
             UpdateDisplay.UpdateReadyEvent =
-                EventManager.RegisterRoutedEvent(
-                    "UpdateReady",
-                    RoutingStrategy.Bubble,
-                    typeof(RoutedEventHandler),
-                    typeof(UpdateDetailsDisplay));
+                UpdateDisplay.UpdateReadyEvent.AddOwner(typeof(UpdateDetailsDisplay));
         }
 
         public override void OnApplyTemplate()
         {
-            DetailsActionButton = Template.FindName("PART_DetailsActionButton", this) as Button;
+            base.OnApplyTemplate();
 
-            if (DetailsActionButton != null)
+            detailsActionButton = Template.FindName("PART_DetailsActionButton", this) as Button;
+
+            if (detailsActionButton != null)
             {
-                DetailsActionButton.Click += new RoutedEventHandler(DetailsButton_Click);
+                detailsActionButton.Click += new RoutedEventHandler(OnActionButtonClick);
             }
 
-            _closeButton = Template.FindName("PART_CloseButton", this) as Button;
-            if (_closeButton == null)
+            closeButton = Template.FindName("PART_CloseButton", this) as Button;
+            if (closeButton == null)
                 return;
 
-            _closeButton.Click += new RoutedEventHandler(CloseButton_Click);
+            closeButton.Click += new RoutedEventHandler(CloseButton_Click);
         }
 
         private void CloseButton_Click(object sender, RoutedEventArgs e)
