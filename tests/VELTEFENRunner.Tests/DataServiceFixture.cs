@@ -16,17 +16,27 @@ namespace VELTEFENRunner.Tests
     {
         private readonly Process _process;
         public string LogFile { get; } = Path.GetTempFileName();
+        /// <summary>
+        /// config.json's updateLocation; nothing listens there unless a test does.
+        /// </summary>
+        public string UpdateLocation { get; } = "http://127.0.0.1:" + FreePort() + "/SolleNia/VELTEFEN/";
 
-        public DataServiceFixture()
+        public static int FreePort()
         {
             var listener = new TcpListener(IPAddress.Loopback, 0);
             listener.Start();
             int port = ((IPEndPoint)listener.LocalEndpoint).Port;
             listener.Stop();
+            return port;
+        }
+
+        public DataServiceFixture()
+        {
+            int port = FreePort();
             string url = "http://127.0.0.1:" + port + "/VELTEFENDataService.svc/service";
             string binDir = Path.GetDirectoryName(typeof(VELTEFENRunner.Config.AppConfig).Assembly.Location);
             Directory.CreateDirectory(Path.Combine(binDir, "Config"));
-            File.WriteAllText(Path.Combine(binDir, "Config", "config.json"), "{ \"wcfDTOUrl\": \"" + url + "\" }");
+            File.WriteAllText(Path.Combine(binDir, "Config", "config.json"), "{ \"wcfDTOUrl\": \"" + url + "\", \"updateLocation\": \"" + UpdateLocation + "\" }");
             string stubDir = Path.GetFullPath(Path.Combine(binDir, "..", "..", "..", "..", "stubs", "WRQDataService", "bin", "Debug"));
             _process = Process.Start(new ProcessStartInfo("mono", "\"" + Path.Combine(stubDir, "WRQDataService.exe") + "\" \""
                 + Path.Combine(stubDir, "data.json") + "\" " + url + " \"" + LogFile + "\"") { UseShellExecute = false, RedirectStandardOutput = true });
