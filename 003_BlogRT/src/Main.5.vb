@@ -149,7 +149,7 @@ Partial Public Class Main
                     Dim EventId As String = IfNull(eventLogRecord.Id.ToString, "")
 
                     'Prende lo userlog dal messaggio dell'evento
-                    userlog = GetUserLogFromEvent(eventInstance)
+                    userlog = LogEventData.GetUserLogFromEvent(eventInstance)
 
                     Dim LogonType As Integer = -1
                     If EventId = "4625" Or EventId = "4624" Then
@@ -158,6 +158,9 @@ Partial Public Class Main
                             Integer.TryParse(eventInstance.Properties(8).Value.ToString(), LogonType)
                         End If
                     End If
+                    ' Other events take it from the message as written: the normalised text handed to
+                    ' CercaNomeLog no longer holds "Logon Type:   3", so it would always read 0 there.
+                    If LogonType = -1 Then LogonType = TransEvents.EstraiTipoDiAccesso(messaggioevento)
 
                     If String.IsNullOrEmpty(userlog) Then
                         userlog = TransEvents.CercaUserLog(userlog, Messaggio)
