@@ -170,11 +170,11 @@ Public Class Globals
     ''' the tool's usual place. "" when it is not there. Paths use "\" as the code splits on it.
     ''' </summary>
     Public Shared Function VerificaPathSplashTopClient(ByVal m As String) As String
-        Return VerificaPath("PathSplashTopClient", "C:\Program Files (x86)\Splashtop\Splashtop Remote\Client\log\agent_log.txt", False)
+        Return VerificaPath("PathSplashTopClient", "C:\Program Files (x86)\Splashtop\Splashtop Remote\Client\log\client_log.txt", False)
     End Function
 
     Public Shared Function VerificaPathSplashTopServer(ByVal m As String) As String
-        Return VerificaPath("PathSplashTopServer", "C:\Program Files (x86)\Splashtop\Splashtop Remote\Server\log\SPLg.txt", False)
+        Return VerificaPath("PathSplashTopServer", "C:\Program Files (x86)\Splashtop\Splashtop Remote\Server\log\SRLog.txt", False)
     End Function
 
     Public Shared Function VerificaPathIperius(ByVal m As String) As String

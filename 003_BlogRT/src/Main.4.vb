@@ -519,7 +519,7 @@ Partial Public Class Main
                         ' The round trip through text drops the fraction of a second, which is
                         ' passed separately as millisecondi.
                         ScriviXml(eventId, ccat, tutto, Origine, machineName, Utente, CDate(timeCreated.ToString()), Messaggio,
-                                  nomeLog, parteDiAccesso, 0, "", "", millisecondi, "", -1, fileInTmp)
+                                  nomeLog, If(parteDiAccesso, 1, 0), 0, "", "", millisecondi, "", -1, fileInTmp)
 
                         ' The file is built in tmp and only then moved to out. An existing file of
                         ' the same name in out is overwritten.

@@ -416,7 +416,7 @@ Partial Public Class Main
     Private Shared Sub PrendiTeamViewerServer()
         Dim nomePc As String = System.Environment.MachineName
         Try
-            Dim pathUsers As String = "C:\users\"
+            Dim pathUsers As String = PathUtenti
             Dim NomeNewXml As String = "RT--TS" + Date.Now.Hour.ToString + Date.Now.Minute.ToString + Date.Now.Second.ToString + Date.Now.Millisecond.ToString + ".xml"
             Dim pathtmp As String = AppDomain.CurrentDomain.BaseDirectory & "\tmp\"
             Dim pathout As String = AppDomain.CurrentDomain.BaseDirectory & "\out\"
