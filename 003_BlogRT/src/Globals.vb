@@ -100,7 +100,8 @@ Public Class Globals
     ''' The name of an event id: the translation "log.ID" when there is one, else the table's name.
     ''' </summary>
     Public Shared Function GetEventDescription(ByVal idEvento As String) As String
-        Dim nome As String = Traduzioni.Traduci("log." & idEvento, m_LinguaAttiva)
+        Dim chiave As String = "log." & idEvento
+        Dim nome As String = Traduzioni.Traduci(chiave, m_LinguaAttiva)
         If nome = "" AndAlso idEvento IsNot Nothing AndAlso NomiEventi.ContainsKey(idEvento) Then nome = NomiEventi(idEvento)
         Return nome
     End Function

@@ -1,0 +1,111 @@
+Imports System.Threading
+Imports BlogRT
+
+''' <summary>
+''' Starts the real BlogRT Main once for all the job tests: config.xml, remote-access logs and two
+''' older Security events are in place first; the tests then drop event files into the watched logs
+''' and look for the encrypted items in out\.
+''' </summary>
+Public Class Avvio
+    Implements IDisposable
+
+    Public Shared ReadOnly Base As String = AppDomain.CurrentDomain.BaseDirectory
+    ''' <summary>Remote-access logs: a folder with no dot in its path, as the archive step needs.</summary>
+    Public Shared ReadOnly Remoto As String = Path.Combine(Path.GetTempPath(), "blogrt" & Guid.NewGuid().ToString("N"))
+    Private ReadOnly principale As Thread
+    Private Shared numero As Integer = 1000
+
+    Public Sub New()
+        For Each d In {"out", "tmp", "eventlog"}
+            If Directory.Exists(Path.Combine(Base, d)) Then Directory.Delete(Path.Combine(Base, d), True)
+        Next
+        Dim r As String = Remoto.Replace("/", "\")
+        Directory.CreateDirectory(Path.Combine(Remoto, "stc/log"))
+        Directory.CreateDirectory(Path.Combine(Remoto, "sts/log"))
+        Directory.CreateDirectory(Path.Combine(Remoto, "ip"))
+        Directory.CreateDirectory(Path.Combine(Remoto, "users/bob/appdata/roaming/teamviewer"))
+        File.WriteAllText(Path.Combine(Remoto, "stc/log/client_log.txt"),
+            "Mar 05 09:05:03.007 [12] >starting auth for mario" & vbLf & "Mar 05 09:07:00.500 [12] >Session UI closed" & vbLf)
+        File.WriteAllText(Path.Combine(Remoto, "sts/log/SRLog.txt"),
+            "Mar 05 09:05:03 [77] >client connect PC-REMOTE 0x1" & vbLf & "Mar 05 09:09:03 [77] >Stop Begin" & vbLf)
+        File.WriteAllText(Path.Combine(Remoto, "ip/session1.log"),
+            "2026-03-05 09:05:03;INFO;[Session] Username: mario" & vbLf & "2026-03-05 09:05:04;INFO;[Session] Connection logged in from PC-REMOTE" & vbLf)
+        File.WriteAllText(Path.Combine(Remoto, "users/bob/appdata/roaming/teamviewer/Connections.txt"),
+            String.Concat({"PC-REMOTE", "2026-03-05 09:05:03", "2026-03-05 09:45:00", "mario", "Remote Support", "123456789"}.Select(Function(x) x.PadRight(32))) & vbLf)
+        File.WriteAllText(Path.Combine(Base, "config.xml"),
+            "<?xml version=""1.0"" encoding=""utf-8""?><configuration><Lingua valore=""en""/><AbilitaTracking valore=""True""/>" &
+            $"<DataRiferimento valore=""{Date.Now.AddMinutes(-30)}""/><PathSplashTopClient valore=""{r}\stc\log\client_log.txt""/>" &
+            $"<PathSplashTopServer valore=""{r}\sts\log\SRLog.txt""/><PathIperius valore=""{r}\ip""/><PathUtenti valore=""{r}\users\""/></configuration>")
+
+        ' Catch-up: only the event after DataRiferimento is read.
+        Logoff("300", Date.UtcNow.AddMinutes(-60))
+        Logoff("301", Date.UtcNow.AddMinutes(-10))
+
+        principale = New Thread(AddressOf Main.Main) With {.IsBackground = True}
+        principale.Start()
+        ' The watchers raise only files written after they start.
+        Dim fino As Date = Now.AddSeconds(20)
+        While Now < fino AndAlso Not {"RegSecurity", "RegSystem", "RegApplication", "RegPrint", "RegPS", "RegDef"}.All(
+            Function(n) File.Exists(Path.Combine(Base, n & ".log")) AndAlso File.ReadAllText(Path.Combine(Base, n & ".log")).Contains("Start"))
+            Thread.Sleep(100)
+        End While
+        Thread.Sleep(500)
+    End Sub
+
+    Private Shared Sub Logoff(rid As String, quando As Date)
+        Scrivi("Security", Evento(4634, {"S-1-5-21-1-1001", "mario", "PC01", "0x1a2b3c", "10"},
+            "An account was logged off." & vbLf & vbLf & "Subject:" & vbLf & vbTab & "Account Name:" & vbTab & "mario" & vbLf &
+            vbTab & "Logon ID:" & vbTab & "0x1A2B3C" & vbLf & vbLf & "Logon Type:" & vbTab & vbTab & vbTab & "10", rid:=rid, quando:=quando, task:=12545))
+    End Sub
+
+    ''' <summary>An event in Windows' event XML form.</summary>
+    Public Shared Function Evento(id As Integer, dati As String(), messaggio As String, Optional rid As String = "1", Optional quando As Date? = Nothing,
+                                  Optional level As Integer = 0, Optional task As Integer = 0, Optional provider As String = "Microsoft-Windows-Security-Auditing",
+                                  Optional nomi As String() = Nothing) As XElement
+        Dim ns As XNamespace = "http://schemas.microsoft.com/win/2004/08/events/event"
+        Return New XElement(ns + "Event",
+            New XElement(ns + "System",
+                New XElement(ns + "Provider", New XAttribute("Name", provider)),
+                New XElement(ns + "EventID", id), New XElement(ns + "Level", level), New XElement(ns + "Task", task),
+                New XElement(ns + "TimeCreated", New XAttribute("SystemTime", If(quando, Date.UtcNow).ToString("yyyy-MM-ddTHH:mm:ss.fffZ"))),
+                New XElement(ns + "EventRecordID", rid), New XElement(ns + "Computer", "PC01")),
+            New XElement(ns + "EventData", dati.Select(Function(d, i) New XElement(ns + "Data", New XAttribute("Name", If(nomi?(i), "p" & i)), d))),
+            New XElement(ns + "RenderingInfo", New XElement(ns + "Message", messaggio)))
+    End Function
+
+    ''' <summary>Writes the event file into the log's folder in one step.</summary>
+    Public Shared Sub Scrivi(logName As String, ParamArray eventi As XElement())
+        Dim cartella As String = Path.Combine(Base, "eventlog", logName.Replace("/", "%4"))
+        Directory.CreateDirectory(cartella)
+        Dim nome As String = Path.Combine(cartella, "e" & Interlocked.Increment(numero) & ".xml")
+        Call New XElement("Events", eventi).Save(nome & ".part")
+        File.Move(nome & ".part", nome)
+    End Sub
+
+    ''' <summary>The LogItem of an out\prefix* file whose field holds the value, waiting up to 15 s.</summary>
+    Public Shared Function Trova(prefisso As String, campo As String, valore As String, Optional attesa As Integer = 15) As XElement
+        Dim cercato As String = Globals.CryXml.EncryptData(valore)
+        Dim fino As Date = Now.AddSeconds(attesa)
+        Do
+            For Each f In Directory.GetFiles(Path.Combine(Base, "out"), prefisso & "*")
+                Try
+                    Dim item = XDocument.Load(f).Root.Elements("LogItem").FirstOrDefault(Function(x) x.Element(campo)?.Value = cercato)
+                    If item IsNot Nothing Then Return item
+                Catch ex As Exception When TypeOf ex Is IOException OrElse TypeOf ex Is Xml.XmlException
+                End Try
+            Next
+            Thread.Sleep(100)
+        Loop While Now < fino
+        Return Nothing
+    End Function
+
+    Public Shared Function Campo(item As XElement, nome As String) As String
+        Return item.Element(nome).Value
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Globals.cts.Cancel()
+        principale.Join(10000)
+        Directory.Delete(Remoto, True)
+    End Sub
+End Class
