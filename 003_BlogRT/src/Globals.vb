@@ -43,6 +43,24 @@ Public Class Globals
     End Sub
 
     ''' <summary>
+    ''' Runs a WMI query on scope and hands each object to azione; the query ends after timeoutSecondi.
+    ''' Errors of the query reach the caller; the count and time are logged to RegInfo.
+    ''' </summary>
+    Public Shared Sub EseguiWmiQuery(scope As System.Management.ManagementScope, query As System.Management.ObjectQuery, nome As String,
+                                     azione As Action(Of System.Management.ManagementObject), timeoutSecondi As Integer)
+        Dim tempo = Stopwatch.StartNew()
+        Dim n As Integer = 0
+        Dim opzioni As New System.Management.EnumerationOptions() With {.Timeout = TimeSpan.FromSeconds(timeoutSecondi), .ReturnImmediately = True}
+        Using searcher As New System.Management.ManagementObjectSearcher(scope, query, opzioni)
+            For Each mObj As System.Management.ManagementObject In searcher.Get()
+                azione(mObj)
+                n += 1
+            Next
+        End Using
+        ScriviTxt("INFO| WMI " & nome & ": " & n & " in " & tempo.ElapsedMilliseconds & " ms", "RegInfo")
+    End Sub
+
+    ''' <summary>
     ''' Encryption of every XML field: AES-256-CBC with key and IV derived from the shared passphrase,
     ''' output as Base64 text. Equal input gives equal output, so the collector can also match values.
     ''' </summary>

@@ -287,13 +287,13 @@ Partial Public Class Main
                 'Prendo il Tipo Macchina
                 WMITipoMacchina = PrendiTipoMacchina(m_PC)
                 'Prendo la Data dell'ultimo reboot
-                WMIDataUltimoReboot = CaricaInfoDisco(m_PC)
+                WMIDataUltimoReboot = CaricaInfoDisco(m_PC, "", "")
                 'Prendo la versione dell'Agent
                 versAgent = Application.ProductVersion
             Catch ex As Exception
                 Globals.ScriviTxt("ERR| PrendiVariabiliWmi: " & ex.Message, "RegInfo")
             End Try
-            ScriviInfoWindows(m_PC, WInfos.SO, WInfos.IPS, WInfos.MAC, WInfos.SP, WInfos.BIOS_Version,
+            ScriviInfoWindows(m_PC, WInfos.SO, WInfos.SP, WInfos.CPU, WInfos.MAC, WInfos.BIOS_Version,
                               WMITipoMacchina, WMIDataUltimoReboot, versAgent, temppathxml)
             Globals.ScriviTxt("INFO| Client:" & versAgent & " - " & m_PC, "RegInfo")
 

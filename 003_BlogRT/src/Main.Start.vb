@@ -11,6 +11,7 @@ Partial Public Class Main
 
     ''' <summary>Buffered Security events are written once none has arrived for this long.</summary>
     Private Const AttesaFlushMs As Integer = 2000
+    Private Shared Aggiornamento As UpdateManager
 
     Shared Sub New()
         ' PowerShell ContextInfo labels (English and Italian) and the field each one fills.
@@ -72,6 +73,23 @@ Partial Public Class Main
             t.Start()
             lettori.Add(t)
         Next
+        ' Inventory once at start, beside the watchers: a cancellation during it clears m_run.
+        Dim inventario As New Thread(Sub()
+                                         PrendiVersioneClient()
+                                         PrendiInfoMacchina()
+                                         PrendiUpdates(m_PC)
+                                         PrendiProgrammi(m_PC)
+                                         PrendiHardware(m_PC)
+                                     End Sub) With {.IsBackground = True}
+        inventario.Start()
+        lettori.Add(inventario)
+        ' Self-update through 001: the check runs in the background, its outcome goes to RegLannoRex.
+        Try
+            Aggiornamento = New UpdateManager()
+            Aggiornamento.CheckForUpdates()
+        Catch ex As Exception
+            ScriviTxt("ERR| UpdateManager: " & ex.Message, "RegLannoRex")
+        End Try
         Return lettori
     End Function
 

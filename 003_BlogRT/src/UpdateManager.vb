@@ -9,9 +9,11 @@ Public Class UpdateManager
     Private WithEvents controller As UpdateController
 
     Public Sub New()
-        Dim publicKeyToken As String = "<RSAKeyValue><Modulus>YOUR_PUBLIC_KEY_MODULUS</Modulus><Exponent>YOUR_PUBLIC_KEY_EXPONENT</Exponent></RSAKeyValue>"
-        Dim appId As String = "00000000-0000-0000-0000-000000000000"
-        Dim updateUrl As String = "https://www.vendor.example/update/blogrt"
+        ' config.xml (UpdatePublicKeyToken, UpdateApplicationId, UpdateLocation) overrides these defaults.
+        Dim config As New BLogServiceRT.ConfigManager(FileConfigurazione, True)
+        Dim publicKeyToken As String = IfNull(config.LeggiValoreConfig("UpdatePublicKeyToken"), "<RSAKeyValue><Modulus>YOUR_PUBLIC_KEY_MODULUS</Modulus><Exponent>YOUR_PUBLIC_KEY_EXPONENT</Exponent></RSAKeyValue>")
+        Dim appId As String = IfNull(config.LeggiValoreConfig("UpdateApplicationId"), "00000000-0000-0000-0000-000000000000")
+        Dim updateUrl As String = IfNull(config.LeggiValoreConfig("UpdateLocation"), "https://www.vendor.example/update/blogrt")
 
         controller = New UpdateController
         ' New Guid throws on a malformed id, and the constructor has no Try, so that exception
