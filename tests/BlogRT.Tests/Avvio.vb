@@ -2,9 +2,9 @@ Imports System.Threading
 Imports BlogRT
 
 ''' <summary>
-''' Starts the real BlogRT Main once for all the job tests: config.xml, remote-access logs and two
-''' older Security events are in place first; the tests then drop event files into the watched logs
-''' and look for the encrypted items in out\.
+''' Starts the real BlogRT Main once for all the job tests: config.xml, remote-access logs, inventory
+''' registry keys, the 001 update feed and two older Security events are in place first; the tests
+''' then drop event files into the watched logs and look for the encrypted items in out\.
 ''' </summary>
 Public Class Avvio
     Implements IDisposable
@@ -32,10 +32,13 @@ Public Class Avvio
             "2026-03-05 09:05:03;INFO;[Session] Username: mario" & vbLf & "2026-03-05 09:05:04;INFO;[Session] Connection logged in from PC-REMOTE" & vbLf)
         File.WriteAllText(Path.Combine(Remoto, "users/bob/appdata/roaming/teamviewer/Connections.txt"),
             String.Concat({"PC-REMOTE", "2026-03-05 09:05:03", "2026-03-05 09:45:00", "mario", "Remote Support", "123456789"}.Select(Function(x) x.PadRight(32))) & vbLf)
+        Semina()
         File.WriteAllText(Path.Combine(Base, "config.xml"),
             "<?xml version=""1.0"" encoding=""utf-8""?><configuration><Lingua valore=""en""/><AbilitaTracking valore=""True""/>" &
             $"<DataRiferimento valore=""{Date.Now.AddMinutes(-30)}""/><PathSplashTopClient valore=""{r}\stc\log\client_log.txt""/>" &
-            $"<PathSplashTopServer valore=""{r}\sts\log\SRLog.txt""/><PathIperius valore=""{r}\ip""/><PathUtenti valore=""{r}\users\""/></configuration>")
+            $"<PathSplashTopServer valore=""{r}\sts\log\SRLog.txt""/><PathIperius valore=""{r}\ip""/><PathUtenti valore=""{r}\users\""/>" &
+            $"<UpdateLocation valore=""{AvviaFeed()}""/><UpdateApplicationId valore=""{AppId}""/>" &
+            $"<UpdatePublicKeyToken valore=""{Security.SecurityElement.Escape(chiavePubblica)}""/></configuration>")
 
         ' Catch-up: only the event after DataRiferimento is read.
         Logoff("300", Date.UtcNow.AddMinutes(-60))
@@ -51,6 +54,75 @@ Public Class Avvio
         End While
         Thread.Sleep(500)
     End Sub
+
+    ''' <summary>Inventory sources in the machine's registry, under names of this run (removed at the end).</summary>
+    Public Shared ReadOnly Nome As String = "BlogRTTest" & Guid.NewGuid().ToString("N").Substring(0, 8)
+    Private Shared ReadOnly ChiaviSeminate As String() = {"SOFTWARE\Microsoft\Windows\CurrentVersion\Uninstall\" & Nome,
+        "SOFTWARE\Microsoft\Windows\CurrentVersion\Uninstall\" & Nome & "KB", "SYSTEM\CurrentControlSet\Services\" & Nome,
+        "SYSTEM\CurrentControlSet\Enum\" & Nome, "SYSTEM\CurrentControlSet\Control\Class\{" & Nome & "}",
+        "SOFTWARE\Microsoft\Windows\CurrentVersion\Component Based Servicing\Packages\Package_for_KB" & Nome}
+
+    Private Shared Sub Semina()
+        Dim hklm = Microsoft.Win32.Registry.LocalMachine
+        Using k = hklm.CreateSubKey(ChiaviSeminate(0))
+            k.SetValue("DisplayName", Nome & " App") : k.SetValue("DisplayVersion", "2.1") : k.SetValue("Publisher", "Test Srl")
+            k.SetValue("InstallDate", "20240105") : k.SetValue("InstallLocation", "C:\TestApp")
+        End Using
+        Using k = hklm.CreateSubKey(ChiaviSeminate(1))
+            k.SetValue("DisplayName", Nome & " Update") : k.SetValue("ParentDisplayName", Nome & " App") : k.SetValue("ReleaseType", "Update")
+        End Using
+        Using k = hklm.CreateSubKey(ChiaviSeminate(2))
+            k.SetValue("DisplayName", Nome & " Service") : k.SetValue("Type", 16, Microsoft.Win32.RegistryValueKind.DWord)
+        End Using
+        Using k = hklm.CreateSubKey(ChiaviSeminate(3) & "\DEV_1\1")
+            k.SetValue("DeviceDesc", "@net.inf,%nic%;" & Nome & " NIC") : k.SetValue("Mfg", "@net.inf,%m%;Test Corp")
+            k.SetValue("Class", "Net") : k.SetValue("Driver", "{" & Nome & "}\0001")
+        End Using
+        Using k = hklm.CreateSubKey(ChiaviSeminate(4) & "\0001")
+            k.SetValue("DriverVersion", "1.2.3.4")
+        End Using
+        Using k = hklm.CreateSubKey(ChiaviSeminate(5))
+            k.SetValue("PackageName", "Package_for_KB" & Nome)
+        End Using
+    End Sub
+
+    ''' <summary>The 001 update server: version 9.0.0.0 published by the stand-in, served on 127.0.0.1; paths asked are kept.</summary>
+    Public Shared ReadOnly AppId As Guid = Guid.NewGuid()
+    Public Shared ReadOnly Richieste As New Concurrent.ConcurrentQueue(Of String)
+    Private Shared chiavePubblica As String
+    Private feed As Net.HttpListener
+
+    Private Function AvviaFeed() As String
+        Dim cartella As String = Path.Combine(Remoto, "feed")
+        Directory.CreateDirectory(Path.Combine(cartella, "src"))
+        File.WriteAllText(Path.Combine(cartella, "src", "BlogRT.txt"), "9.0.0.0")
+        Using rsa As New Security.Cryptography.RSACryptoServiceProvider(1024)
+            chiavePubblica = rsa.ToXmlString(False)
+            LannoRexPublisher.Publisher.Publish(Path.Combine(cartella, "src"), rsa.ToXmlString(True), Path.Combine(cartella, "blogrt"), AppId, New Version(9, 0, 0, 0), "notes", Date.UtcNow.AddDays(-1))
+        End Using
+        Dim l As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        l.Start()
+        Dim url As String = $"http://127.0.0.1:{CType(l.LocalEndpoint, Net.IPEndPoint).Port}/"
+        l.Stop()
+        feed = New Net.HttpListener()
+        feed.Prefixes.Add(url)
+        feed.Start()
+        Dim servi As New Thread(Sub()
+                                    While feed.IsListening
+                                        Try
+                                            Dim c = feed.GetContext()
+                                            Richieste.Enqueue(c.Request.Url.AbsolutePath)
+                                            Dim f As String = Path.Combine(cartella, c.Request.Url.AbsolutePath.Trim("/"c).Replace("//", "/"))
+                                            c.Response.StatusCode = If(File.Exists(f), 200, 404)
+                                            If File.Exists(f) AndAlso c.Request.HttpMethod = "GET" Then c.Response.OutputStream.Write(File.ReadAllBytes(f), 0, CInt(New FileInfo(f).Length))
+                                            c.Response.Close()
+                                        Catch
+                                        End Try
+                                    End While
+                                End Sub) With {.IsBackground = True}
+        servi.Start()
+        Return url & "blogrt/"
+    End Function
 
     Private Shared Sub Logoff(rid As String, quando As Date)
         Scrivi("Security", Evento(4634, {"S-1-5-21-1-1001", "mario", "PC01", "0x1a2b3c", "10"},
@@ -106,6 +178,10 @@ Public Class Avvio
     Public Sub Dispose() Implements IDisposable.Dispose
         Globals.cts.Cancel()
         principale.Join(10000)
+        feed.Stop()
+        For Each k In ChiaviSeminate
+            Microsoft.Win32.Registry.LocalMachine.DeleteSubKeyTree(k, False)
+        Next
         Directory.Delete(Remoto, True)
     End Sub
 End Class
