@@ -4,7 +4,8 @@ Imports System.Diagnostics.Eventing.Reader
 
 ''' <summary>
 ''' The start of BlogRT: sets up the shared state, reads the Security log from DataRiferimento,
-''' starts one thread per event-log watcher and reads the remote-access logs every TempoCiclo minutes
+''' starts one thread per event-log watcher and one for the inventory, starts the update check, and reads
+''' the remote-access logs every TempoCiclo minutes
 ''' until stopped (Ctrl+C, cancellation, or an error that clears m_run).
 ''' </summary>
 Partial Public Class Main
