@@ -29,6 +29,8 @@ internal class DetailsToggle : Control
         SetStyle(ControlStyles.StandardDoubleClick, false);
         scaleFactor = new SizeF(1f, 1f);
         Text = LannoRex.Api.Properties.Resources.czz;
+        CreateBitmaps();
+        UpdateCurrentBitmap();
     }
 
     protected override void ScaleControl(SizeF factor, BoundsSpecified specified)

@@ -704,7 +704,7 @@ internal sealed class StatusButton {
 	public static String BuildStatusText(UpdateViewModel info, Boolean showStateText, String checkingText, String noUpdateAvailableText) {
 		var status = info.State;
 
-		if(status == UpdateState2.Checking && !String.IsNullOrEmpty(checkingText))
+		if(status == UpdateState2.ReadyToApply && !String.IsNullOrEmpty(checkingText))
 			return checkingText;
 
 		if(info.State == UpdateState2.NoUpdateAvailable && !String.IsNullOrEmpty(noUpdateAvailableText))
@@ -731,7 +731,7 @@ internal sealed class StatusButton {
 	public static String BuildAltStatusText(UpdateViewModel info, Boolean showStateText, String checkingText, String noUpdateAvailableText) {
 		var status = info.State;
 
-		if(status == UpdateState2.Checking && !String.IsNullOrEmpty(checkingText))
+		if(status == UpdateState2.ReadyToApply && !String.IsNullOrEmpty(checkingText))
 			return checkingText;
 
 		if(info.State == UpdateState2.NoUpdateAvailable && !String.IsNullOrEmpty(noUpdateAvailableText))

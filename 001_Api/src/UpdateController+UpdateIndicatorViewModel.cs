@@ -355,7 +355,7 @@ internal sealed class UpdateViewModel : INotifyPropertyChanged
 
     private void UpdateController_PropertyChanged(object? sender, PropertyChangedEventArgs e)
     {
-        if (e.PropertyName == "AvailableUpdates")
+        if (e.PropertyName == "Chain")
         {
             this.availableUpdates.Clear();
             if (this.updateController!.ChainedUpdates is not null)
@@ -366,7 +366,7 @@ internal sealed class UpdateViewModel : INotifyPropertyChanged
             this.UpdateProgress(0, null);
         }
 
-        this.UpdateNofity(string.Format(CultureInfo.InvariantCulture, "controller/{0}", e.PropertyName));
+        this.UpdateNofity(e.PropertyName);
     }
 
     private void UpdateController_UpdateStarting(object? sender, UpdateStartingEventArgs e)
@@ -374,7 +374,7 @@ internal sealed class UpdateViewModel : INotifyPropertyChanged
         if (e.Response == UpdateStartingResponse.CloseAndUpdate)
         {
             this.status = UpdateState2.Updating;
-            this.UpdateNofity("controller/AboutToDoCloseAndApplyUpdate");
+            this.UpdateNofity("UpdateState");
         }
     }
 
@@ -434,13 +434,13 @@ internal sealed class UpdateViewModel : INotifyPropertyChanged
         if (downloadedBytes != this.downloadedBytes)
         {
             this.downloadedBytes = downloadedBytes;
-            this.UpdateNofity("viewModel/DownloadedBytes");
+            this.UpdateNofity("BytesDownloaded");
         }
 
         if (totalBytes != this.totalBytes)
         {
             this.totalBytes = totalBytes.Value;
-            this.UpdateNofity("viewModel/TotalBytes");
+            this.UpdateNofity("TotalBytes");
         }
     }
 
@@ -459,12 +459,12 @@ internal sealed class UpdateViewModel : INotifyPropertyChanged
 
         if (this.status != oldStatus)
         {
-            this.UpdateNofity("viewModel/Status");
+            this.UpdateNofity("UpdateState");
         }
 
         if (this.exception != oldException)
         {
-            this.UpdateNofity("viewModel/Exception");
+            this.UpdateNofity("Error");
         }
     }
 

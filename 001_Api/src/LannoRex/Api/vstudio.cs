@@ -197,17 +197,17 @@ namespace LannoRex.Api
         /// </summary>
         ShortTextOnly,
         /// <summary>
-        /// Indicates the <see cref="UpdateController"/> is bound to a status description and a timer.
-        /// </summary>
-        LongTextAndTimer,
-        /// <summary>
-        /// Indicates the <see cref="UpdateController"/> is bound to a short status description and a timer.
-        /// </summary>
-        ShortTextAndTimer,
-        /// <summary>
         /// Indicates the <see cref="UpdateController"/> is bound to an image and a status description.
         /// </summary>
         ImageAndLongText,
+        /// <summary>
+        /// Same as <see cref="ImageAndLongText"/> (the image sits before the text).
+        /// </summary>
+        LongTextAndTimer = ImageAndLongText,
+        /// <summary>
+        /// Same as <see cref="ImageAndShortText"/> (the image sits before the text).
+        /// </summary>
+        ShortTextAndTimer = ImageAndShortText,
         /// <summary>
         /// Same as <see cref="LongTextOnly"/>.
         /// </summary>

@@ -182,7 +182,7 @@ namespace LannoRex.Api.WinForms
                 return;
             }
 
-            if (e.PropertyName == "CurrentUpdate" && this.dataBridge.LastError == null && this.dataBridge.State == UpdateState2.ReadyToApply)
+            if (e.PropertyName == "UpdateState" && this.dataBridge.LastError == null && this.dataBridge.State == UpdateState2.ReadyToApply)
             {
                 this.OnUpdateReady();
             }

@@ -115,7 +115,7 @@ namespace LannoRex.Api.WinForms
                 this.UpdateDisplayToolTip();
                 this.Invalidate();
 
-                if (e.PropertyName == nameof(this.UpdateController))
+                if (e.PropertyName == "UpdateState")
                 {
                     if (this.updateTarget.LastError == null && this.updateTarget.State == UpdateState2.ReadyToApply)
                         this.RaiseOnUpdateReady();
@@ -192,7 +192,7 @@ namespace LannoRex.Api.WinForms
             get => this.clickAction;
             set
             {
-                if (value is < UpdateControlClickAction.None or > UpdateControlClickAction.ShowDetailsForm)
+                if (value is < UpdateControlClickAction.Update or > UpdateControlClickAction.None)
                     throw new InvalidEnumArgumentException("value", (int)value, typeof(UpdateControlClickAction));
                 this.clickAction = value;
             }

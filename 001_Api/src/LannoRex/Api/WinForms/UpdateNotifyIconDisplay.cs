@@ -109,7 +109,7 @@ namespace LannoRex.Api.WinForms
         {
             this.UpdateNotifyAreaIconAppearance();
 
-            if (e.PropertyName == "UpdateController" )
+            if (e.PropertyName == "UpdateState")
             {
                 if (this.userInterface.LastError == null && this.userInterface.State == UpdateState2.ReadyToApply)
                     this.OnWasUpdated();
@@ -278,8 +278,8 @@ namespace LannoRex.Api.WinForms
             }
             set
             {
-                if (value < LannoRex.Api.Wpf.UpdateControlClickAction.None
-                    || value > LannoRex.Api.Wpf.UpdateControlClickAction.ShowDetailsForm)
+                if (value < LannoRex.Api.Wpf.UpdateControlClickAction.Update
+                    || value > LannoRex.Api.Wpf.UpdateControlClickAction.None)
                     throw new InvalidEnumArgumentException(nameof(value), (int)value, typeof(LannoRex.Api.Wpf.UpdateControlClickAction));
 
                 this.clickAction = value;
