@@ -22,6 +22,7 @@ internal class ContentForm : DropDownHostForm
       loginControl.CloseRequested += new EventHandler(OnLoginControlDialogCanceling);
 
       loginControl.Dock = DockStyle.Fill;
+      loginControl.AutoSize = true; // Mono sizes an AutoSize form from a docked child only when the child is AutoSize
 
       AutoSize = true;
 

@@ -79,6 +79,13 @@ internal class HtmlViewer : UserControl
     public void SetPendingHtml(string html)
     {
         pendingHtml = html ?? string.Empty;
+        if (!documentReady && Type.GetType("Mono.Runtime") != null)
+        {
+            // Mono's WebBrowser never completes a document: show the notes as plain text.
+            ShowMessage(ToPlainText(pendingHtml));
+            return;
+        }
+
         if (!documentReady)
         {
             messageBox.Visible = false;
@@ -108,6 +115,12 @@ internal class HtmlViewer : UserControl
         HideSpinner();
         messageBox.Visible = true;
         browser.Visible = false;
+    }
+
+    internal static string ToPlainText(string html)
+    {
+        string text = System.Text.RegularExpressions.Regex.Replace(html ?? string.Empty, @"<br\s*/?>|</p>|</li>|</h\d>", "\r\n", System.Text.RegularExpressions.RegexOptions.IgnoreCase);
+        return System.Net.WebUtility.HtmlDecode(System.Text.RegularExpressions.Regex.Replace(text, "<[^>]*>", string.Empty)).Trim();
     }
 
     private void Browser_DocumentCompleted(object sender, WebBrowserDocumentCompletedEventArgs e)

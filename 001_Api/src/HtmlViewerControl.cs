@@ -119,6 +119,13 @@ class HtmlViewerControl : UserControl
 
         TextDocument = document;
 
+        if (DocumentLoaded == false && Type.GetType("Mono.Runtime") != null)
+        {
+            // Mono's WebBrowser never completes a document: show the text as plain text.
+            ShowMessage(HtmlViewer.ToPlainText(document));
+            return;
+        }
+
         if (DocumentLoaded == true)
         {
             DisplayText();

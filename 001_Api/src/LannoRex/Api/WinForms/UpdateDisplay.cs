@@ -26,7 +26,7 @@ namespace LannoRex.Api.WinForms
         private readonly UpdateViewModel updateTarget;
         private readonly StatusButton designerData;
         private readonly FormHost designer;
-        private readonly UpdateContextMenu contextMenu;
+        private readonly UpdateContextMenu2 contextMenu;
         private readonly ToolTip toolTip;
         private UpdateControlClickAction clickAction;
         private bool autoStart;
