@@ -1,0 +1,303 @@
+using System;
+using System.Collections.Generic;
+using System.ComponentModel;
+using System.Diagnostics;
+using System.Drawing;
+using System.Drawing.Design;
+using System.Linq;
+using System.Net;
+using System.Net.Sockets;
+using System.Reflection;
+using System.Text;
+using System.Threading;
+using System.Windows.Forms;
+using System.Windows.Forms.Design;
+using LannoRex.Api.Wpf;
+using Xunit;
+
+namespace LannoRex.Api.WinForms.Tests
+{
+    public class WinFormsControlsTests
+    {
+
+        [Fact]
+        public void UpdateDisplayTakesEveryClickActionAndDisplayModeAndDisposes()
+        => OnUiThread(() =>
+        {
+            var display = new UpdateDisplay();
+            foreach (UpdateControlClickAction action in Enum.GetValues(typeof(UpdateControlClickAction)))
+            {
+                display.ClickAction = action;
+                Assert.Equal(action, display.ClickAction);
+            }
+            foreach (ControllerDisplayMode mode in Enum.GetValues(typeof(ControllerDisplayMode)))
+            {
+                display.DisplayMode = mode;
+                Assert.Equal(mode, display.DisplayMode);
+            }
+            display.Dispose();
+        });
+
+        [Fact]
+        public void UpdateDisplayChecksWhenShownShowsTheErrorRetriesOnClickAndOpensItsPopup()
+        => OnUiThread(() =>
+        {
+            using (var server = new StubServer(true))
+            using (var form = new Form())
+            {
+                var display = new UpdateDisplay { UpdateController = NewController(server) };
+                form.Controls.Add(display);
+                form.Show();
+                Pump(() => Tooltip(display).Contains("ctx"));
+                Assert.Contains("ctx", Tooltip(display));
+                var menu = (ContextMenuStrip)typeof(UpdateDisplay).GetField("contextMenu", BindingFlags.Instance | BindingFlags.NonPublic).GetValue(display);
+                Assert.Equal(new[] { "cuw", "cux" }, menu.Items.Cast<ToolStripItem>().Where(i => i.Available).Select(i => i.Text));
+
+                int requests = server.Requests;
+                display.PerformClick();
+                Pump(() => server.Requests > requests);
+                Assert.True(server.Requests > requests);
+
+                display.ShowDetailsPopup();
+                var popup = Application.OpenForms.Cast<Form>().Single(f => f.GetType().Name == "ContentForm");
+                Pump(() => false, 300);
+                Assert.True(popup.Visible);
+                Assert.True(popup.Width >= 405 && popup.Height >= 272, popup.Size.ToString());
+            }
+        });
+
+        [Fact]
+        public void UpdateDisplayShowsReadyToApplyCustomTextOnlyWhenReady()
+        => OnUiThread(() =>
+        {
+            using (var server = new StubServer(false))
+            using (var form = new Form())
+            {
+                var controller = NewController(server);
+                var display = new UpdateDisplay { UpdateController = controller, ReadyToApplyCustomText = "ready text" };
+                form.Controls.Add(display);
+                var idle = Tooltip(display);
+                form.Show();
+                Pump(() => Tooltip(display) != idle);
+                Assert.True(controller.IsBusy);
+                Assert.DoesNotContain("ready text", Tooltip(display));
+                controller.CancelAsync();
+            }
+        });
+
+        [Fact]
+        public void UpdateDetailsDisplayOffersRetryAfterAnErrorAndRaisesCloseRequested()
+        => OnUiThread(() =>
+        {
+            using (var server = new StubServer(true))
+            using (var form = new Form())
+            {
+                var details = new UpdateDetailsDisplay { UpdateController = NewController(server), ShowCloseButton = true };
+                int closeRequests = 0;
+                details.CloseRequested += (s, e) => closeRequests++;
+                form.Controls.Add(details);
+                form.Show();
+                var retry = Find<Button>(details, "_retryButton");
+                Pump(() => retry.Visible);
+                Assert.True(retry.Visible);
+                Assert.False(Find<Button>(details, "_applyButton").Visible);
+
+                int requests = server.Requests;
+                retry.PerformClick();
+                Pump(() => server.Requests > requests);
+                Assert.True(server.Requests > requests);
+
+                var close = Find<Button>(details, "_closeButton");
+                Assert.True(close.Visible);
+                close.PerformClick();
+                Assert.Equal(1, closeRequests);
+            }
+        });
+
+        [Fact]
+        public void UpdateNotifyIconDisplayTakesEveryClickActionAndPlacesItsPopupInTheWorkingArea()
+        => OnUiThread(() =>
+        {
+            using (var server = new StubServer(true))
+            using (var tray = new UpdateNotifyIconDisplay { UpdateController = NewController(server) })
+            {
+                foreach (UpdateControlClickAction action in Enum.GetValues(typeof(UpdateControlClickAction)))
+                {
+                    tray.ClickAction = action;
+                    Assert.Equal(action, tray.ClickAction);
+                }
+                tray.ShowDetailsPopup();
+                var popup = Application.OpenForms.Cast<Form>().Single(f => f.GetType().Name == "ContentForm");
+                Pump(() => false, 300);
+                var area = Screen.PrimaryScreen.WorkingArea;
+                Assert.True(area.Contains(popup.Bounds), popup.Bounds + " in " + area);
+                Assert.Equal(area.Right, popup.Right);
+            }
+        });
+
+        [Fact]
+        public void CheckForUpdateDialogShowsTheErrorDetailsAndReturnsCancel()
+        => OnUiThread(() =>
+        {
+            using (var server = new StubServer(true))
+            using (var owner = new Form())
+            {
+                var controller = NewController(server);
+                string details = null;
+                var timer = new System.Windows.Forms.Timer { Interval = 50 };
+                timer.Tick += (s, e) =>
+                {
+                    var dialog = Application.OpenForms.Cast<Form>().FirstOrDefault(f => f.GetType().Name == "UpdateDialog");
+                    var toggle = dialog?.Controls.Find("_errorDetail_Button", true).FirstOrDefault();
+                    if (toggle == null || !toggle.Visible)
+                        return;
+                    timer.Stop();
+                    toggle.GetType().GetProperty("Expanded").SetValue(toggle, true);
+                    if (Find<Panel>(dialog, "_errorDetail").Visible)
+                        details = Find<TextBox>(dialog, "_errorMessageLabel").Text;
+                    dialog.Close();
+                };
+                owner.Show();
+                timer.Start();
+                Assert.Equal(DialogResult.Cancel, controller.ShowCheckForUpdateDialog(owner));
+                Assert.Contains("404", details);
+            }
+        });
+
+        [Fact]
+        public void DesignTimeEditorsEditTheControllerVersionPublicKeyTokenAndApplyOptions()
+        => OnUiThread(() =>
+        {
+            var controller = new UpdateController();
+            var version = TypeDescriptor.GetProperties(controller)["Version"];
+            Assert.Equal(new Version(1, 2, 3), version.Converter.ConvertFromString("1.2.3"));
+            Assert.Equal(new Version(2, 5, 1), Edit(controller, version, new Version(1, 0), c => Find<TextBox>(c, "majorTextBox").Text = "2.5.1"));
+            Assert.Equal(new Version(1, 7), Edit(controller, version, new Version(1, 0), c => Find<TextBox>(c, "minorTextBox").Text = "7"));
+
+            var token = TypeDescriptor.GetProperties(controller)["PublicKeyToken"];
+            Assert.Equal("a\r\nb", Edit(controller, token, "a", c => c.Text = "a\r\nb"));
+
+            var display = new UpdateDisplay();
+            var options = TypeDescriptor.GetProperties(display)["ApplyUpdateOptions"];
+            var edited = (ApplyUpdateOptions)Edit(display, options, ApplyUpdateOptions.AutoClose, c => Find<CheckBox>(c, "cbShowUpdateWindow").Checked = false);
+            Assert.Equal(ApplyUpdateOptions.NoUpdateWindow, edited);
+            edited = (ApplyUpdateOptions)Edit(display, options, ApplyUpdateOptions.None, c => Find<RadioButton>(c, "rbNoAppShutdown").Checked = true);
+            Assert.Equal(ApplyUpdateOptions.NoShutdown | ApplyUpdateOptions.WaitForCompletion, edited);
+        });
+
+        private static object Edit(object instance, PropertyDescriptor property, object value, Action<Control> user)
+        {
+            var editor = (UITypeEditor)property.GetEditor(typeof(UITypeEditor));
+            Assert.Equal(UITypeEditorEditStyle.DropDown, editor.GetEditStyle(null));
+            return editor.EditValue(new EditorContext(instance, user), new EditorContext(instance, user), value);
+        }
+
+        // Runs a test under the WinForms context the controller posts its events to; closes what it opened and
+        // puts the runner's context back (a control made here would otherwise leave the WinForms one installed).
+        private static void OnUiThread(Action test)
+        {
+            var previous = SynchronizationContext.Current;
+            SynchronizationContext.SetSynchronizationContext(new WindowsFormsSynchronizationContext());
+            try
+            {
+                test();
+            }
+            finally
+            {
+                foreach (var form in Application.OpenForms.Cast<Form>().ToList())
+                    form.Dispose();
+                SynchronizationContext.SetSynchronizationContext(previous);
+            }
+        }
+
+        private static UpdateController NewController(StubServer server) =>
+            new UpdateController { UpdateLocation = server.Url, Version = new Version(1, 0, 0, 0) };
+
+        private static string Tooltip(UpdateDisplay display)
+        {
+            var toolTip = (ToolTip)typeof(UpdateDisplay).GetField("toolTip", BindingFlags.Instance | BindingFlags.NonPublic).GetValue(display);
+            return toolTip.GetToolTip(display) ?? "";
+        }
+
+        private static T Find<T>(Control root, string name) where T : Control => (T)root.Controls.Find(name, true).Single();
+
+        private static void Pump(Func<bool> done, int milliseconds = 5000)
+        {
+            var watch = Stopwatch.StartNew();
+            while (!done() && watch.ElapsedMilliseconds < milliseconds)
+            {
+                Application.DoEvents();
+                Thread.Sleep(10);
+            }
+        }
+
+        // The editor service a PropertyGrid hands to a drop-down editor: here the "user" edits the control at once.
+        private sealed class EditorContext : IServiceProvider, ITypeDescriptorContext, IWindowsFormsEditorService
+        {
+            private readonly Action<Control> user;
+
+            public EditorContext(object instance, Action<Control> user)
+            {
+                Instance = instance;
+                this.user = user;
+            }
+
+            public object Instance { get; }
+            public IContainer Container => null;
+            public PropertyDescriptor PropertyDescriptor => null;
+            public object GetService(Type serviceType) => serviceType == typeof(IWindowsFormsEditorService) ? this : null;
+            public bool OnComponentChanging() => true;
+            public void OnComponentChanged() { }
+            public void DropDownControl(Control control) => user(control);
+            public void CloseDropDown() { }
+            public DialogResult ShowDialog(Form dialog) => DialogResult.Cancel;
+        }
+
+        // Answers every request with 404 (answer) or accepts and never answers, so a check stays busy.
+        private sealed class StubServer : IDisposable
+        {
+            private readonly TcpListener listener = new TcpListener(IPAddress.Loopback, 0);
+            private readonly List<TcpClient> held = new List<TcpClient>();
+            private int requests;
+
+            public StubServer(bool answer)
+            {
+                listener.Start();
+                new Thread(() =>
+                {
+                    try
+                    {
+                        while (true)
+                        {
+                            var client = listener.AcceptTcpClient();
+                            Interlocked.Increment(ref requests);
+                            if (!answer)
+                            {
+                                held.Add(client);
+                                continue;
+                            }
+                            var stream = client.GetStream();
+                            var head = new StringBuilder();
+                            while (!head.ToString().EndsWith("\r\n\r\n", StringComparison.Ordinal))
+                                head.Append((char)stream.ReadByte());
+                            var reply = Encoding.ASCII.GetBytes("HTTP/1.0 404 Not Found\r\nContent-Length: 0\r\nConnection: close\r\n\r\n");
+                            stream.Write(reply, 0, reply.Length);
+                            client.Close();
+                        }
+                    }
+                    catch (Exception) { }
+                }) { IsBackground = true }.Start();
+            }
+
+            public int Requests => Volatile.Read(ref requests);
+
+            public string Url => "http://127.0.0.1:" + ((IPEndPoint)listener.LocalEndpoint).Port + "/";
+
+            public void Dispose()
+            {
+                listener.Stop();
+                held.ForEach(c => c.Close());
+            }
+        }
+    }
+}
