@@ -1,5 +1,4 @@
 using System;
-using System.Collections.Generic;
 using System.ComponentModel;
 using System.Diagnostics;
 using System.Drawing;
@@ -8,14 +7,18 @@ using System.Linq;
 using System.Net;
 using System.Net.Sockets;
 using System.Reflection;
-using System.Text;
 using System.Threading;
 using System.Windows.Forms;
 using System.Windows.Forms.Design;
-using LannoRex.Api.Wpf;
+using LannoRex.Api.WinForms;
+using UpdateControlClickAction = LannoRex.Api.Wpf.UpdateControlClickAction;
 using Xunit;
 
-namespace LannoRex.Api.WinForms.Tests
+// The controls' tests pump the WinForms queue while their checks run: beside the other tests those checks were seen
+// not to end within seconds under Mono, so the tests run one at a time.
+[assembly: CollectionBehavior(DisableTestParallelization = true)]
+
+namespace LannoRex.Api.Tests
 {
     public class WinFormsControlsTests
     {
@@ -42,10 +45,13 @@ namespace LannoRex.Api.WinForms.Tests
         public void UpdateDisplayChecksWhenShownShowsTheErrorRetriesOnClickAndOpensItsPopup()
         => OnUiThread(() =>
         {
-            using (var server = new StubServer(true))
+            using (var server = new UpdateServer())
             using (var form = new Form())
             {
-                var display = new UpdateDisplay { UpdateController = NewController(server) };
+                var controller = NewController(server);
+                int checks = 0;
+                controller.CheckForUpdateCompleted += (s, e) => checks++;
+                var display = new UpdateDisplay { UpdateController = controller };
                 form.Controls.Add(display);
                 form.Show();
                 Pump(() => Tooltip(display).Contains("ctx"));
@@ -53,10 +59,10 @@ namespace LannoRex.Api.WinForms.Tests
                 var menu = (ContextMenuStrip)typeof(UpdateDisplay).GetField("contextMenu", BindingFlags.Instance | BindingFlags.NonPublic).GetValue(display);
                 Assert.Equal(new[] { "cuw", "cux" }, menu.Items.Cast<ToolStripItem>().Where(i => i.Available).Select(i => i.Text));
 
-                int requests = server.Requests;
+                int before = checks;
                 display.PerformClick();
-                Pump(() => server.Requests > requests);
-                Assert.True(server.Requests > requests);
+                Pump(() => checks > before);
+                Assert.Equal(before + 1, checks);
 
                 display.ShowDetailsPopup();
                 var popup = Application.OpenForms.Cast<Form>().Single(f => f.GetType().Name == "ContentForm");
@@ -70,10 +76,10 @@ namespace LannoRex.Api.WinForms.Tests
         public void UpdateDisplayShowsReadyToApplyCustomTextOnlyWhenReady()
         => OnUiThread(() =>
         {
-            using (var server = new StubServer(false))
+            using (var server = new HangingServer())
             using (var form = new Form())
             {
-                var controller = NewController(server);
+                var controller = new UpdateController { UpdateLocation = server.Url, DisableControllerIpc = true, DisableLannoRexServerChecks = true };
                 var display = new UpdateDisplay { UpdateController = controller, ReadyToApplyCustomText = "ready text" };
                 form.Controls.Add(display);
                 var idle = Tooltip(display);
@@ -89,10 +95,13 @@ namespace LannoRex.Api.WinForms.Tests
         public void UpdateDetailsDisplayOffersRetryAfterAnErrorAndRaisesCloseRequested()
         => OnUiThread(() =>
         {
-            using (var server = new StubServer(true))
+            using (var server = new UpdateServer())
             using (var form = new Form())
             {
-                var details = new UpdateDetailsDisplay { UpdateController = NewController(server), ShowCloseButton = true };
+                var controller = NewController(server);
+                int checks = 0;
+                controller.CheckForUpdateCompleted += (s, e) => checks++;
+                var details = new UpdateDetailsDisplay { UpdateController = controller, ShowCloseButton = true };
                 int closeRequests = 0;
                 details.CloseRequested += (s, e) => closeRequests++;
                 form.Controls.Add(details);
@@ -102,10 +111,10 @@ namespace LannoRex.Api.WinForms.Tests
                 Assert.True(retry.Visible);
                 Assert.False(Find<Button>(details, "_applyButton").Visible);
 
-                int requests = server.Requests;
+                int before = checks;
                 retry.PerformClick();
-                Pump(() => server.Requests > requests);
-                Assert.True(server.Requests > requests);
+                Pump(() => checks > before);
+                Assert.Equal(before + 1, checks);
 
                 var close = Find<Button>(details, "_closeButton");
                 Assert.True(close.Visible);
@@ -118,7 +127,7 @@ namespace LannoRex.Api.WinForms.Tests
         public void UpdateNotifyIconDisplayTakesEveryClickActionAndPlacesItsPopupInTheWorkingArea()
         => OnUiThread(() =>
         {
-            using (var server = new StubServer(true))
+            using (var server = new UpdateServer())
             using (var tray = new UpdateNotifyIconDisplay { UpdateController = NewController(server) })
             {
                 foreach (UpdateControlClickAction action in Enum.GetValues(typeof(UpdateControlClickAction)))
@@ -139,7 +148,7 @@ namespace LannoRex.Api.WinForms.Tests
         public void CheckForUpdateDialogShowsTheErrorDetailsAndReturnsCancel()
         => OnUiThread(() =>
         {
-            using (var server = new StubServer(true))
+            using (var server = new UpdateServer())
             using (var owner = new Form())
             {
                 var controller = NewController(server);
@@ -160,7 +169,7 @@ namespace LannoRex.Api.WinForms.Tests
                 owner.Show();
                 timer.Start();
                 Assert.Equal(DialogResult.Cancel, controller.ShowCheckForUpdateDialog(owner));
-                Assert.Contains("404", details);
+                Assert.False(string.IsNullOrEmpty(details));
             }
         });
 
@@ -210,8 +219,17 @@ namespace LannoRex.Api.WinForms.Tests
             }
         }
 
-        private static UpdateController NewController(StubServer server) =>
-            new UpdateController { UpdateLocation = server.Url, Version = new Version(1, 0, 0, 0) };
+        // A controller on a feed of the update server stand-in (a check there ends in an error, see README) made on the
+        // test's thread, so its events come through the WinForms context as in a host.
+        private static UpdateController NewController(UpdateServer server)
+        {
+            var id = Guid.NewGuid();
+            server.Publish("feed", id, new Version(2, 0, 0, 0), "notes");
+            return new UpdateController {
+                DisableControllerIpc = true, DisableLannoRexServerChecks = true, ApplicationId = id,
+                PublicKeyToken = server.PublicKeyXml, UpdateLocation = server.FeedUrl("feed"), Version = new Version(1, 0, 0, 0),
+            };
+        }
 
         private static string Tooltip(UpdateDisplay display)
         {
@@ -253,51 +271,20 @@ namespace LannoRex.Api.WinForms.Tests
             public DialogResult ShowDialog(Form dialog) => DialogResult.Cancel;
         }
 
-        // Answers every request with 404 (answer) or accepts and never answers, so a check stays busy.
-        private sealed class StubServer : IDisposable
+        // Takes connections and never answers, so a check stays busy.
+        private sealed class HangingServer : IDisposable
         {
             private readonly TcpListener listener = new TcpListener(IPAddress.Loopback, 0);
-            private readonly List<TcpClient> held = new List<TcpClient>();
-            private int requests;
 
-            public StubServer(bool answer)
+            public HangingServer()
             {
                 listener.Start();
-                new Thread(() =>
-                {
-                    try
-                    {
-                        while (true)
-                        {
-                            var client = listener.AcceptTcpClient();
-                            Interlocked.Increment(ref requests);
-                            if (!answer)
-                            {
-                                held.Add(client);
-                                continue;
-                            }
-                            var stream = client.GetStream();
-                            var head = new StringBuilder();
-                            while (!head.ToString().EndsWith("\r\n\r\n", StringComparison.Ordinal))
-                                head.Append((char)stream.ReadByte());
-                            var reply = Encoding.ASCII.GetBytes("HTTP/1.0 404 Not Found\r\nContent-Length: 0\r\nConnection: close\r\n\r\n");
-                            stream.Write(reply, 0, reply.Length);
-                            client.Close();
-                        }
-                    }
-                    catch (Exception) { }
-                }) { IsBackground = true }.Start();
+                listener.BeginAcceptTcpClient(r => { try { listener.EndAcceptTcpClient(r); } catch (ObjectDisposedException) { } }, null);
             }
 
-            public int Requests => Volatile.Read(ref requests);
+            public string Url => "http://127.0.0.1:" + ((IPEndPoint)listener.LocalEndpoint).Port + "/feed";
 
-            public string Url => "http://127.0.0.1:" + ((IPEndPoint)listener.LocalEndpoint).Port + "/";
-
-            public void Dispose()
-            {
-                listener.Stop();
-                held.ForEach(c => c.Close());
-            }
+            public void Dispose() => listener.Stop();
         }
     }
 }
