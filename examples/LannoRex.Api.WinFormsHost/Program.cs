@@ -1,8 +1,9 @@
-// Example WinForms host for LannoRex.Api: an UpdateController pointed at the update server
-// (first argument, default http://127.0.0.1:8089/), the three WinForms status controls,
-// buttons for the controller's dialogs and a PropertyGrid with the design-time editors.
+// Example WinForms host for LannoRex.Api: an UpdateController pointed at the update server stand-in, the three
+// WinForms status controls, buttons for the controller's dialogs and a PropertyGrid with the design-time editors.
+//   mono LannoRex.Api.WinFormsHost.exe [FEED_URL [APPLICATION_ID [PUBLIC_KEY.xml]]]   (default feed http://127.0.0.1:8089/feed)
 using System;
 using System.Drawing;
+using System.IO;
 using System.Windows.Forms;
 using LannoRex.Api;
 using LannoRex.Api.WinForms;
@@ -15,7 +16,15 @@ namespace LannoRex.Api.WinFormsHost
         private static void Main(string[] args)
         {
             Application.EnableVisualStyles();
-            Application.Run(new HostForm(args.Length > 0 ? args[0] : "http://127.0.0.1:8089/"));
+            var controller = new UpdateController {
+                DisableControllerIpc = true,
+                DisableLannoRexServerChecks = true,
+                UpdateLocation = args.Length > 0 ? args[0] : "http://127.0.0.1:8089/feed",
+                ApplicationId = args.Length > 1 ? new Guid(args[1]) : Guid.Empty,
+                PublicKeyToken = args.Length > 2 ? File.ReadAllText(args[2]) : string.Empty,
+                Version = new Version(1, 0, 0, 0),
+            };
+            Application.Run(new HostForm(controller));
         }
     }
 
@@ -24,11 +33,11 @@ namespace LannoRex.Api.WinFormsHost
         private readonly UpdateController controller;
         private readonly PropertyGrid grid;
 
-        public HostForm(string updateLocation)
+        public HostForm(UpdateController controller)
         {
+            this.controller = controller;
             Text = "LannoRex.Api WinForms host";
             ClientSize = new Size(900, 560);
-            controller = new UpdateController { UpdateLocation = updateLocation, Version = new Version(1, 0, 0, 0) };
 
             var display = new UpdateDisplay { UpdateController = controller, Location = new Point(8, 8), ApplicationName = "Host" };
             var details = new UpdateDetailsDisplay { UpdateController = controller, Location = new Point(8, 44), ShowCloseButton = true };

@@ -22,7 +22,6 @@ namespace LannoRex.Api.Tests
 {
     public class WinFormsControlsTests
     {
-
         [Fact]
         public void UpdateDisplayTakesEveryClickActionAndDisplayModeAndDisposes()
         => OnUiThread(() =>
