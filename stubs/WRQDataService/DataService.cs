@@ -16,6 +16,12 @@ namespace WRQDataServiceStub
         [OperationContract] LoginInfo ValidateUser(Location Location, string UserPin);
         [OperationContract] void WriteErrorLog(string logMessage, string addiInfo);
         [OperationContract] void WriteInfoLog(string logMessage, string addiInfo);
+        [OperationContract] DataCollections GetDataCollections(Location Location);
+        [OperationContract] List<Scale> GetScales(Location location);
+        [OperationContract] WeighInfo GetWeighInfo(Hauler hauler, Truck truck);
+        [OperationContract] Accumulations GetAccumulations(Guid jobOid, TimePeriod timePeriod);
+        [OperationContract] SaveTicketResult SaveTicketIN(SaveTicketInfoIN data);
+        [OperationContract] SaveTicketResult SaveTicketOUT(SaveTicketInfoOUT data);
     }
 
     [ServiceBehavior(InstanceContextMode = InstanceContextMode.Single, IncludeExceptionDetailInFaults = true)]
@@ -53,6 +59,129 @@ namespace WRQDataServiceStub
                 info.Message = "Welcome " + user.Name + ".";
             }
             return info;
+        }
+
+        public DataCollections GetDataCollections(Location Location)
+        {
+            return new DataCollections
+            {
+                _brokerList = _data.Brokers.Where(b => b.CompanyOid == null || b.CompanyOid == Location?.CompanyOid).ToList(),
+                _haulerList = _data.Haulers,
+                _truckList = _data.Trucks,
+                _scaleList = GetScales(Location),
+            };
+        }
+
+        public List<Scale> GetScales(Location location)
+        {
+            return _data.Scales.Where(s => _data.ScaleLocations.TryGetValue(s.oid, out Guid at) && at == location?.CompanyOid).ToList();
+        }
+
+        /// <summary>
+        /// A truck with an open ticket is in the yard and weighs out against it; any other truck
+        /// weighs in. The jobs offered are the open ones, with today's loads counted.
+        /// </summary>
+        public WeighInfo GetWeighInfo(Hauler hauler, Truck truck)
+        {
+            StoredTicket open = _data.Tickets.FirstOrDefault(t => t.InYard && t.Ticket.Truck.TruckOid == truck.TruckOid);
+            var info = new WeighInfo
+            {
+                isInYard = open != null,
+                truckComments = _data.Trucks.FirstOrDefault(t => t.TruckOid == truck.TruckOid)?._notes,
+                weighJobs = _data.Jobs.Where(j => !j.loadsFulfilled).ToList(),
+            };
+            foreach (JobDetails job in info.weighJobs)
+                job.todaysLoadCount = _data.Tickets.Count(t => !t.InYard && !t.IsVoided && t.JobOid == job.jobId && t.Ticket.Time_Out?.Date == DateTime.Today);
+            if (open != null)
+                info.inboundTruck = new InboundTruck
+                {
+                    inboundOid = open.Ticket.TicketOid, dateIn = open.Ticket.Time_In, jobOid = open.JobOid,
+                    brokerOid = open.BrokerOid, productOid = open.Ticket.Product?.ProductOid, tare = open.Ticket.Tare,
+                };
+            return info;
+        }
+
+        /// <summary>
+        /// Loads and tons (net / 2000) per product of the job's closed, not voided tickets since the
+        /// start of the period.
+        /// </summary>
+        public Accumulations GetAccumulations(Guid jobOid, TimePeriod timePeriod)
+        {
+            DateTime from = timePeriod == TimePeriod.DAY ? DateTime.Today : timePeriod == TimePeriod.WEEK ? DateTime.Today.AddDays(-7)
+                : timePeriod == TimePeriod.MONTH ? DateTime.Today.AddMonths(-1) : DateTime.Today.AddYears(-1);
+            var closed = _data.Tickets.Where(t => !t.InYard && t.JobOid == jobOid).ToList();
+            return new Accumulations
+            {
+                timePeriod = timePeriod,
+                productAccumulations = closed.GroupBy(t => t.Ticket.Product.ProductOid).Select(g => new ProductAccumulations
+                {
+                    ProductOID = g.Key,
+                    TotalAccumulationLoads = g.Count(t => !t.IsVoided && t.Ticket.Time_Out >= from),
+                    TotalAccumulationTons = (float)g.Where(t => !t.IsVoided && t.Ticket.Time_Out >= from).Sum(t => t.Ticket.Net) / 2000,
+                    TotalJobTons = (float)g.Where(t => !t.IsVoided).Sum(t => t.Ticket.Net) / 2000,
+                    TotalVoidedLoads = g.Count(t => t.IsVoided),
+                }).ToList(),
+            };
+        }
+
+        /// <summary>
+        /// Opens a ticket for a truck coming in (its tare). A truck already in the yard is refused,
+        /// unless ResetToInYard asks to write its open ticket anew.
+        /// </summary>
+        public SaveTicketResult SaveTicketIN(SaveTicketInfoIN data)
+        {
+            StoredTicket open = _data.Tickets.FirstOrDefault(t => t.InYard && t.Ticket.Truck.TruckOid == data._truckOid);
+            if (open != null && !data.ResetToInYard)
+                return new SaveTicketResult { isError = true, isInbound = true, Message = "Truck is already in the yard on ticket " + open.Ticket.Ticket_Number + "." };
+            if (open == null)
+            {
+                open = new StoredTicket { InYard = true, Ticket = new Ticket { TicketOid = Guid.NewGuid(), TransType = "IN", isFirstPass = true } };
+                open.Ticket.Ticket_Number = (_data.Tickets.Count + 1).ToString("D6");
+                _data.Tickets.Add(open);
+            }
+            Ticket t = open.Ticket;
+            t.Time_In = t.Ticket_Date = data._inTime;
+            t.Tare = data._tare;
+            t.Scale = data._scale;
+            Fill(open, data._truckOid, data._haulerOid, data._customerOid, data._productOid, data._jobOid, data._brokerOid, data._userOid);
+            open.LocationOid = data._scale != null && _data.ScaleLocations.TryGetValue(data._scale.oid, out Guid at) ? at : Guid.Empty;
+            return new SaveTicketResult { isInbound = true, TicketOID = t.TicketOid, TicketNumber = t.Ticket_Number, Message = "Ticket " + t.Ticket_Number + " in." };
+        }
+
+        /// <summary>
+        /// Closes the truck's open ticket with gross, tare and net (or as voided).
+        /// </summary>
+        public SaveTicketResult SaveTicketOUT(SaveTicketInfoOUT data)
+        {
+            StoredTicket open = _data.Tickets.FirstOrDefault(t => t.InYard && t.Ticket.TicketOid == data._inboundOid);
+            if (open == null)
+                return new SaveTicketResult { isError = true, Message = "No open ticket " + data._inboundOid + "." };
+            Ticket t = open.Ticket;
+            open.InYard = false;
+            open.IsVoided = data._isVoided;
+            t.Time_Out = t.Ticket_Date = data._outTime;
+            t.Gross = data._gross;
+            t.Tare = data._tare;
+            t.Net = data._net;
+            t.TransType = data._isVoided ? "VOID" : "OUT";
+            t.isFirstPass = false;
+            if (data._scale != null) t.Scale = data._scale;
+            Fill(open, data._truckOid, data._haulerOid, data._customerOid, data._productOid, data._jobOid, data._brokerOid, data._userOid);
+            return new SaveTicketResult { TicketOID = t.TicketOid, TicketNumber = t.Ticket_Number, Message = "Ticket " + t.Ticket_Number + (data._isVoided ? " voided." : " out.") };
+        }
+
+        private void Fill(StoredTicket stored, Guid truck, Guid hauler, Guid customer, Guid product, Guid job, Guid broker, Guid user)
+        {
+            Ticket t = stored.Ticket;
+            t.Truck = _data.Trucks.FirstOrDefault(x => x.TruckOid == truck) ?? new Truck { TruckOid = truck };
+            t.Hauler = _data.Haulers.FirstOrDefault(x => x.HaulerOid == hauler);
+            JobDetails jd = _data.Jobs.FirstOrDefault(x => x.jobId == job);
+            t.Customer = jd == null ? null : new Customer { CustomerOid = customer, _customer = jd.customerCode, _customerDescription = jd.customerDescription };
+            JobProduct p = jd?.products?.FirstOrDefault(x => x.productGuid == product);
+            t.Product = new Product { ProductOid = product, _products = p?.productCode, _productDescription = p?.productDescription };
+            stored.JobOid = job;
+            stored.BrokerOid = broker;
+            stored.UserOid = user;
         }
 
         public void WriteErrorLog(string logMessage, string addiInfo)

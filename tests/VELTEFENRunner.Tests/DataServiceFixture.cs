@@ -32,21 +32,23 @@ namespace VELTEFENRunner.Tests
 
         public DataServiceFixture()
         {
+            // The tests' many clients, like the program's, are never closed; under Mono their idle
+            // connections to 127.0.0.1 would use up the default two and stall the update check.
+            ServicePointManager.DefaultConnectionLimit = 100;
             int port = FreePort();
             string url = "http://127.0.0.1:" + port + "/VELTEFENDataService.svc/service";
             string binDir = Path.GetDirectoryName(typeof(VELTEFENRunner.Config.AppConfig).Assembly.Location);
             Directory.CreateDirectory(Path.Combine(binDir, "Config"));
             File.WriteAllText(Path.Combine(binDir, "Config", "config.json"), "{ \"wcfDTOUrl\": \"" + url + "\", \"updateLocation\": \"" + UpdateLocation + "\" }");
             string stubDir = Path.GetFullPath(Path.Combine(binDir, "..", "..", "..", "..", "stubs", "WRQDataService", "bin", "Debug"));
-            _process = Process.Start(new ProcessStartInfo("mono", "\"" + Path.Combine(stubDir, "WRQDataService.exe") + "\" \""
-                + Path.Combine(stubDir, "data.json") + "\" " + url + " \"" + LogFile + "\"") { UseShellExecute = false, RedirectStandardOutput = true });
-            // Read and dropped, so the stand-in neither blocks on a full pipe nor holds the runner's output open.
-            _process.OutputDataReceived += (s, e) => { };
-            _process.BeginOutputReadLine();
+            // Its output goes to a file, so it never holds the runner's output open; it is ready once
+            // it says it is listening.
+            _process = Process.Start(new ProcessStartInfo("sh", "-c 'exec mono \"" + Path.Combine(stubDir, "WRQDataService.exe") + "\" \""
+                + Path.Combine(stubDir, "data.json") + "\" " + url + " \"" + LogFile + "\" > \"" + LogFile + ".out\"'") { UseShellExecute = false });
             for (int i = 0; i < 100; i++)
             {
-                try { using (new TcpClient("127.0.0.1", port)) return; }
-                catch (SocketException) { Thread.Sleep(100); }
+                if (File.Exists(LogFile + ".out") && File.ReadAllText(LogFile + ".out").Contains("listening")) return;
+                Thread.Sleep(100);
             }
             throw new InvalidOperationException("data-service stand-in did not start");
         }
@@ -55,6 +57,7 @@ namespace VELTEFENRunner.Tests
         {
             if (!_process.HasExited) _process.Kill();
             File.Delete(LogFile);
+            File.Delete(LogFile + ".out");
         }
     }
 

@@ -25,7 +25,7 @@ namespace VELTEFENRunner.Tests
         {
             var cli = new VELTEFENDataServiceClient();
             var locations = cli.GetLocations();
-            Assert.Equal(new[] { "North Quarry", "South Pit" }, locations.Select(l => l.name));
+            Assert.Equal(new[] { "Local Quarry", "South Pit" }, locations.Select(l => l.name));
 
             LoginInfo ok = cli.ValidateUser(locations[1], "1234");
             Assert.True(ok.isValidUser);
@@ -67,7 +67,7 @@ namespace VELTEFENRunner.Tests
         public void LoginViewModel_HandsTheTypedIdAndLocationToLoginCommand()
         {
             var (vm, model) = NewLoginViewModel();
-            Assert.Equal("North Quarry", vm.SelectedLocation.name);
+            Assert.Equal("Local Quarry", vm.SelectedLocation.name);
             vm.LoginID = "1234";
             vm.SelectedLocation = vm.Locations[1];
 

@@ -1,9 +1,7 @@
 using System;
-using System.Collections.Concurrent;
 using System.IO;
-using System.Net;
-using System.Net.Sockets;
-using System.Text;
+using System.Diagnostics;
+using System.Threading;
 using System.Reflection;
 using System.Threading.Tasks;
 using Xunit;
@@ -27,25 +25,15 @@ namespace VELTEFENRunner.Tests
         [Fact]
         public void RequestUpdates_ChecksTheConfiguredUpdateLocation()
         {
-            // A plain HTTP server that has nothing: 404 to every request.
+            // A plain HTTP server with an empty folder: 404 to every request, each one logged.
             var uri = new Uri(_service.UpdateLocation);
-            var listener = new TcpListener(IPAddress.Loopback, uri.Port);
-            listener.Start();
+            string root = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"))).FullName;
+            string log = Path.Combine(root, "..", Path.GetFileName(root) + ".log");
+            Process server = Process.Start(new ProcessStartInfo("sh", "-c 'exec python3 -u -m http.server " + uri.Port
+                + " --bind 127.0.0.1 --directory \"" + root + "\" > \"" + log + "\" 2>&1'") { UseShellExecute = false });
             try
             {
-                var asked = new ConcurrentQueue<string>();
-                Task.Run(() =>
-                {
-                    while (true)
-                        using (TcpClient client = listener.AcceptTcpClient())
-                        using (var reader = new StreamReader(client.GetStream()))
-                        {
-                            asked.Enqueue(reader.ReadLine().Split(' ')[1]);
-                            while (!string.IsNullOrEmpty(reader.ReadLine())) { }
-                            byte[] reply = Encoding.ASCII.GetBytes("HTTP/1.0 404 Not Found\r\nContent-Length: 0\r\nConnection: close\r\n\r\n");
-                            client.GetStream().Write(reply, 0, reply.Length);
-                        }
-                });
+                for (int i = 0; i < 100 && !(File.Exists(log) && File.ReadAllText(log).Contains("Serving")); i++) Thread.Sleep(100);
                 MethodInfo requestUpdates = typeof(VELTEFENRunner.Config.AppConfig).Assembly
                     .GetType("VELTEFENRunner.Updates.Update").GetMethod("RequestUpdates");
                 VELTEFENRunner.Config.AppConfig.getConfigData(true);
@@ -53,12 +41,14 @@ namespace VELTEFENRunner.Tests
                 // Off the test's synchronization context, like App's start on its own thread.
                 Exception ex = Task.Run(() => Record.Exception(() => requestUpdates.Invoke(null, null))).Result;
                 Assert.IsType<LannoRex.Api.DownloadException>(ex.InnerException);
-                Assert.True(asked.TryPeek(out string first));
-                Assert.StartsWith("/SolleNia/VELTEFEN/", first);
+                Assert.Contains("\"HEAD /SolleNia/VELTEFEN/", File.ReadAllText(log));
             }
             finally
             {
-                listener.Stop();
+                server.Kill();
+                server.WaitForExit();
+                Directory.Delete(root);
+                File.Delete(log);
             }
         }
     }
