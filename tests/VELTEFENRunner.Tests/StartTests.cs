@@ -39,7 +39,10 @@ namespace VELTEFENRunner.Tests
                 VELTEFENRunner.Config.AppConfig.getConfigData(true);
 
                 // Off the test's synchronization context, like App's start on its own thread.
-                Exception ex = Task.Run(() => Record.Exception(() => requestUpdates.Invoke(null, null))).Result;
+                // Bounded, so a stalled check fails the test instead of holding the run.
+                Task<Exception> check = Task.Run(() => Record.Exception(() => requestUpdates.Invoke(null, null)));
+                Assert.True(check.Wait(60000), "the update check did not return");
+                Exception ex = check.Result;
                 Assert.IsType<LannoRex.Api.DownloadException>(ex.InnerException);
                 Assert.Contains("\"HEAD /SolleNia/VELTEFEN/", File.ReadAllText(log));
             }
