@@ -22,6 +22,13 @@ namespace WRQDataServiceStub
         [OperationContract] Accumulations GetAccumulations(Guid jobOid, TimePeriod timePeriod);
         [OperationContract] SaveTicketResult SaveTicketIN(SaveTicketInfoIN data);
         [OperationContract] SaveTicketResult SaveTicketOUT(SaveTicketInfoOUT data);
+        [OperationContract] List<Ticket> GetAllTickets(Location Location, DateTime StartDate, DateTime EndDate);
+        [OperationContract] List<Ticket> GetInYardTickets(Location Location);
+        [OperationContract] List<User> GetAllUsers();
+        [OperationContract] User GetUser(string UserPin);
+        [OperationContract] RequestResult SetUserPermissions(User user);
+        [OperationContract] List<ImageData> GetImageDataByTicket(Guid TicketOID);
+        [OperationContract] List<ImageData> GetImageDataOutbound(WeighInfo wi);
     }
 
     [ServiceBehavior(InstanceContextMode = InstanceContextMode.Single, IncludeExceptionDetailInFaults = true)]
@@ -145,6 +152,7 @@ namespace WRQDataServiceStub
             t.Scale = data._scale;
             Fill(open, data._truckOid, data._haulerOid, data._customerOid, data._productOid, data._jobOid, data._brokerOid, data._userOid);
             open.LocationOid = data._scale != null && _data.ScaleLocations.TryGetValue(data._scale.oid, out Guid at) ? at : Guid.Empty;
+            Capture(open, data._scale, true);
             return new SaveTicketResult { isInbound = true, TicketOID = t.TicketOid, TicketNumber = t.Ticket_Number, Message = "Ticket " + t.Ticket_Number + " in." };
         }
 
@@ -167,6 +175,7 @@ namespace WRQDataServiceStub
             t.isFirstPass = false;
             if (data._scale != null) t.Scale = data._scale;
             Fill(open, data._truckOid, data._haulerOid, data._customerOid, data._productOid, data._jobOid, data._brokerOid, data._userOid);
+            Capture(open, data._scale, false);
             return new SaveTicketResult { TicketOID = t.TicketOid, TicketNumber = t.Ticket_Number, Message = "Ticket " + t.Ticket_Number + (data._isVoided ? " voided." : " out.") };
         }
 
@@ -182,6 +191,75 @@ namespace WRQDataServiceStub
             stored.JobOid = job;
             stored.BrokerOid = broker;
             stored.UserOid = user;
+        }
+
+        /// <summary>
+        /// Each camera of the weighing scale takes a picture: its captureURL names an image file
+        /// (relative to the data file's folder). A camera whose file is missing takes none.
+        /// </summary>
+        private void Capture(StoredTicket stored, Scale scale, bool inbound)
+        {
+            Scale known = scale == null ? null : _data.Scales.FirstOrDefault(s => s.oid == scale.oid);
+            foreach (Camera camera in known?.Cameras ?? new List<Camera>())
+            {
+                string file = Path.Combine(_data.Folder, camera.captureURL);
+                if (!File.Exists(file)) continue;
+                stored.Images.Add(new ImageData
+                {
+                    Base64 = Convert.ToBase64String(File.ReadAllBytes(file)), CameraId = camera.cameraName, ImageDateTime = DateTime.Now,
+                    ImageDescription = (inbound ? "In: " : "Out: ") + Path.GetFileName(file), TicketNumber = stored.Ticket.Ticket_Number,
+                    TruckId = stored.Ticket.Truck?._truckNumber, isInbound = inbound,
+                });
+            }
+        }
+
+        /// <summary>
+        /// The location's tickets dated from StartDate up to (not including) EndDate.
+        /// </summary>
+        public List<Ticket> GetAllTickets(Location Location, DateTime StartDate, DateTime EndDate)
+        {
+            return _data.Tickets.Where(t => t.LocationOid == Location?.CompanyOid && t.Ticket.Ticket_Date >= StartDate && t.Ticket.Ticket_Date < EndDate)
+                .Select(t => t.Ticket).ToList();
+        }
+
+        public List<Ticket> GetInYardTickets(Location Location)
+        {
+            return _data.Tickets.Where(t => t.InYard && t.LocationOid == Location?.CompanyOid).Select(t => t.Ticket).ToList();
+        }
+
+        public List<User> GetAllUsers()
+        {
+            return _data.Users;
+        }
+
+        public User GetUser(string UserPin)
+        {
+            return _data.Users.FirstOrDefault(u => u.ID == UserPin);
+        }
+
+        /// <summary>
+        /// Stores the user's permissions; a user the service does not hold is refused.
+        /// </summary>
+        public RequestResult SetUserPermissions(User user)
+        {
+            User stored = _data.Users.FirstOrDefault(u => user != null && u.UserOid == user.UserOid);
+            if (stored == null)
+                return new RequestResult { isError = true, Message = "Unknown user " + user?.Name + "." };
+            stored.userPermissions = user.userPermissions;
+            return new RequestResult { Message = "Permissions of " + stored.Name + " saved." };
+        }
+
+        public List<ImageData> GetImageDataByTicket(Guid TicketOID)
+        {
+            return _data.Tickets.Where(t => t.Ticket.TicketOid == TicketOID).SelectMany(t => t.Images).ToList();
+        }
+
+        /// <summary>
+        /// For a truck weighing out: the pictures taken on its way in (its inbound ticket).
+        /// </summary>
+        public List<ImageData> GetImageDataOutbound(WeighInfo wi)
+        {
+            return GetImageDataByTicket(wi?.inboundTruck?.inboundOid ?? Guid.Empty).Where(i => i.isInbound).ToList();
         }
 
         public void WriteErrorLog(string logMessage, string addiInfo)

@@ -34,9 +34,17 @@ namespace WRQDataServiceStub
         /// </summary>
         public List<StoredTicket> Tickets { get; set; } = new List<StoredTicket>();
 
+        /// <summary>
+        /// The data file's folder; cameras' captureURLs are read relative to it.
+        /// </summary>
+        [System.Text.Json.Serialization.JsonIgnore]
+        public string Folder { get; set; }
+
         public static DataStore Load(string path)
         {
-            return JsonSerializer.Deserialize<DataStore>(File.ReadAllText(path));
+            DataStore data = JsonSerializer.Deserialize<DataStore>(File.ReadAllText(path));
+            data.Folder = Path.GetDirectoryName(Path.GetFullPath(path));
+            return data;
         }
     }
 }
@@ -56,5 +64,9 @@ namespace WRQDataServiceStub
         public System.Guid UserOid { get; set; }
         public bool InYard { get; set; }
         public bool IsVoided { get; set; }
+        /// <summary>
+        /// Pictures the scale's cameras took at weigh-in and weigh-out.
+        /// </summary>
+        public System.Collections.Generic.List<ImageData> Images { get; } = new System.Collections.Generic.List<ImageData>();
     }
 }

@@ -8,7 +8,7 @@ namespace VELTEFENRunner {
         /// </summary>
         public bool IsClosed { get; private set; }
 
-        public ImageViewerWindow() { InitializeComponent(); }
+        public ImageViewerWindow() { InitializeComponent(); DataContext = new ViewModels.ImageViewerViewModel(); }
 
         protected override void OnClosed(System.EventArgs e) {
             base.OnClosed(e);

@@ -34,11 +34,11 @@ namespace VELTEFENRunner.ViewModels
             // The weigh screen and the in-yard list are kept in the store, so going back to them
             // finds the same screen; the other pages are built anew on each visit.
             navigationStore.WeighScreenViewModel = new WeighScreenViewModel(navigationStore, windowStore, userStore);
-            navigationStore.InYardTicketsViewModel = new TicketsViewModel(navigationStore, userStore, true);
+            navigationStore.InYardTicketsViewModel = new TicketsViewModel(navigationStore, windowStore, userStore, true);
             Pages = new List<NavigateToPageModel>
             {
                 new NavigateToPageModel(navigationStore, () => navigationStore.WeighScreenViewModel, "Weigh Screen"),
-                new NavigateToPageModel(navigationStore, () => new TicketsViewModel(navigationStore, userStore, false), "Tickets"),
+                new NavigateToPageModel(navigationStore, () => new TicketsViewModel(navigationStore, windowStore, userStore, false), "Tickets"),
                 new NavigateToPageModel(navigationStore, () => navigationStore.InYardTicketsViewModel, "In Yard"),
             };
             // Only an administrator edits the other users' permissions.
