@@ -125,8 +125,7 @@ namespace VELTEFENRunner.Tests
             Assert.Equal("Sam Scale", again.SelectedUser.Name);
             Assert.True(again.CanSetGross && again.CanSetTare);
             Assert.False(again.SentUser.userPermissions.isAdmin);
-            again.AllPermissions = true;
-            Assert.True(again.CanSetNet && again.CanSetTotal);
+            again.CanSetNet = true;
             // RefreshPermissionsCommand's action keeps the chosen user and reads it anew.
             again.refresh();
             Assert.Equal("Sam Scale", again.SelectedUser.Name);

@@ -47,19 +47,7 @@ namespace VELTEFENRunner.ViewModels
             set { _selectedUser = value; OnPropertyChanged(); showPermissions(value == null ? null : cli.GetUser(value.ID)); }
         }
 
-        /// <summary>
-        /// Ticking it ticks each of the four.
-        /// </summary>
-        public bool AllPermissions
-        {
-            get => _allPermissions;
-            set
-            {
-                _allPermissions = value;
-                OnPropertyChanged();
-                if (value) CanSetGross = CanSetTare = CanSetNet = CanSetTotal = true;
-            }
-        }
+        public bool AllPermissions { get => _allPermissions; set { _allPermissions = value; OnPropertyChanged(); } }
         public bool CanSetGross { get => _canSetGross; set { _canSetGross = value; OnPropertyChanged(); } }
         public bool CanSetTare { get => _canSetTare; set { _canSetTare = value; OnPropertyChanged(); } }
         public bool CanSetNet { get => _canSetNet; set { _canSetNet = value; OnPropertyChanged(); } }
