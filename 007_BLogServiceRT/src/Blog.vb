@@ -1,4 +1,4 @@
-﻿Imports System.ServiceProcess
+Imports System.ServiceProcess
 Imports System.Threading
 Imports System.IO
 Imports System.Runtime.InteropServices
