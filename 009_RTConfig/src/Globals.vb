@@ -62,11 +62,11 @@ Public Module Globals
     Public Sub UpdateUI(ByVal bytes As Byte(), ByVal dataChannel As Byte)
     End Sub
 
-    ''' <summary>Turns on the audit policy (logon/logoff, account logon) whose events BlogRT reads.</summary>
+    ''' <summary>Turns on the audit policy (logon/logoff, account logon, object access, detailed tracking, account management, policy change) whose events BlogRT reads.</summary>
     Public Sub RunPowerShellScript()
         Try
             Dim procInfo As New ProcessStartInfo With {.UseShellExecute = False, .CreateNoWindow = True, .FileName = "powershell.exe",
-                .Arguments = "-NoProfile -ExecutionPolicy Bypass -Command ""auditpol /set /category:'Logon/Logoff','Account Logon' /success:enable /failure:enable"""}
+                .Arguments = "-NoProfile -ExecutionPolicy Bypass -Command ""auditpol /set /category:'Logon/Logoff','Account Logon','Object Access','Detailed Tracking','Account Management','Policy Change' /success:enable /failure:enable"""}
             Process.Start(procInfo).WaitForExit()
         Catch ex As Exception
             MessageBox.Show(ex.Message)
