@@ -12,6 +12,8 @@ if [ -n "$need" ]; then
 fi
 export MONO_IOMAP=all
 dotnet build All.sln -nologo -v q -clp:ErrorsOnly || exit 1
+# The tests get a Mono registry of their own (Mono's default is the machine's /etc/mono/registry).
+export MONO_REGISTRY_PATH=$(mktemp -d); trap 'rm -rf "$MONO_REGISTRY_PATH"' EXIT
 runner=$(ls ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe)
 passed=0; failed=0; rc=0
 for dll in tests/*/bin/Debug/*.Tests.dll; do

@@ -55,7 +55,7 @@ Public Class Avvio
         Thread.Sleep(500)
     End Sub
 
-    ''' <summary>Inventory sources in the machine's registry, under names of this run (removed at the end).</summary>
+    ''' <summary>Inventory sources in Mono's registry (build.sh gives the run its own: MONO_REGISTRY_PATH), under names of this run (removed at the end).</summary>
     Public Shared ReadOnly Nome As String = "BlogRTTest" & Guid.NewGuid().ToString("N").Substring(0, 8)
     Private Shared ReadOnly ChiaviSeminate As String() = {"SOFTWARE\Microsoft\Windows\CurrentVersion\Uninstall\" & Nome,
         "SOFTWARE\Microsoft\Windows\CurrentVersion\Uninstall\" & Nome & "KB", "SYSTEM\CurrentControlSet\Services\" & Nome,

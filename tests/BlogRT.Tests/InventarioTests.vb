@@ -3,8 +3,8 @@ Imports BlogRT
 Imports E = BlogRT.Tests.Avvio
 
 ''' <summary>
-''' The inventory BlogRT's start runs once (registry seeded by Avvio; WMI throws under Mono, so its
-''' fields stay empty as the code's error path gives) and the self-update check against the 001 feed.
+''' The inventory BlogRT's start runs once (registry seeded by Avvio; WMI answered from this machine by
+''' the stand-in stubs/Wmi) and the self-update check against the 001 feed.
 ''' </summary>
 Partial Public Class LavoriTests
 
@@ -21,27 +21,21 @@ Partial Public Class LavoriTests
 
     <Fact>
     Public Sub Client_version_goes_to_VER()
-        Assert.NotNull(E.Trova("VER--", "Nome", Environment.MachineName))
+        Assert.Equal(Cry("1.0.0.0"), E.Campo(E.Trova("VER--", "Nome", Environment.MachineName), "VersioneClient"))
     End Sub
 
     <Fact>
-    Public Sub Machine_info_goes_to_INF_with_the_WMI_fields_empty_here()
+    Public Sub Machine_info_goes_to_INF_from_this_machine()
         Dim item = E.Trova("INF--", "Nome", Environment.MachineName)
         Assert.NotNull(item)
-        Assert.Equal(Cry(""), E.Campo(item, "SistemaOperativo"))
-        Assert.Equal(Cry("ND"), E.Campo(item, "Tipo"))   ' PrendiTipoMacchina's value when WMI fails
-        Assert.Equal(Cry("0"), E.Campo(item, "Spazio"))  ' CaricaInfoDisco's value when WMI fails
-        Assert.NotNull(Log("RegInfo", "ERR| PrendiWMI Exception"))
+        Dim valore = Function(f As String, chiave As String) File.ReadLines(f).First(Function(r) r.StartsWith(chiave)).Split({"="c, ":"c}, 2)(1).Trim().Trim(""""c)
+        Assert.Equal(Cry(valore("/etc/os-release", "PRETTY_NAME=")), E.Campo(item, "SistemaOperativo"))
+        Assert.Equal(Cry(valore("/proc/cpuinfo", "model name")), E.Campo(item, "Cpu"))
     End Sub
 
     <Fact>
-    Public Sub Updates_stop_at_WMI_here_so_the_registry_pass_is_not_reached()
-        Assert.NotNull(Log("RegInfo", "ERR| PrendiUpdates"))
-        Assert.Empty(Directory.GetFiles(Path.Combine(E.Base, "out"), "UPD--*"))
-        ' The registry reader PrendiUpdates runs after WMI finds the seeded package.
-        Dim lettore = GetType(Main).GetMethod("GetUpdatesFromRegistry", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static)
-        Dim trovati = CType(lettore.Invoke(Nothing, Nothing), IEnumerable).Cast(Of Object)().Select(Function(u) CStr(CallByName(u, "UpdateId", CallType.Get)))
-        Assert.Contains("Package_for_KB" & E.Nome, trovati)
+    Public Sub Updates_go_to_UPD_from_the_registry()
+        Assert.NotNull(E.Trova("UPD--", "Identity", "Package_for_KB" & E.Nome))
     End Sub
 
     <Fact>
