@@ -126,10 +126,42 @@ Partial Public Class Traduzioni
 <ideventi.305 it=""Stampa: evento 305"" en=""Print: event 305""/>
 <ideventi.307 it=""Stampa completata"" en=""Print completed""/>
 <ideventi.310 it=""Documento stampato"" en=""Document printed""/>
+<log.1000 it=""Errore dell'applicazione"" en=""Application Error""/>
+<log.1001 it=""Segnalazione errori di Windows"" en=""Windows Error Reporting""/>
+<log.1002 it=""Applicazione bloccata"" en=""Application Hang""/>
+<log.1074 it=""Arresto/riavvio"" en=""Shutdown/Restart""/>
+<log.1102 it=""Registro di controllo cancellato"" en=""Audit Log Cleared""/>
+<log.11707 it=""Prodotto installato"" en=""Product Installed""/>
+<log.11724 it=""Prodotto rimosso"" en=""Product Removed""/>
+<log.19 it=""Aggiornamento installato"" en=""Update Installed""/>
+<log.20 it=""Aggiornamento non riuscito"" en=""Update Failed""/>
+<log.41 it=""Kernel Power: riavvio imprevisto"" en=""Kernel Power: Unexpected Restart""/>
 <log.4608 it=""Avvio di Windows"" en=""Windows is starting up""/>
 <log.4609 it=""Arresto di Windows"" en=""Windows is shutting down""/>
 <log.4616 it=""Ora di sistema modificata"" en=""System time changed""/>
+<log.4624 it=""Login: Accesso"" en=""Login: Logon""/>
+<log.4625 it=""Accesso fallito"" en=""Login: Failed""/>
+<log.4634 it=""Logoff: Uscita"" en=""Logoff: Logoff""/>
+<log.4647 it=""Logoff: disconnessione"" en=""Logoff: User""/>
+<log.4648 it=""Accesso con credenziali esplicite"" en=""Login: Explicit Credentials""/>
+<log.4688 it=""Avvio processo"" en=""Process Start""/>
+<log.4689 it=""Fine processo"" en=""Process End""/>
 <log.4697 it=""Servizio installato"" en=""Service installed""/>
+<log.4719 it=""Criteri di controllo modificati"" en=""Audit Policy Changed""/>
+<log.4720 it=""Utente creato"" en=""Account Created""/>
+<log.4722 it=""Utente abilitato"" en=""Account Enabled""/>
+<log.4723 it=""Tentativo di cambio password"" en=""Password Change""/>
+<log.4724 it=""Reimpostazione password"" en=""Password Reset""/>
+<log.4725 it=""Utente disabilitato"" en=""Account Disabled""/>
+<log.4726 it=""Utente eliminato"" en=""Account Deleted""/>
+<log.4738 it=""Account utente modificato"" en=""Account Changed""/>
+<log.4740 it=""Utente bloccato"" en=""Account Locked""/>
+<log.4767 it=""Utente sbloccato"" en=""Account Unlocked""/>
+<log.4776 it=""Login: Ticket"" en=""Credential Validation""/>
+<log.4778 it=""Sessione riconnessa"" en=""Session Reconnected""/>
+<log.4779 it=""Sessione disconnessa"" en=""Session Disconnected""/>
+<log.4800 it=""Workstation bloccata"" en=""Workstation Locked""/>
+<log.4801 it=""Login: Sblocco"" en=""Workstation Unlocked""/>
 <log.4825 it=""Accesso Desktop remoto negato"" en=""Remote Desktop access denied""/>
 <log.4946 it=""Firewall: regola aggiunta"" en=""Firewall: rule added""/>
 <log.4947 it=""Firewall: regola modificata"" en=""Firewall: rule changed""/>
@@ -140,6 +172,10 @@ Partial Public Class Traduzioni
 <log.4956 it=""Firewall: profilo attivo modificato"" en=""Firewall: active profile changed""/>
 <log.4957 it=""Firewall: regola non applicata"" en=""Firewall: rule not applied""/>
 <log.4958 it=""Firewall: regola non applicata per elementi non configurati"" en=""Firewall: rule not applied, items not configured""/>
+<log.6005 it=""Registro eventi avviato"" en=""Event Log Started""/>
+<log.6006 it=""Registro eventi arrestato"" en=""Event Log Stopped""/>
+<log.6008 it=""Arresto imprevisto"" en=""Unexpected Shutdown""/>
+<log.6416 it=""Dispositivo collegato"" en=""Device Connected""/>
 <log.A000 it=""Evento A000"" en=""Event A000""/>
 <log.A601 it=""Evento A601"" en=""Event A601""/>
 <log.A602 it=""Evento A602"" en=""Event A602""/>

@@ -93,35 +93,23 @@ Public Class Globals
     End Function
 
     ''' <summary>
-    ''' The events BlogRT keeps, with their names; IsLoginEvent is membership in this table.
+    ''' The events BlogRT keeps; IsLoginEvent is membership in this list. Their names are 002's "log.ID".
     ''' </summary>
-    Private Shared ReadOnly NomiEventi As New Dictionary(Of String, String) From {
-        {"4624", "Login: Logon"}, {"4625", "Login: Failed"}, {"4634", "Logoff: Logoff"}, {"4647", "Logoff: User"},
-        {"4648", "Login: Explicit Credentials"}, {"4719", "Audit Policy Changed"}, {"4720", "Account Created"},
-        {"4722", "Account Enabled"}, {"4723", "Password Change"}, {"4724", "Password Reset"}, {"4725", "Account Disabled"},
-        {"4726", "Account Deleted"}, {"4738", "Account Changed"}, {"4740", "Account Locked"}, {"4767", "Account Unlocked"},
-        {"4778", "Session Reconnected"}, {"4779", "Session Disconnected"}, {"4800", "Workstation Locked"},
-        {"4801", "Workstation Unlocked"}, {"4776", "Credential Validation"}, {"1102", "Audit Log Cleared"},
-        {"4688", "Process Start"}, {"4689", "Process End"}, {"4663", "Login: File Access"}, {"4656", "Login: File Access"},
-        {"4670", "Login: File Access"}, {"4659", "Login: File Access"}, {"6416", "Device Connected"},
-        {"41", "Kernel Power: Unexpected Restart"}, {"1074", "Shutdown/Restart"}, {"6005", "Event Log Started"},
-        {"6006", "Event Log Stopped"}, {"6008", "Unexpected Shutdown"}, {"19", "Update Installed"},
-        {"20", "Update Failed"}, {"1001", "Windows Error Reporting"},
-        {"1000", "Application Error"}, {"1002", "Application Hang"}, {"11707", "Product Installed"},
-        {"11724", "Product Removed"}}
+    Private Shared ReadOnly EventiTenuti As New HashSet(Of String) From {
+        "4624", "4625", "4634", "4647", "4648", "4719", "4720", "4722", "4723", "4724", "4725", "4726", "4738", "4740",
+        "4767", "4778", "4779", "4800", "4801", "4776", "1102", "4688", "4689", "4663", "4656", "4670", "4659", "6416",
+        "41", "1074", "6005", "6006", "6008", "19", "20", "1001", "1000", "1002", "11707", "11724"}
 
     Public Shared Function IsLoginEvent(ByVal idEvento As String) As Boolean
-        Return idEvento IsNot Nothing AndAlso NomiEventi.ContainsKey(idEvento)
+        Return idEvento IsNot Nothing AndAlso EventiTenuti.Contains(idEvento)
     End Function
 
     ''' <summary>
-    ''' The name of an event id: the translation "log.ID" when there is one, else the table's name.
+    ''' The name of an event id in the configured language: the translation "log.ID".
     ''' </summary>
     Public Shared Function GetEventDescription(ByVal idEvento As String) As String
         Dim chiave As String = "log." & idEvento
-        Dim nome As String = Traduzioni.Traduci(chiave, m_LinguaAttiva)
-        If nome = "" AndAlso idEvento IsNot Nothing AndAlso NomiEventi.ContainsKey(idEvento) Then nome = NomiEventi(idEvento)
-        Return nome
+        Return Traduzioni.Traduci(chiave, m_LinguaAttiva)
     End Function
 
     Public Shared Function GetEventDescription(ByVal record As EventRecord) As String

@@ -24,8 +24,8 @@ Partial Public Class Main
             Dim machineName As String = SafeGet(Function() record.MachineName, "", "MachineName")
             Dim Messaggio As String = TryGetDescription(record)
             ' An unmapped SID makes Translate throw, giving an empty user with an error logged. A
-            ' record with no UserId yields Nothing through the ?. operator, not the empty default.
-            Dim Utente As String = SafeGet(Function() record.UserId?.Translate(GetType(NTAccount)).ToString(), "", "UserLog")
+            ' record with no UserId gives an empty user too.
+            Dim Utente As String = SafeGet(Function() If(record.UserId?.Translate(GetType(NTAccount)).ToString(), ""), "", "UserLog")
             Dim ltype As String = SafeGet(Function() record.LevelDisplayName, "", "LevelDisplayName")
             Dim ccat As String = SafeGet(Function() record.TaskDisplayName, "", "CategoriaAttivita")
             ' N/A is used here only when reading throws. A missing ActivityId gives Nothing, which

@@ -153,9 +153,11 @@ Partial Public Class Main
 
                     Dim LogonType As Integer = -1
                     If EventId = "4625" Or EventId = "4624" Then
-                        If eventInstance.Properties.Count > 8 AndAlso eventInstance.Properties(8).Value IsNot Nothing Then
+                        ' The logon type is property 8 of a 4624 and property 10 of a 4625.
+                        Dim p As Integer = If(EventId = "4625", 10, 8)
+                        If eventInstance.Properties.Count > p AndAlso eventInstance.Properties(p).Value IsNot Nothing Then
                             ' LogonType stays -1 when the property is missing or not numeric.
-                            Integer.TryParse(eventInstance.Properties(8).Value.ToString(), LogonType)
+                            Integer.TryParse(eventInstance.Properties(p).Value.ToString(), LogonType)
                         End If
                     End If
                     ' Other events take it from the message as written: the normalised text handed to

@@ -376,14 +376,6 @@ Partial Public Class Main
                                     ScriviTxt("ERR| Iperius: " & ex.Message, "RegRemote")
                                 End Try
                             Loop
-                            If File.Exists(tempxml) Then
-                                If Not File.Exists(pathout & NomeNewXml) Then
-                                    File.Move(tempxml, pathout & NomeNewXml)
-                                Else
-                                    File.Copy(tempxml, pathout & NomeNewXml, True)
-                                    File.Delete(tempxml)
-                                End If
-                            End If
                         End Using
 
                         Try
@@ -405,6 +397,14 @@ Partial Public Class Main
                         End Try
 
                     Next
+                    If File.Exists(tempxml) Then
+                        If Not File.Exists(pathout & NomeNewXml) Then
+                            File.Move(tempxml, pathout & NomeNewXml)
+                        Else
+                            File.Copy(tempxml, pathout & NomeNewXml, True)
+                            File.Delete(tempxml)
+                        End If
+                    End If
                 End If
             End If
         Catch ex As Exception
@@ -487,18 +487,15 @@ Partial Public Class Main
 
 
                     End If
-                    ' This runs for every profile folder, including ones without Connections.txt.
-                    ' The same tmp and out name is used each time, and an out file already holding
-                    ' it is overwritten.
-                    If File.Exists(tempxml) Then
-                        If Not File.Exists(pathout & NomeNewXml) Then
-                            File.Move(tempxml, pathout & NomeNewXml)
-                        Else
-                            File.Copy(tempxml, pathout & NomeNewXml, True)
-                            File.Delete(tempxml)
-                        End If
-                    End If
                 Next
+                If File.Exists(tempxml) Then
+                    If Not File.Exists(pathout & NomeNewXml) Then
+                        File.Move(tempxml, pathout & NomeNewXml)
+                    Else
+                        File.Copy(tempxml, pathout & NomeNewXml, True)
+                        File.Delete(tempxml)
+                    End If
+                End If
             End If
         Catch ex As Exception
             m_run = False

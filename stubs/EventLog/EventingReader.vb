@@ -3,8 +3,9 @@
 ' before the imported framework namespace. Only the members BlogRT calls are here.
 ' A log is a folder of event files in Windows' event XML form (<Event> elements, one or more per
 ' file): <EventLogSession.LogRoot>\<log name with "/" written as "%4">\*.xml. EventLogReader reads
-' the events in a folder; EventLogWatcher raises the events of each file that appears after it is
-' enabled. FormatDescription, LevelDisplayName and TaskDisplayName come from RenderingInfo.
+' the events in a folder (a file not yet whole is skipped, logged in Reg.log); EventLogWatcher
+' raises the events of each file that appears after it is enabled. FormatDescription,
+' LevelDisplayName and TaskDisplayName come from RenderingInfo.
 Imports System.IO
 Imports System.Security.Principal
 Imports System.Text.RegularExpressions
@@ -82,7 +83,11 @@ Public Class EventLogReader
     Public Sub New(eventQuery As EventLogQuery)
         Dim all As New List(Of EventLogRecord)
         For Each f As String In EventLogSession.Files(eventQuery.Path, eventQuery.ThePathType)
-            all.AddRange(EventLogSession.ReadFile(f, eventQuery.Path).Where(Function(r) eventQuery.Matches(r)))
+            Try
+                all.AddRange(EventLogSession.ReadFile(f, eventQuery.Path).Where(Function(r) eventQuery.Matches(r)))
+            Catch ex As Exception When TypeOf ex Is IOException OrElse TypeOf ex Is Xml.XmlException
+                Globals.ScriviTxt("WARN| EventLogReader skips " & f & ": " & ex.Message, "Reg")
+            End Try
         Next
         pending = New Queue(Of EventLogRecord)(all.OrderBy(Function(r) r.TimeCreated).ThenBy(Function(r) r.RecordId))
     End Sub

@@ -3,8 +3,8 @@ Imports BlogRT
 
 ''' <summary>
 ''' Starts the real BlogRT Main once for all the job tests: config.xml, remote-access logs, inventory
-''' registry keys, the 001 update feed and two older Security events are in place first; the tests
-''' then drop event files into the watched logs and look for the encrypted items in out\.
+''' registry keys, the 001 update feed, older Security events and an empty event file are in place
+''' first; the tests then drop event files into the watched logs and look for the encrypted items in out\.
 ''' </summary>
 Public Class Avvio
     Implements IDisposable
@@ -24,14 +24,18 @@ Public Class Avvio
         Directory.CreateDirectory(Path.Combine(Remoto, "sts/log"))
         Directory.CreateDirectory(Path.Combine(Remoto, "ip"))
         Directory.CreateDirectory(Path.Combine(Remoto, "users/bob/appdata/roaming/teamviewer"))
+        Directory.CreateDirectory(Path.Combine(Remoto, "users/carla/appdata/roaming/teamviewer"))
         File.WriteAllText(Path.Combine(Remoto, "stc/log/client_log.txt"),
             "Mar 05 09:05:03.007 [12] >starting auth for mario" & vbLf & "Mar 05 09:07:00.500 [12] >Session UI closed" & vbLf)
         File.WriteAllText(Path.Combine(Remoto, "sts/log/SRLog.txt"),
             "Mar 05 09:05:03 [77] >client connect PC-REMOTE 0x1" & vbLf & "Mar 05 09:09:03 [77] >Stop Begin" & vbLf)
         File.WriteAllText(Path.Combine(Remoto, "ip/session1.log"),
             "2026-03-05 09:05:03;INFO;[Session] Username: mario" & vbLf & "2026-03-05 09:05:04;INFO;[Session] Connection logged in from PC-REMOTE" & vbLf)
+        File.WriteAllText(Path.Combine(Remoto, "ip/session2.log"), "2026-03-06 10:00:00;INFO;[Session] Connection logged in from PC-SECOND" & vbLf)
         File.WriteAllText(Path.Combine(Remoto, "users/bob/appdata/roaming/teamviewer/Connections.txt"),
             String.Concat({"PC-REMOTE", "2026-03-05 09:05:03", "2026-03-05 09:45:00", "mario", "Remote Support", "123456789"}.Select(Function(x) x.PadRight(32))) & vbLf)
+        File.WriteAllText(Path.Combine(Remoto, "users/carla/appdata/roaming/teamviewer/Connections.txt"),
+            String.Concat({"PC-SECOND", "2026-03-06 10:00:00", "2026-03-06 10:30:00", "carla", "Remote Support", "987654321"}.Select(Function(x) x.PadRight(32))) & vbLf)
         Semina()
         File.WriteAllText(Path.Combine(Base, "config.xml"),
             "<?xml version=""1.0"" encoding=""utf-8""?><configuration><Lingua valore=""en""/><AbilitaTracking valore=""True""/>" &
@@ -39,10 +43,14 @@ Public Class Avvio
             $"<PathSplashTopServer valore=""{r}\sts\log\SRLog.txt""/><PathIperius valore=""{r}\ip""/><PathUtenti valore=""{r}\users\""/>" &
             $"<UpdateLocation valore=""{AvviaFeed()}""/><UpdateApplicationId valore=""{AppId}""/>" &
             $"<UpdatePublicKeyToken valore=""{Security.SecurityElement.Escape(chiavePubblica)}""/></configuration>")
+        File.WriteAllText(Path.Combine(Base, "files.ini"), "C:\Dati" & vbLf)
 
-        ' Catch-up: only the event after DataRiferimento is read.
+        ' Catch-up: only the events after DataRiferimento are read.
         Logoff("300", Date.UtcNow.AddMinutes(-60))
         Logoff("301", Date.UtcNow.AddMinutes(-10))
+        Scrivi("Security", Evento(4625, {"S-1-0-0", "-", "-", "0x0", "S-1-0-0", "mario", "PC01", "0xc000006d", "%%2313", "0xc000006a", "3", "NtLmSsp",
+            "NTLM", "PC-REMOTE", "-", "-", "0", "0x0", "-", "127.0.0.1", "51234"}, "An account failed to log on.", rid:="302", quando:=Date.UtcNow.AddMinutes(-5), task:=12544))
+        File.WriteAllText(Path.Combine(Base, "eventlog", "Security", Nome & ".xml"), "")
 
         principale = New Thread(AddressOf Main.Main) With {.IsBackground = True}
         principale.Start()

@@ -52,6 +52,35 @@ Public Class LavoriTests
     End Sub
 
     <Fact>
+    Public Sub Security_catch_up_failed_logon_gets_its_type_an_empty_file_is_skipped_and_logged()
+        Assert.Equal(Cry("3"), E.Campo(E.Trova("RT--S", "RecordId", "302"), "LogonType"))
+        Assert.Contains(E.Nome & ".xml", File.ReadAllText(Path.Combine(E.Base, "Reg.log")))
+    End Sub
+
+    <Fact>
+    Public Sub Security_live_file_access_without_UserId_in_a_files_ini_folder_is_written()
+        E.Scrivi("Security", E.Evento(4663, {"S-1-5-21-1-1001", "mario", "PC01", "0x1a2b3c", "Security", "File", "C:\Dati\conti.xlsx", "0x1f4",
+            "%%4417", "0x2", "0x2b8", "C:\Windows\notepad.exe", "S:AI"}, "An attempt was made to access an object.", rid:="521", task:=12800))
+        Dim item = E.Trova("RT--S", "RecordId", "521")
+        Assert.Equal(Cry("Login: File Access"), E.Campo(item, "Name"))
+        Assert.Equal(Cry("C:\Dati\conti.xlsx"), E.Campo(item, "Source"))
+        Assert.Equal(Cry("File System"), E.Campo(item, "Category"))
+    End Sub
+
+    <Fact>
+    Public Sub Security_live_name_is_in_the_language_of_Lingua()
+        ' The start's own texts (update check) are written in en first; then the language is it for this event.
+        Threading.SpinWait.SpinUntil(Function() File.Exists(Path.Combine(E.Base, "RegLannoRex.log")), 15000)
+        Globals.m_LinguaAttiva = "it"
+        Try
+            E.Scrivi("Security", E.Evento(4624, Logon4624, "An account was successfully logged on.", rid:="511", task:=12544))
+            Assert.Equal(Cry("Login: Accesso"), E.Campo(E.Trova("RT--S", "RecordId", "511"), "Name"))
+        Finally
+            Globals.m_LinguaAttiva = "en"
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub System_log_bugcheck_1001_becomes_BS1001_other_1001_dropped()
         E.Scrivi("System", E.Evento(1001, {"0x0000001a (0x41792, 0xffff, 0x0, 0x0)", "C:\Windows\MEMORY.DMP", "c0ffee"}, "The computer has rebooted from a bugcheck.",
                                     rid:="701", level:=2, provider:="Microsoft-Windows-WER-SystemErrorReporting"),
@@ -127,14 +156,16 @@ Public Class LavoriTests
         Dim ip = E.Trova("RT--I", "Message", "Connection logged in from PC-REMOTE")
         Assert.Equal(Cry("I1"), E.Campo(ip, "IDEvent"))
         Assert.Equal(Cry("mario"), E.Campo(ip, "User"))
-        Dim tv = E.Trova("RT--TS", "IDEvent", "TV")
+        Assert.NotNull(E.Trova("RT--I", "Message", "Connection logged in from PC-SECOND"))   ' every Iperius file
+        Dim tv = E.Trova("RT--TS", "IdAccesso", "123456789")
         Assert.Equal(Cry("2026-03-05 09:05:03"), E.Campo(tv, "Date"))
-        Assert.Equal(Cry("123456789"), E.Campo(tv, "IdAccesso"))
+        Assert.Equal(Cry("TV"), E.Campo(E.Trova("RT--TS", "IdAccesso", "987654321"), "IDEvent"))   ' every profile
         ' Each source is archived and removed.
         Assert.False(File.Exists(Path.Combine(E.Remoto, "stc/log/client_log.txt")))
         Assert.Single(Directory.GetFiles(Path.Combine(E.Remoto, "stc/log/Archivio")))
         Assert.Single(Directory.GetFiles(Path.Combine(E.Remoto, "sts/log/Archivio")))
-        Assert.Single(Directory.GetFiles(Path.Combine(E.Remoto, "ip/Archivio")))
+        Assert.Equal(2, Directory.GetFiles(Path.Combine(E.Remoto, "ip/Archivio")).Length)
         Assert.Single(Directory.GetFiles(Path.Combine(E.Remoto, "users/bob/appdata/roaming/teamviewer"), "Connections.txt_*"))
+        Assert.Single(Directory.GetFiles(Path.Combine(E.Remoto, "users/carla/appdata/roaming/teamviewer"), "Connections.txt_*"))
     End Sub
 End Class
