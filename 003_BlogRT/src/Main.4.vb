@@ -31,9 +31,10 @@ Partial Public Class Main
             ' N/A is used here only when reading throws. A missing ActivityId gives Nothing, which
             ' the flush replaces with N/A when writing.
             Dim correlationId As String = SafeGet(Function() record.ActivityId?.ToString(), "N/A", "ActivityId")
-            ' Property 8 is read for every event ID. When it is missing or not numeric, CInt
-            ' throws and SafeGet logs an error and yields 0.
-            Dim logonType As Integer = SafeGet(Function() If(record.Properties.Count > 8, CInt(record.Properties(8).Value), 0), 0, "LogonType")
+            ' The logon type is property 10 of a 4625 and is read as property 8 for every other event ID.
+            ' When it is missing or not numeric, CInt throws and SafeGet logs an error and yields 0.
+            Dim p As Integer = If(record.Id = 4625, 10, 8)
+            Dim logonType As Integer = SafeGet(Function() If(record.Properties.Count > p, CInt(record.Properties(p).Value), 0), 0, "LogonType")
 
             Dim isTracking As Boolean = record.Id = 4688 Or record.Id = 4689
             If isTracking = True Then

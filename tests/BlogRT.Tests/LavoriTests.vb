@@ -68,13 +68,16 @@ Public Class LavoriTests
     End Sub
 
     <Fact>
-    Public Sub Security_live_name_is_in_the_language_of_Lingua()
+    Public Sub Security_live_failed_logon_gets_its_type_and_the_name_in_the_language_of_Lingua()
         ' The start's own texts (update check) are written in en first; then the language is it for this event.
         Threading.SpinWait.SpinUntil(Function() File.Exists(Path.Combine(E.Base, "RegLannoRex.log")), 15000)
         Globals.m_LinguaAttiva = "it"
         Try
-            E.Scrivi("Security", E.Evento(4624, Logon4624, "An account was successfully logged on.", rid:="511", task:=12544))
-            Assert.Equal(Cry("Login: Accesso"), E.Campo(E.Trova("RT--S", "RecordId", "511"), "Name"))
+            E.Scrivi("Security", E.Evento(4625, {"S-1-0-0", "-", "-", "0x0", "S-1-0-0", "mario", "PC01", "0xc000006d", "%%2313", "0xc000006a", "3"},
+                "An account failed to log on.", rid:="511", task:=12544))
+            Dim item = E.Trova("RT--S", "RecordId", "511")
+            Assert.Equal(Cry("Accesso fallito"), E.Campo(item, "Name"))
+            Assert.Equal(Cry("3"), E.Campo(item, "LogonType"))
         Finally
             Globals.m_LinguaAttiva = "en"
         End Try
