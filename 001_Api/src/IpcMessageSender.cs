@@ -8,6 +8,7 @@ using System.Threading.Tasks;
 internal class PipeClient : IUpdateChecker, IPipeService
 {
     private readonly NamedPipeClientStream clientPipe;
+    private Task<PipeResponse> sending;
 
     public PipeClient(string pipeId)
     {
@@ -23,11 +24,12 @@ internal class PipeClient : IUpdateChecker, IPipeService
     {
         try
         {
+            ((IAsyncResult)sending)?.AsyncWaitHandle.WaitOne();
             this.clientPipe.WaitForPipeDrain();
         }
         catch (PlatformNotSupportedException)
         {
-            // no drain on byte-mode pipes outside Windows; the data is written by then
+            // no drain on byte-mode pipes outside Windows: the write has completed above
         }
         finally
         {
@@ -64,7 +66,7 @@ internal class PipeClient : IUpdateChecker, IPipeService
         {
             throw new IOException("Client pipe is not connected");
         }
-        return tsc.Task;
+        return sending = tsc.Task;
     }
 
     private PipeResponse EndMessageSend(IAsyncResult iar)

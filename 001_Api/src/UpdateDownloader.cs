@@ -26,6 +26,12 @@ partial class UpdateDownloader : UpdateDownloader2
         sState.Output = stream;
         sState.BytesWritten = 0;
 
+        if (string.IsNullOrEmpty(UserName))
+        {
+            sState.CopyToOutput();
+            return sState.BytesWritten;
+        }
+
         using (ImpersonationContext sUser = new ImpersonationContext(UserName,
                                                                      Domain,
                                                                      Password,

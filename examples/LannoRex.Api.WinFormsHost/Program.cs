@@ -52,7 +52,8 @@ namespace LannoRex.Api.WinFormsHost
             grid = new PropertyGrid { SelectedObject = controller, Location = new Point(480, 8), Size = new Size(412, 500) };
             Controls.AddRange(new Control[] { display, details, grid, log });
             AddButton("Check dialog", 0, () => log.Text = "ShowCheckForUpdateDialog: " + controller.ShowCheckForUpdateDialog(this));
-            AddButton("Download dialog", 1, () => log.Text = "ShowDownloadUpdateDialog: " + controller.ShowDownloadUpdateDialog(this));
+            AddButton("Download dialog", 1, () => log.Text = controller.CurrentUpdate == null ? "Download dialog: no update was found"
+                : "ShowDownloadUpdateDialog: " + controller.ShowDownloadUpdateDialog(this));
             AddButton("Update", 2, () => controller.UpdateInteractive(this));
             AddButton("Details popup", 3, display.ShowDetailsPopup);
             AddButton("Tray popup", 4, tray.ShowDetailsPopup);

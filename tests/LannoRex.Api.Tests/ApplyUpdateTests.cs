@@ -162,7 +162,8 @@ namespace LannoRex.Api.Tests
             try {
                 var client = new PipeClient(name);
                 client.Start();
-                client.SendRequest("s59539", new UpdateStartResult { ProductId = applied.ApplicationId, Title = "Host.exe" }).Wait();
+                // sent and stopped at once, as UpdateIpcHub does
+                client.SendRequest("s59539", new UpdateStartResult { ProductId = applied.ApplicationId, Title = "Host.exe" });
                 client.Stop();
                 Assert.True(done.Wait(5000));
                 Assert.Equal("s59539", received.MessageType);

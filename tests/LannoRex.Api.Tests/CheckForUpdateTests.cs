@@ -20,6 +20,8 @@ namespace LannoRex.Api.Tests
             using (var controller = server.CreateController("other", Guid.NewGuid(), new Version(1, 0, 0, 0))) {
                 Assert.Throws<ValidationException>(() => controller.CheckForUpdate());
                 Assert.Null(controller.CurrentUpdate);
+                controller.UpdateLocation = System.IO.Path.Combine(server.Root, "other"); // the same feed as a local folder
+                Assert.Throws<ValidationException>(() => controller.CheckForUpdate());
             }
         }
 

@@ -179,7 +179,7 @@ namespace LannoRex.Api.Tests
             var controller = new UpdateController();
             var version = TypeDescriptor.GetProperties(controller)["Version"];
             Assert.Equal(new Version(1, 2, 3), version.Converter.ConvertFromString("1.2.3"));
-            Assert.Equal(new Version(2, 5, 1), Edit(controller, version, new Version(1, 0), c => Find<TextBox>(c, "majorTextBox").Text = "2.5.1"));
+            Assert.Equal(new Version(2, 5, 1, 0), Edit(controller, version, new Version(1, 0, 0, 0), c => Type(c, "2.5.1")));
             Assert.Equal(new Version(1, 7), Edit(controller, version, new Version(1, 0), c => Find<TextBox>(c, "minorTextBox").Text = "7"));
 
             var token = TypeDescriptor.GetProperties(controller)["PublicKeyToken"];
@@ -234,6 +234,23 @@ namespace LannoRex.Api.Tests
         {
             var toolTip = (ToolTip)typeof(UpdateDisplay).GetField("toolTip", BindingFlags.Instance | BindingFlags.NonPublic).GetValue(display);
             return toolTip.GetToolTip(display) ?? "";
+        }
+
+        // Types into the box that has the focus as a user would: a box entered has its text selected, a digit replaces the
+        // selection, "." goes to the boxes' KeyDown handler.
+        private static void Type(Control editor, string keys)
+        {
+            TextBox box = null;
+            Find<TextBox>(editor, "majorTextBox").Select();
+            foreach (var key in keys)
+            {
+                if (box != ((ContainerControl)editor).ActiveControl)
+                    (box = (TextBox)((ContainerControl)editor).ActiveControl).SelectAll();
+                if (key == '.')
+                    typeof(Control).GetMethod("OnKeyDown", BindingFlags.Instance | BindingFlags.NonPublic).Invoke(box, new object[] { new KeyEventArgs(Keys.OemPeriod) });
+                else
+                    box.SelectedText = key.ToString();
+            }
         }
 
         private static T Find<T>(Control root, string name) where T : Control => (T)root.Controls.Find(name, true).Single();
