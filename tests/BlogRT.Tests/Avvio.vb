@@ -48,8 +48,7 @@ Public Class Avvio
         ' Catch-up: only the events after DataRiferimento are read.
         Logoff("300", Date.UtcNow.AddMinutes(-60))
         Logoff("301", Date.UtcNow.AddMinutes(-10))
-        Scrivi("Security", Evento(4625, {"S-1-0-0", "-", "-", "0x0", "S-1-0-0", "mario", "PC01", "0xc000006d", "%%2313", "0xc000006a", "3", "NtLmSsp",
-            "NTLM", "PC-REMOTE", "-", "-", "0", "0x0", "-", "127.0.0.1", "51234"}, "An account failed to log on.", rid:="302", quando:=Date.UtcNow.AddMinutes(-5), task:=12544))
+        Scrivi("Security", Evento(4625, Fallito4625, "An account failed to log on.", rid:="302", quando:=Date.UtcNow.AddMinutes(-5), task:=12544))
         File.WriteAllText(Path.Combine(Base, "eventlog", "Security", Nome & ".xml"), "")
 
         principale = New Thread(AddressOf Main.Main) With {.IsBackground = True}
@@ -96,6 +95,9 @@ Public Class Avvio
 
     ''' <summary>The 001 update server: version 9.0.0.0 published by the stand-in, served on 127.0.0.1; paths asked are kept.</summary>
     Public Shared ReadOnly AppId As Guid = Guid.NewGuid()
+    ''' <summary>A failed network logon (logon type 3 at property 10).</summary>
+    Public Shared ReadOnly Fallito4625 As String() = {"S-1-0-0", "-", "-", "0x0", "S-1-0-0", "mario", "PC01", "0xc000006d", "%%2313", "0xc000006a", "3",
+        "NtLmSsp", "NTLM", "PC-REMOTE", "-", "-", "0", "0x0", "-", "127.0.0.1", "51234"}
     Public Shared ReadOnly Richieste As New Concurrent.ConcurrentQueue(Of String)
     Private Shared chiavePubblica As String
     Private feed As Net.HttpListener

@@ -73,8 +73,7 @@ Public Class LavoriTests
         Threading.SpinWait.SpinUntil(Function() File.Exists(Path.Combine(E.Base, "RegLannoRex.log")), 15000)
         Globals.m_LinguaAttiva = "it"
         Try
-            E.Scrivi("Security", E.Evento(4625, {"S-1-0-0", "-", "-", "0x0", "S-1-0-0", "mario", "PC01", "0xc000006d", "%%2313", "0xc000006a", "3"},
-                "An account failed to log on.", rid:="511", task:=12544))
+            E.Scrivi("Security", E.Evento(4625, E.Fallito4625, "An account failed to log on.", rid:="511", task:=12544))
             Dim item = E.Trova("RT--S", "RecordId", "511")
             Assert.Equal(Cry("Accesso fallito"), E.Campo(item, "Name"))
             Assert.Equal(Cry("3"), E.Campo(item, "LogonType"))
