@@ -21,12 +21,12 @@ Public Class LavoriTests
         rete(8) = "3"
         E.Scrivi("Security", E.Evento(4624, Logon4624, "An account was successfully logged on.", rid:="501", task:=12544),
                              E.Evento(4624, rete, "An account was successfully logged on.", rid:="502", task:=12544))
-        Dim item = E.Trova("RT--S", "RecordId", "501")
+        Dim item = E.Trova("RT--S-", "RecordId", "501")
         Assert.NotNull(item)
         Assert.Equal(Cry("4624"), E.Campo(item, "IDEvent"))
         Assert.Equal(Cry("127.0.0.1"), E.Campo(item, "Source"))   ' FiltraEvento: IpAddress of a 4624
         Assert.Equal(Cry("2"), E.Campo(item, "LogonType"))
-        Assert.Null(E.Trova("RT--S", "RecordId", "502", attesa:=1))
+        Assert.Null(E.Trova("RT--S-", "RecordId", "502", attesa:=1))
     End Sub
 
     <Fact>
@@ -42,18 +42,18 @@ Public Class LavoriTests
 
     <Fact>
     Public Sub Security_catch_up_reads_from_DataRiferimento_with_the_logon_type_of_the_message()
-        Dim item = E.Trova("RT--S", "RecordId", "301")
+        Dim item = E.Trova("RT--S-", "RecordId", "301")
         Assert.NotNull(item)
         Assert.Equal(Cry("4634"), E.Campo(item, "IDEvent"))
         ' Logon type 10 is read from the message text, so the logoff gets the remote name.
         Assert.Equal(Cry(Traduzioni.Traduci("main.logoff.acremoto", "en")), E.Campo(item, "Name"))
         Assert.Equal(Cry("10"), E.Campo(item, "LogonType"))
-        Assert.Null(E.Trova("RT--S", "RecordId", "300", attesa:=1))
+        Assert.Null(E.Trova("RT--S-", "RecordId", "300", attesa:=1))
     End Sub
 
     <Fact>
     Public Sub Security_catch_up_failed_logon_gets_its_type_an_empty_file_is_skipped_and_logged()
-        Assert.Equal(Cry("3"), E.Campo(E.Trova("RT--S", "RecordId", "302"), "LogonType"))
+        Assert.Equal(Cry("3"), E.Campo(E.Trova("RT--S-", "RecordId", "302"), "LogonType"))
         Assert.Contains(E.Nome & ".xml", File.ReadAllText(Path.Combine(E.Base, "Reg.log")))
     End Sub
 
@@ -61,7 +61,7 @@ Public Class LavoriTests
     Public Sub Security_live_file_access_without_UserId_in_a_files_ini_folder_is_written()
         E.Scrivi("Security", E.Evento(4663, {"S-1-5-21-1-1001", "mario", "PC01", "0x1a2b3c", "Security", "File", "C:\Dati\conti.xlsx", "0x1f4",
             "%%4417", "0x2", "0x2b8", "C:\Windows\notepad.exe", "S:AI"}, "An attempt was made to access an object.", rid:="521", task:=12800))
-        Dim item = E.Trova("RT--S", "RecordId", "521")
+        Dim item = E.Trova("RT--S-", "RecordId", "521")
         Assert.Equal(Cry("Login: File Access"), E.Campo(item, "Name"))
         Assert.Equal(Cry("C:\Dati\conti.xlsx"), E.Campo(item, "Source"))
         Assert.Equal(Cry("File System"), E.Campo(item, "Category"))
@@ -74,7 +74,7 @@ Public Class LavoriTests
         Globals.m_LinguaAttiva = "it"
         Try
             E.Scrivi("Security", E.Evento(4625, E.Fallito4625, "An account failed to log on.", rid:="511", task:=12544))
-            Dim item = E.Trova("RT--S", "RecordId", "511")
+            Dim item = E.Trova("RT--S-", "RecordId", "511")
             Assert.Equal(Cry("Accesso fallito"), E.Campo(item, "Name"))
             Assert.Equal(Cry("3"), E.Campo(item, "LogonType"))
         Finally
