@@ -297,19 +297,19 @@ Partial Public Class Main
     ''' Gestione Iperius
     ''' </summary>
     Private Shared Sub PrendiIperius()
+        Dim NomeNewXml As String = "RT--I" + Date.Now.Hour.ToString + Date.Now.Minute.ToString + Date.Now.Second.ToString + Date.Now.Millisecond.ToString + ".xml"
+        Dim pathtmp As String = AppDomain.CurrentDomain.BaseDirectory & "\tmp\"
+        Dim pathout As String = AppDomain.CurrentDomain.BaseDirectory & "\out\"
+        Dim tempxml = pathtmp & NomeNewXml
         Try
             Dim m_pathIperiusRemote As String = VerificaPathIperius(System.Environment.MachineName)
             Dim m_cntIp As Integer = 0
             ' This is declared outside the file loop, so a user name found in one file carries
             ' into the events of later files until another Username line replaces it.
             Dim m_user As String = ""
-            Dim NomeNewXml As String = "RT--I" + Date.Now.Hour.ToString + Date.Now.Minute.ToString + Date.Now.Second.ToString + Date.Now.Millisecond.ToString + ".xml"
-            Dim pathtmp As String = AppDomain.CurrentDomain.BaseDirectory & "\tmp\"
-            Dim pathout As String = AppDomain.CurrentDomain.BaseDirectory & "\out\"
             If Not Directory.Exists(pathout) Then
                 Directory.CreateDirectory(pathout)
             End If
-            Dim tempxml = pathtmp & NomeNewXml
 
             If m_pathIperiusRemote <> "" Then
                 If Directory.Exists(m_pathIperiusRemote) Then
@@ -397,33 +397,34 @@ Partial Public Class Main
                         End Try
 
                     Next
-                    If File.Exists(tempxml) Then
-                        If Not File.Exists(pathout & NomeNewXml) Then
-                            File.Move(tempxml, pathout & NomeNewXml)
-                        Else
-                            File.Copy(tempxml, pathout & NomeNewXml, True)
-                            File.Delete(tempxml)
-                        End If
-                    End If
                 End If
             End If
         Catch ex As Exception
             m_run = False
             ScriviTxt("ERR| " & Traduci("tasktv.scrivilogex.errore", m_LinguaAttiva) & ex.Message, "RegRemote")
+        Finally
+            If File.Exists(tempxml) Then
+                If Not File.Exists(pathout & NomeNewXml) Then
+                    File.Move(tempxml, pathout & NomeNewXml)
+                Else
+                    File.Copy(tempxml, pathout & NomeNewXml, True)
+                    File.Delete(tempxml)
+                End If
+            End If
         End Try
     End Sub
 
     Private Shared Sub PrendiTeamViewerServer()
         Dim nomePc As String = System.Environment.MachineName
+        Dim NomeNewXml As String = "RT--TS" + Date.Now.Hour.ToString + Date.Now.Minute.ToString + Date.Now.Second.ToString + Date.Now.Millisecond.ToString + ".xml"
+        Dim pathtmp As String = AppDomain.CurrentDomain.BaseDirectory & "\tmp\"
+        Dim pathout As String = AppDomain.CurrentDomain.BaseDirectory & "\out\"
+        Dim tempxml = pathtmp & NomeNewXml
         Try
             Dim pathUsers As String = PathUtenti
-            Dim NomeNewXml As String = "RT--TS" + Date.Now.Hour.ToString + Date.Now.Minute.ToString + Date.Now.Second.ToString + Date.Now.Millisecond.ToString + ".xml"
-            Dim pathtmp As String = AppDomain.CurrentDomain.BaseDirectory & "\tmp\"
-            Dim pathout As String = AppDomain.CurrentDomain.BaseDirectory & "\out\"
             If Not Directory.Exists(pathout) Then
                 Directory.CreateDirectory(pathout)
             End If
-            Dim tempxml = pathtmp & NomeNewXml
 
             If Directory.Exists(pathUsers) Then
                 Dim users As String() = Directory.GetDirectories(pathUsers)
@@ -460,7 +461,8 @@ Partial Public Class Main
                                     ' A start value that does not convert to Date throws
                                     ' InvalidCastException past the inner Catch. The outer Catch
                                     ' then stops processing for all remaining profiles, and this
-                                    ' Connections.txt is not renamed.
+                                    ' Connections.txt is not renamed; the sessions already written
+                                    ' still reach out\ (Finally).
                                     ScriviXml("TV", utenteRemoto, "8", pc, m_PC, user, CType(pDataIn, Date), testo, "Login: TeamViewer Remote", 1, flag, user, password, mysec, "", -1, tempxml)
                                     If cts.Token.IsCancellationRequested Then
                                         ScriviTxt("WARN| IsCancellationRequested", "RegRemote")
@@ -488,18 +490,19 @@ Partial Public Class Main
 
                     End If
                 Next
-                If File.Exists(tempxml) Then
-                    If Not File.Exists(pathout & NomeNewXml) Then
-                        File.Move(tempxml, pathout & NomeNewXml)
-                    Else
-                        File.Copy(tempxml, pathout & NomeNewXml, True)
-                        File.Delete(tempxml)
-                    End If
-                End If
             End If
         Catch ex As Exception
             m_run = False
             ScriviTxt("ERR| " & Traduci("tasktv.scrivilogex.errore", m_LinguaAttiva) & ex.Message, "RegRemote")
+        Finally
+            If File.Exists(tempxml) Then
+                If Not File.Exists(pathout & NomeNewXml) Then
+                    File.Move(tempxml, pathout & NomeNewXml)
+                Else
+                    File.Copy(tempxml, pathout & NomeNewXml, True)
+                    File.Delete(tempxml)
+                End If
+            End If
         End Try
     End Sub
 

@@ -19,7 +19,6 @@ Public Class Avvio
         For Each d In {"out", "tmp", "eventlog"}
             If Directory.Exists(Path.Combine(Base, d)) Then Directory.Delete(Path.Combine(Base, d), True)
         Next
-        Dim r As String = Remoto.Replace("/", "\")
         Directory.CreateDirectory(Path.Combine(Remoto, "stc/log"))
         Directory.CreateDirectory(Path.Combine(Remoto, "sts/log"))
         Directory.CreateDirectory(Path.Combine(Remoto, "ip"))
@@ -37,12 +36,8 @@ Public Class Avvio
         File.WriteAllText(Path.Combine(Remoto, "users/carla/appdata/roaming/teamviewer/Connections.txt"),
             String.Concat({"PC-SECOND", "2026-03-06 10:00:00", "2026-03-06 10:30:00", "carla", "Remote Support", "987654321"}.Select(Function(x) x.PadRight(32))) & vbLf)
         Semina()
-        File.WriteAllText(Path.Combine(Base, "config.xml"),
-            "<?xml version=""1.0"" encoding=""utf-8""?><configuration><Lingua valore=""en""/><AbilitaTracking valore=""True""/>" &
-            $"<DataRiferimento valore=""{Date.Now.AddMinutes(-30)}""/><PathSplashTopClient valore=""{r}\stc\log\client_log.txt""/>" &
-            $"<PathSplashTopServer valore=""{r}\sts\log\SRLog.txt""/><PathIperius valore=""{r}\ip""/><PathUtenti valore=""{r}\users\""/>" &
-            $"<UpdateLocation valore=""{AvviaFeed()}""/><UpdateApplicationId valore=""{AppId}""/>" &
-            $"<UpdatePublicKeyToken valore=""{Security.SecurityElement.Escape(chiavePubblica)}""/></configuration>")
+        ScriviConfig($"<DataRiferimento valore=""{Date.Now.AddMinutes(-30)}""/><UpdateLocation valore=""{AvviaFeed()}""/>" &
+            $"<UpdateApplicationId valore=""{AppId}""/><UpdatePublicKeyToken valore=""{Security.SecurityElement.Escape(chiavePubblica)}""/>")
         File.WriteAllText(Path.Combine(Base, "files.ini"), "C:\Dati" & vbLf)
 
         ' Catch-up: only the events after DataRiferimento are read.
@@ -60,6 +55,15 @@ Public Class Avvio
             Thread.Sleep(100)
         End While
         Thread.Sleep(500)
+    End Sub
+
+    ''' <summary>config.xml: the keys BlogRT's Globals read once per process (language, tracking, remote-access paths), then the given ones.</summary>
+    Public Shared Sub ScriviConfig(altre As String)
+        Dim r As String = Remoto.Replace("/", "\")
+        File.WriteAllText(Path.Combine(Base, "config.xml"),
+            "<?xml version=""1.0"" encoding=""utf-8""?><configuration><Lingua valore=""en""/><AbilitaTracking valore=""True""/>" &
+            $"<PathSplashTopClient valore=""{r}\stc\log\client_log.txt""/><PathSplashTopServer valore=""{r}\sts\log\SRLog.txt""/>" &
+            $"<PathIperius valore=""{r}\ip""/><PathUtenti valore=""{r}\users\""/>" & altre & "</configuration>")
     End Sub
 
     ''' <summary>Inventory sources in Mono's registry (build.sh gives the run its own: MONO_REGISTRY_PATH), under names of this run (removed at the end).</summary>
