@@ -51,6 +51,7 @@ namespace NORLANIA.VELTEFEN.ScaleControl
         private void tmrCheckIn_Elapsed(object state)
         {
             StopTimer();
+            BaseScale? magicScale = this.magicScale;
             if (magicScale == null) return;
 
             CurrentScaleData thisData = new CurrentScaleData
@@ -192,6 +193,13 @@ namespace NORLANIA.VELTEFEN.ScaleControl
             UniversalParity _parity;
             if (!Enum.TryParse(scale.parity, out _parity)) _parity = UniversalParity.None;
             WriteInfoLog("Magic Scale Data:", "Magic Scale");
+
+            if (magicScale != null)
+            {
+                StopTimer();
+                magicScale.Stop();
+                magicScale.Dispose();
+            }
 
             // The public ActivateScale always passes true, so GenericScale is the type used.
             if (useGeneric)
