@@ -287,13 +287,18 @@ namespace SolleNia.Communications.Port
                     TCPPort.ConnectionTimeOut = ConnectionTimeOut;
                     TCPPort.Connect(Host, Port);
                     // Busy-waits for the connect; ts.Seconds is the seconds component, so the loop
-                    // gives up after about 3 s and returns with Connecting still true if the
+                    // gives up after about 3 s, clears Connecting and records an error if the
                     // connection never came up.
                     var start = DateTime.Now;
                     while (!TCPPort.Active)
                     {
                         var ts = DateTime.Now.Subtract(start);
-                        if (ts.Seconds > 2) return;
+                        if (ts.Seconds > 2)
+                        {
+                            Connecting = false;
+                            ShowError("Connection timed out");
+                            return;
+                        }
                     }
                 }
                 else
@@ -355,6 +360,8 @@ namespace SolleNia.Communications.Port
                     COMPort.Port= (SerialCommPort)Port;
                     if (COMPort.Port!=SerialCommPort.None)
                         COMPort.Open();
+                    else
+                        _Active = false;
                 }
                 // An empty message clears LastError, so a successful open wipes an earlier
                 // failure.
@@ -362,6 +369,8 @@ namespace SolleNia.Communications.Port
             }
             catch (Exception exp)
             {
+                _Active = false;
+                Connecting = false;
                 ShowError(string.Format("Error opening port: '{0}'", exp.Message));
             }
         }
@@ -406,7 +415,8 @@ namespace SolleNia.Communications.Port
                     Trace.TraceInformation(string.Format("{0}: Closing TCP Port", PortName));
                     var count = 0;
                     TCPPort.Disconnect();
-                    while (TCPPort.Active)
+                    var start = DateTime.Now;
+                    while (TCPPort.Active && DateTime.Now.Subtract(start).TotalMilliseconds < ConnectionTimeOut)
                     {
                         count++;
                     }
