@@ -187,7 +187,7 @@ namespace SolleNia.Communications.Scales
 
                 InputBuffer = String.Empty;
             }
-            catch(Exception e) { System.Diagnostics.Trace.WriteLine(e.ToString()); }
+            catch(Exception e) { System.Diagnostics.Trace.WriteLine(e.ToString()); throw; }
         }
 
         private void ReadBtek()
@@ -215,13 +215,13 @@ namespace SolleNia.Communications.Scales
                         {
                             case 'G':
                             case 'N':
-                                // Overload forces weight 0; the status check below then drops the
-                                // frame, since 'O' is not an accepted status.
-                                if (function2 == 'O') { OverLoad = true; Weight = 0; }
+                                // Overload forces weight 0, sets the Over state and consumes the
+                                // frame.
+                                if (function2 == 'O') { OverLoad = true; UnderLoad = false; Weight = 0; State = ScaleState.Over; InputBuffer = string.Empty; return; }
                                 else { OverLoad = false; }
-                                // Underload sets weight 0 and returns without changing State or
-                                // clearing the buffer.
-                                if (function2 == 'U') { UnderLoad = true; Weight = 0; return; }
+                                // Underload sets weight 0, sets the Under state and consumes the
+                                // frame.
+                                if (function2 == 'U') { UnderLoad = true; Weight = 0; State = ScaleState.Under; InputBuffer = string.Empty; return; }
                                 else { UnderLoad = false; }
                                 if ((function2 != ' ') && (function2 != 'Z') && (function2 != 'M')) return;
 
@@ -273,7 +273,7 @@ namespace SolleNia.Communications.Scales
                 Motion = ((bStat1 & 8) == 0x08) ? true : false;
 
                 // out of range
-                if ((bStat1 & 4) == 0x04) State = ScaleState.OutOfRange;
+                State = ((bStat1 & 4) == 0x04) ? ScaleState.OutOfRange : ScaleState.Valid;
 
                 // units
                 if ((bStat1 & 16) == 0x10)
