@@ -73,6 +73,7 @@ namespace SolleNia.Communications.TCP
                 var success = result.AsyncWaitHandle.WaitOne(ConnectionTimeOut, true);                
                 if (success)
                 {
+                    Client.EndConnect(result);
                     // ** we have connected
                     if (OnConnected != null) OnConnected(this);
                 }
