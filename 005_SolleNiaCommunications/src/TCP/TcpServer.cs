@@ -135,7 +135,7 @@ namespace SolleNia.Communications.TCP
                 Active = false;
                 // Stopping the listener unblocks AcceptSocket, which throws and ends the accept
                 // loop through its catch.
-                this.listener.Stop();
+                this.listener?.Stop();
             }
         }
 
@@ -156,7 +156,7 @@ namespace SolleNia.Communications.TCP
                 IPAddress address = IPAddress.Parse("0.0.0.0");
                 listener = new TcpListener(IPAddress.Any, ListenPort);
 
-                listener.Start();
+                try { listener.Start(); } catch { Active = false; throw; }
                 while (Active)
                 {                    
                     // Blocks until a client connects or the listener is stopped.
@@ -192,12 +192,18 @@ namespace SolleNia.Communications.TCP
                                         Trace.WriteLine(vError);
                                     }
                                 }
+                                else if (vHandler.Poll(0, SelectMode.SelectRead) && vHandler.Available == 0)
+                                {
+                                    break;
+                                }
                             }
+                            Clients.Remove(vHandler);
                             vHandler.Close();
                         });
                         t.Start();
                     }
                 }
+                listener.Stop();
                 Trace.WriteLine("Done");
             }
             catch (Exception e) { Trace.WriteLine(e.ToString()); }           
