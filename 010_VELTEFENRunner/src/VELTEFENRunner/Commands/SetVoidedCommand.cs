@@ -29,7 +29,7 @@ namespace VELTEFENRunner.Commands
                 if (!_weighScreenViewModel.IsInbound)
                 {
                     // IsVoided is set only for the duration of the send. If the send throws, it
-                    // stays true until it is set again.
+                    // is cleared again in the catch block.
                     _weighScreenViewModel.IsVoided = true;
                     _weighScreenViewModel.sendWeighInfo();
                     // A null MainWindow throws after the void has already been sent.
@@ -40,6 +40,7 @@ namespace VELTEFENRunner.Commands
             }
             catch(Exception ex)
             {
+                _weighScreenViewModel.IsVoided = false;
                 _weighScreenViewModel.cli.WriteErrorLog(ex.Message.ToString(), "Set Voided Command Failed");
                 System.Diagnostics.Debug.WriteLine(ex.Message);
                 MessageBox.Show(ex.Message, "Error", MessageBoxButton.OK, MessageBoxImage.Error);
