@@ -53,7 +53,7 @@ namespace ScaleControl.Tests
         public void ScaleController_RaisesEventsFromActivatedScale()
         {
             int devicePort = Repo.FreePort();
-            using (StandIn.Python("ScaleDevice/scale_device.py", $"--port {devicePort} --weights 1000,1000,1000,1000,1000,1400,1400,1400,1400,1400 --interval 0.1"))
+            using (var device = StandIn.Python("ScaleDevice/scale_device.py", $"--port {devicePort} --weights 1000,1000,1000,1000,1000,1400,1400,1400,1400,1400 --interval 0.1"))
             using (StartApi(devicePort))
             using (var controller = new ScaleController(CompanyA))
             {
@@ -69,6 +69,10 @@ namespace ScaleControl.Tests
                 Assert.True(Wait.Until(() => { lock (weights) return weights.Contains(1000) && weights.Contains(1400); }), string.Join(",", weights));
                 Assert.Equal(ScaleState.Valid, states.First());
                 Assert.Equal(ScaleA, controller.lastReading.scale.oid);
+
+                // Activating again closes the link of the scale it replaces.
+                controller.ActivateScale(ScaleA);
+                Assert.True(Wait.Until(() => device.Output.Contains("client closed")), device.Output);
 
                 controller.DeActivateScale();
                 Assert.Equal(ScaleState.Invalid, states.Last());

@@ -72,6 +72,12 @@ namespace ScaleControl.Tests
             Assert.Equal(ScaleState.Valid, scale.State);
             port.Feed("\u0002    1234LGU\r\n");
             Assert.True(scale.UnderLoad);
+            Assert.Equal(0, scale.Weight);
+            Assert.Equal(ScaleState.Under, scale.State);
+            port.Feed("\u0002    1234LGO\r\n");
+            Assert.True(scale.OverLoad);
+            Assert.Equal(0, scale.Weight);
+            Assert.Equal(ScaleState.Over, scale.State);
         }
 
         [Fact]
@@ -91,6 +97,11 @@ namespace ScaleControl.Tests
             Assert.Equal(MagicScale.ScaleModel.Toledo, scale.Model);
             Assert.Equal(ScaleState.OutOfRange, scale.State);
             Assert.False(scale.Motion);
+            port.Feed("\u00021  002000000000\r\n");
+            Assert.Equal(ScaleState.Valid, scale.State);
+            // A Bilanciai frame whose net does not convert is marked bad, not read by the fallback.
+            port.Feed("$       9x0       100    B  \r\n");
+            Assert.Equal(-1, scale.Weight);
         }
 
         [Fact]

@@ -103,6 +103,21 @@ namespace ScaleControl.Tests
         }
 
         [Fact]
+        public void DeviceDownAtStart_RecordsTheRefusal_ThenConnectsOnceItComesUp()
+        {
+            int port = Repo.FreePort();
+            var scale = OnTcp(new GenericScale(), port);
+            scale.Start();
+            try
+            {
+                Assert.StartsWith("test: Error opening port", scale.Port.LastError);
+                using (StandIn.Python("ScaleDevice/scale_device.py", $"--port {port} --weights 700"))
+                    Assert.True(Wait.Until(() => scale.Weight == 700, 10000), "weight " + scale.Weight + " " + scale.Port.LastError);
+            }
+            finally { scale.Stop(); }
+        }
+
+        [Fact]
         public void ZeroScale_SendsCommandSequenceToDevice()
         {
             int port = Repo.FreePort();
