@@ -14,7 +14,7 @@ namespace SolleNia.Communications.Scales
         protected override void CharacterReceived(char c)
         {
             // Strips the high bit so parity-marked characters still compare as ASCII.
-            char d = (char)((int)c & 127);
+            char d = (char)(c & 127);
 
             // STX starts a new reading; only '-' and digits are kept, so decimal points are lost.
             if (d == 2) InputBuffer = ""; //first weight character received, reset weight

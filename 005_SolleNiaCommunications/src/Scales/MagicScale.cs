@@ -183,7 +183,7 @@ namespace SolleNia.Communications.Scales
                 Motion = ((status & 0x02) != 0x02);
 
                 // The same 0x04 bit then changes the state from Over to Invalid.
-                if (((byte)InputBuffer[25] & 0x04) == 0x04) State = ScaleState.Invalid;
+                if ((status & 0x04) == 0x04) State = ScaleState.Invalid;
 
                 InputBuffer = String.Empty;
             }
@@ -257,7 +257,7 @@ namespace SolleNia.Communications.Scales
                 // weight.
                 if (String.IsNullOrEmpty(InputBuffer) || (InputBuffer.Length < 10)) return;
 
-                char cFunc = (char)InputBuffer[1];
+                char cFunc = InputBuffer[1];
                 byte bStat1 = (byte)InputBuffer[2];
                 byte bStat2 = (byte)InputBuffer[3];
                 double weight = Convert.ToDouble(InputBuffer.Substring(4, 6).Trim());

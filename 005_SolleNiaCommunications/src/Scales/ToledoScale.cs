@@ -13,7 +13,7 @@ namespace SolleNia.Communications.Scales
                 // STX and LF clear the buffer, so indexes below count from the byte after STX.
                 ProcessInputBuffer();
             }            
-            else if ((c == (char)0x02) || (c == (char)'\n'))
+            else if ((c == (char)0x02) || (c == '\n'))
             {
                 InputBuffer = String.Empty;
             }
@@ -36,7 +36,7 @@ namespace SolleNia.Communications.Scales
 
                 // Layout: [0] function, [1] and [2] status, [3..8] weight; status 1 bit 0x02 means
                 // negative, 0x08 motion, 0x10 kilograms.
-                char cFunc = (char)InputBuffer[0];
+                char cFunc = InputBuffer[0];
                 byte bStat1 = (byte)InputBuffer[1];
                 byte bStat2 = (byte)InputBuffer[2];
                 double weight = Convert.ToDouble(InputBuffer.Substring(3, 6).Trim());
