@@ -28,7 +28,7 @@ namespace VELTEFENRunner.Commands
             }
             catch (Exception ex)
             {
-                _weighScreenViewModel.cli.WriteErrorLog(ex.Message.ToString(), "Failed to Cancel");
+                _weighScreenViewModel.cli.WriteErrorLog(ex.Message, "Failed to Cancel");
                 System.Diagnostics.Debug.WriteLine(ex.Message);
                 MessageBox.Show(ex.Message, "Error", MessageBoxButton.OK, MessageBoxImage.Error);
             }

@@ -35,7 +35,7 @@ namespace VELTEFENRunner.Commands
             }
             catch (Exception ex)
             {
-                cli.WriteErrorLog(ex.Message.ToString(), "Failed to disable camera button.");
+                cli.WriteErrorLog(ex.Message, "Failed to disable camera button.");
                 System.Diagnostics.Debug.WriteLine(ex.Message);
                 MessageBox.Show(ex.Message, "Error", MessageBoxButton.OK, MessageBoxImage.Error);
             }

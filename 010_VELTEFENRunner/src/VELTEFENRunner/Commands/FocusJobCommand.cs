@@ -28,7 +28,7 @@ namespace VELTEFENRunner.Commands
             }
             catch (Exception ex)
             {
-                cli.WriteErrorLog(ex.Message.ToString(), "Failed to set scale focus");
+                cli.WriteErrorLog(ex.Message, "Failed to set scale focus");
                 System.Diagnostics.Debug.WriteLine(ex.Message);
                 MessageBox.Show(ex.Message, "Error", MessageBoxButton.OK, MessageBoxImage.Error);
             }

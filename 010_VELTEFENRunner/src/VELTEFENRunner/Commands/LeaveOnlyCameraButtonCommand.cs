@@ -39,7 +39,7 @@ namespace VELTEFENRunner.Commands
             }
             catch (Exception ex)
             {
-                cli.WriteErrorLog(ex.Message.ToString(), "Failed to leave only camera button visible");
+                cli.WriteErrorLog(ex.Message, "Failed to leave only camera button visible");
                 System.Diagnostics.Debug.WriteLine(ex.Message);
                 MessageBox.Show(ex.Message, "Error", MessageBoxButton.OK, MessageBoxImage.Error);
             }

@@ -102,7 +102,7 @@ namespace VELTEFENRunner.Commands
             }
             catch (Exception ex)
             {
-                cli.WriteErrorLog(ex.Message.ToString(), "Failed to login");
+                cli.WriteErrorLog(ex.Message, "Failed to login");
                 System.Diagnostics.Debug.WriteLine(ex.Message);
                 MessageBox.Show(ex.Message, "Error", MessageBoxButton.OK, MessageBoxImage.Error);
             }

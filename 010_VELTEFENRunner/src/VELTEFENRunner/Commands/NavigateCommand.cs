@@ -33,7 +33,7 @@ namespace VELTEFENRunner.Commands
                 Mouse.OverrideCursor = null;
             } catch (Exception ex)
             {
-                cli.WriteErrorLog(ex.Message.ToString(), "Failed to change (navigate) to a different Viewmodel.");
+                cli.WriteErrorLog(ex.Message, "Failed to change (navigate) to a different Viewmodel.");
                 System.Diagnostics.Debug.WriteLine(ex.Message);
                 MessageBox.Show(ex.Message, "Error", MessageBoxButton.OK, MessageBoxImage.Error);
             }

@@ -69,7 +69,7 @@ namespace VELTEFENRunner.Commands
             }
             catch (Exception e)
             {
-                client.WriteErrorLog(e.Message.ToString(), "Failed to put a ticket InYard.");
+                client.WriteErrorLog(e.Message, "Failed to put a ticket InYard.");
                 System.Diagnostics.Debug.WriteLine(e.Message);
                 MessageBox.Show(e.Message, "Error", MessageBoxButton.OK, MessageBoxImage.Error);
             }

@@ -43,7 +43,7 @@ namespace VELTEFENRunner.Commands
             }
             catch(Exception ex)
             {
-                _weighScreenViewModel.cli.WriteErrorLog(ex.Message.ToString(), "Failed to Record, send weight either in or out");
+                _weighScreenViewModel.cli.WriteErrorLog(ex.Message, "Failed to Record, send weight either in or out");
                 Debug.WriteLine(ex.Message);
                 MessageBox.Show(ex.Message, "Error", MessageBoxButton.OK, MessageBoxImage.Error);
             }

@@ -30,7 +30,7 @@ namespace VELTEFENRunner.Commands
             }
             catch (Exception ex)
             {
-                cli.WriteErrorLog(ex.Message.ToString(), "Failed to refresh permissions");
+                cli.WriteErrorLog(ex.Message, "Failed to refresh permissions");
                 System.Diagnostics.Debug.WriteLine(ex.Message);
                 MessageBox.Show(ex.Message, "Error", MessageBoxButton.OK, MessageBoxImage.Error);
             }

@@ -29,7 +29,7 @@ namespace VELTEFENRunner.Commands
             }
             catch(Exception ex)
             {
-                weighScreenViewModel.cli.WriteErrorLog(ex.Message.ToString(), "Failed to refresh the weigh screen.");
+                weighScreenViewModel.cli.WriteErrorLog(ex.Message, "Failed to refresh the weigh screen.");
                 Debug.WriteLine(ex.Message);
                 MessageBox.Show(ex.Message, "Error", MessageBoxButton.OK, MessageBoxImage.Error);
             }

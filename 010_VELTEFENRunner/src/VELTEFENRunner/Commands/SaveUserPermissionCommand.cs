@@ -35,7 +35,7 @@ namespace VELTEFENRunner.Commands
            }
            catch(Exception ex)
             {
-                _cli.WriteErrorLog(ex.Message.ToString(), "Failed to save user permssions.");
+                _cli.WriteErrorLog(ex.Message, "Failed to save user permssions.");
                 System.Diagnostics.Debug.WriteLine(ex.Message);
                 MessageBox.Show(ex.Message, "Error", MessageBoxButton.OK, MessageBoxImage.Error);
             }

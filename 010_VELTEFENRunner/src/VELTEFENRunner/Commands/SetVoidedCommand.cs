@@ -41,7 +41,7 @@ namespace VELTEFENRunner.Commands
             catch(Exception ex)
             {
                 _weighScreenViewModel.IsVoided = false;
-                _weighScreenViewModel.cli.WriteErrorLog(ex.Message.ToString(), "Set Voided Command Failed");
+                _weighScreenViewModel.cli.WriteErrorLog(ex.Message, "Set Voided Command Failed");
                 System.Diagnostics.Debug.WriteLine(ex.Message);
                 MessageBox.Show(ex.Message, "Error", MessageBoxButton.OK, MessageBoxImage.Error);
             }

@@ -57,7 +57,7 @@ namespace VELTEFENRunner.Commands
             }
             catch(Exception ex)
             {
-                weighScreenViewModel.cli.WriteErrorLog(ex.Message.ToString(), "User permission setup on weighscreen failed");
+                weighScreenViewModel.cli.WriteErrorLog(ex.Message, "User permission setup on weighscreen failed");
                 System.Diagnostics.Debug.WriteLine(ex.Message);
                 MessageBox.Show(ex.Message, "Error", MessageBoxButton.OK, MessageBoxImage.Error);
             }

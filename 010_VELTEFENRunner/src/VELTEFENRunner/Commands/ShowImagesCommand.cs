@@ -58,7 +58,7 @@ namespace VELTEFENRunner.Commands
             {
                 // If the service call itself fails here, that exception escapes this handler and
                 // no message box appears.
-                cli.WriteErrorLog(e.Message.ToString(), "Failed to show images");
+                cli.WriteErrorLog(e.Message, "Failed to show images");
                 Debug.WriteLine(e.Message);
                 MessageBox.Show(e.Message, "Error", MessageBoxButton.OK, MessageBoxImage.Error);
             }

@@ -30,7 +30,7 @@ namespace VELTEFENRunner.Converters
                 // A new service client is created only when an error happens, so a converter that
                 // never fails opens no connection.
                 cli = new VELTEFENDataServiceClient();
-                cli.WriteErrorLog(ex.Message.ToString(), "Bool converter failed");
+                cli.WriteErrorLog(ex.Message, "Bool converter failed");
                 Debug.WriteLine(ex.Message);
                 MessageBox.Show(ex.Message, "Error", MessageBoxButton.OK, MessageBoxImage.Error);
                 return true;
@@ -50,7 +50,7 @@ namespace VELTEFENRunner.Converters
             catch (Exception ex)
             {
                 cli = new VELTEFENDataServiceClient();
-                cli.WriteErrorLog(ex.Message.ToString(), "Bool converter failed");
+                cli.WriteErrorLog(ex.Message, "Bool converter failed");
                 Debug.WriteLine(ex.Message);
                 MessageBox.Show(ex.Message, "Error", MessageBoxButton.OK, MessageBoxImage.Error);
                 return false;
