@@ -50,7 +50,7 @@ namespace SolleNia.Communications.TCP
         {
             if (Active) return;
             if (String.IsNullOrEmpty(Host)) { throw new Exception("Please specify the remote host name or IP address"); }
-            if ((Port < 1) || (Port > 65535)) { throw new Exception("Please specify a valid port number"); }
+            if ((Port < 1) || (Port > IPEndPoint.MaxPort)) { throw new Exception("Please specify a valid port number"); }
             IPAddress? vIPAddress = null;
             // DNS names resolve to their first IPv4 address; anything else must parse as a literal
             // address.

@@ -50,7 +50,7 @@ namespace SolleNia.Communications.TCP
             // Walks backwards so removing a failed client does not skip the next one.
             for (int i = Clients.Count - 1; i >= 0; i--)
             {
-                Socket o = Clients[i];              
+                Socket client = Clients[i];              
 
                 int vSize = 0;
                 int vSent = 0;
@@ -64,7 +64,7 @@ namespace SolleNia.Communications.TCP
                     // 6 left.
                     while (vSent + vSize < vBuffer.Length)
                     {
-                        vSent = o.Send(vBuffer, vSize, vBuffer.Length - vSize, SocketFlags.None);
+                        vSent = client.Send(vBuffer, vSize, vBuffer.Length - vSize, SocketFlags.None);
                         if ((vSent + vSize) < vBuffer.Length)
                         {
                             vSize = vSize + vSent; vSent = 0;
@@ -74,7 +74,7 @@ namespace SolleNia.Communications.TCP
                 catch(Exception e)
                 {
                     Trace.WriteLine(e.ToString());
-                    Clients.Remove(o);                  
+                    Clients.Remove(client);                  
                 }
             }
         }
@@ -89,20 +89,20 @@ namespace SolleNia.Communications.TCP
             byte[] vBuffer = Encoding.ASCII.GetBytes(Data);
             for (int i = Clients.Count - 1; i >= 0; i--)
             {
-                Socket o = Clients[i];
+                Socket client = Clients[i];
                              
                 int vSize = 0;
                 int vSent = 0;
 
                 try
                 {
-                    if (o.Handle == ClientId)
+                    if (client.Handle == ClientId)
                     {
                         vSize = 0;
                         vSent = 0;
                         while (vSent + vSize < vBuffer.Length)
                         {
-                            vSent = o.Send(vBuffer, vSize, vBuffer.Length - vSize, SocketFlags.None);
+                            vSent = client.Send(vBuffer, vSize, vBuffer.Length - vSize, SocketFlags.None);
                             if ((vSent + vSize) < vBuffer.Length)
                             {
                                 vSize = vSize + vSent; vSent = 0;
@@ -113,7 +113,7 @@ namespace SolleNia.Communications.TCP
                 catch (Exception e)
                 {
                     Trace.WriteLine(e.ToString());
-                    Clients.Remove(o);
+                    Clients.Remove(client);
                 }
             }
         }
@@ -153,7 +153,6 @@ namespace SolleNia.Communications.TCP
 
             try
             {               
-                IPAddress address = IPAddress.Parse("0.0.0.0");
                 listener = new TcpListener(IPAddress.Any, ListenPort);
 
                 try { listener.Start(); } catch { Active = false; throw; }
