@@ -187,11 +187,11 @@ namespace NORLANIA.VELTEFEN.ScaleControl
                 WriteErrorLog("No Scale Found with ID specified, exiting", "ActivateScale");
                 return;
             }
-            UniversalPortType _port;
+            UniversalPortType portType;
 
-            if (!Enum.TryParse(scale.portType, out _port)) _port = UniversalPortType.TCP;
-            UniversalParity _parity;
-            if (!Enum.TryParse(scale.parity, out _parity)) _parity = UniversalParity.None;
+            if (!Enum.TryParse(scale.portType, out portType)) portType = UniversalPortType.TCP;
+            UniversalParity parity;
+            if (!Enum.TryParse(scale.parity, out parity)) parity = UniversalParity.None;
             WriteInfoLog("Magic Scale Data:", "Magic Scale");
 
             if (magicScale != null)
@@ -220,11 +220,11 @@ namespace NORLANIA.VELTEFEN.ScaleControl
             WriteInfoLog("magicScale.Port.Host:" + scale.hostName, "Universal Port");
             magicScale.Port.Port = scale.port;
             WriteInfoLog("magicScale.Port.port:" + scale.port.ToString(), "Universal Port");
-            magicScale.Port.PortType = _port;
+            magicScale.Port.PortType = portType;
             WriteInfoLog("magicScale.Port.portType:" + scale.portType, "Universal Port");
 
             magicScale.Port.Baud = scale.baudRate;
-            magicScale.Port.Parity = _parity;
+            magicScale.Port.Parity = parity;
             magicScale.Port.DataBits = scale.dataBits;
 
             magicScale.Port.ListenPort = scale.listenPort;

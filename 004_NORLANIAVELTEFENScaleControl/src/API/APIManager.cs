@@ -67,18 +67,18 @@ namespace NORLANIA.VELTEFEN.ScaleControl.API
                 // last path segment of apiUrl is replaced.
                 client.BaseAddress = new Uri(cData.apiUrl);
                 string url = ApiMethod + qsParams;
-                Task<HttpResponseMessage> getTask;
+                Task<HttpResponseMessage> requestTask;
                 if (action == HTTPVerb.Get)
-                    getTask = client.GetAsync(url);
+                    requestTask = client.GetAsync(url);
                 else
-                    getTask = client.PostAsync(url, content);
+                    requestTask = client.PostAsync(url, content);
 
-                getTask.Wait();
+                requestTask.Wait();
 
-                HttpResponseMessage responseLogin = getTask.Result;
-                if (responseLogin.IsSuccessStatusCode)
+                HttpResponseMessage response = requestTask.Result;
+                if (response.IsSuccessStatusCode)
                 {
-                    Task<string> result = responseLogin.Content.ReadAsStringAsync();
+                    Task<string> result = response.Content.ReadAsStringAsync();
                     result.Wait();
                     request.strResults = result.Result;
                     Trace.WriteLine(request.strResults);
@@ -101,7 +101,7 @@ namespace NORLANIA.VELTEFEN.ScaleControl.API
                 }
                 else
                 {
-                    throw new Exception($"HTTP {action} Failed. Status: {responseLogin.StatusCode} - {responseLogin.ReasonPhrase}");
+                    throw new Exception($"HTTP {action} Failed. Status: {response.StatusCode} - {response.ReasonPhrase}");
                 }
 
             }
