@@ -369,16 +369,16 @@ Partial Public Class Main
     Private Shared Sub CaricaProgrammi(InstalledPrograms As List(Of InstalledProgram))
         Try
             If InstalledPrograms IsNot Nothing Then
-                Dim currentrow As String
+                Dim nomeMacchina As String
                 ' MacchinaSelezionata must be set before this call. If it is Nothing, TrimEnd
                 ' throws and the Catch below logs the translated message.
-                currentrow = MacchinaSelezionata.TrimEnd
+                nomeMacchina = MacchinaSelezionata.TrimEnd
                 Dim Rwork As String = AppDomain.CurrentDomain.BaseDirectory & "\tmp\"
                 If Not (System.IO.Directory.Exists(Rwork)) Then System.IO.Directory.CreateDirectory(Rwork)
                 Dim rout As String = AppDomain.CurrentDomain.BaseDirectory & "\out\"
                 If Not (System.IO.Directory.Exists(rout)) Then System.IO.Directory.CreateDirectory(rout)
                 Dim NF As String
-                NF = CreaNomeFile(currentrow, "PRG--", "")
+                NF = CreaNomeFile(nomeMacchina, "PRG--", "")
                 Dim filename As String = Rwork & NF
                 For iNames As Integer = 0 To InstalledPrograms.Count - 1
                     Dim programma As String = PreparaStringaDB(InstalledPrograms(iNames).DisplayName)
@@ -412,7 +412,7 @@ Partial Public Class Main
                 Next
                 ' The count is the size of the list, not the number of entries written, so it
                 ' stays the same after a cancellation.
-                ScriviTxt("INFO| PRG: Count " & InstalledPrograms.Count & " - " & currentrow, "RegInfo")
+                ScriviTxt("INFO| PRG: Count " & InstalledPrograms.Count & " - " & nomeMacchina, "RegInfo")
                 If System.IO.File.Exists(filename) Then
                     ' File.Move fails when the target exists. An existing out file is therefore
                     ' overwritten by a copy, and the work file is deleted after.

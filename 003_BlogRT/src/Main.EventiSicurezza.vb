@@ -48,9 +48,8 @@ Partial Public Class Main
             Dim RecordId As String = SafeGet(Function() CStr(record.RecordId), "0", "RecordId")
 
             Dim originedominio As String = String.Empty
-            Dim originaccount As String = String.Empty
-            Dim originid As String = String.Empty
-            Dim orginhost As String = String.Empty
+            Dim origineAccount As String = String.Empty
+            Dim origineId As String = String.Empty
             Dim destaccont As String = String.Empty
             Dim destdominio As String = String.Empty
             Dim destid As String = String.Empty
@@ -67,16 +66,14 @@ Partial Public Class Main
                 ' Property indexes follow the 4688 record layout. A missing index is handled by
                 ' GetPropertySafe rather than throwing.
                 If record.Id = 4688 Then
-                    orginhost = GetPropertySafe(record.Properties, 0, IdEvento)
-                    originid = GetPropertySafe(record.Properties, 1, IdEvento)
+                    origineId = GetPropertySafe(record.Properties, 0, IdEvento)
+                    origineAccount = GetPropertySafe(record.Properties, 1, IdEvento)
                     originedominio = GetPropertySafe(record.Properties, 2, IdEvento)
                     IdAccesso = GetPropertySafe(record.Properties, 4, IdEvento)
                     processofile = GetPropertySafe(record.Properties, 5, IdEvento) 'processo path
                     processoid = GetPropertySafe(record.Properties, 7, IdEvento) 'id processo
                     commandline = GetPropertySafe(record.Properties, 8, IdEvento)
                     Token = GetPropertySafe(record.Properties, 6, IdEvento)
-
-                    originaccount = processofile
 
                     destaccont = GetPropertySafe(record.Properties, 9, IdEvento)
                     destutente = GetPropertySafe(record.Properties, 10, IdEvento)
@@ -86,12 +83,11 @@ Partial Public Class Main
                     CreazioneNome = GetPropertySafe(record.Properties, 14, IdEvento)
                 ElseIf record.Id = 4689 Then
                     ' 4689 has a shorter layout, so the target and creator fields stay empty.
-                    orginhost = GetPropertySafe(record.Properties, 0, IdEvento)
-                    originid = GetPropertySafe(record.Properties, 1, IdEvento)
+                    origineId = GetPropertySafe(record.Properties, 0, IdEvento)
+                    origineAccount = GetPropertySafe(record.Properties, 1, IdEvento)
                     originedominio = GetPropertySafe(record.Properties, 2, IdEvento)
                     processoid = GetPropertySafe(record.Properties, 5, IdEvento) 'id processo
                     processofile = GetPropertySafe(record.Properties, 6, IdEvento) 'processo path
-                    originaccount = processofile
 
                     destaccont = String.Empty
                     destdominio = String.Empty
@@ -119,12 +115,12 @@ Partial Public Class Main
                 .Origine = Origine,
                 .NomeLog = nomeLog,
                 .OrigineDominio = originedominio,
-                .OrigineAccount = originid,
-                .OrigineID = orginhost,
+                .OrigineAccount = origineAccount,
+                .OrigineID = origineId,
                 .IdAccesso = IdAccesso,
                 .ProcessoId = processoid, 'processo
                 .ProcessoNome = processofile,
-                .ProcessoEseguibile = originaccount,
+                .ProcessoEseguibile = processofile,
                 .CreazioneId = CreazioneId,
                 .CreazioneNome = CreazioneNome,
                 .Token = Token,
@@ -174,8 +170,7 @@ Partial Public Class Main
         End Try
     End Sub
     Private Shared Function FiltraEvento(evento As LogEventData, record As EventRecord) As Boolean
-        Dim ok As Boolean
-        Dim bloccaEvento As Boolean = False
+        Dim tieniEvento As Boolean = False
         ' This is a lowercased copy with spaces and tabs removed, used only for exception
         ' matching. evento.Message keeps its original text.
         Dim message As String = LCase(evento.Message.Replace(" ", "").Replace(vbTab, ""))
@@ -187,23 +182,23 @@ Partial Public Class Main
             evento.Origine = SafeGet(Function() record.Properties(18).Value.ToString(), "")
         End If
 
-        bloccaEvento = IsLoginEvent(evento.IdEvento)
+        tieniEvento = IsLoginEvent(evento.IdEvento)
         ' Only 4624 and 4634 with these logon types are dropped at this point, and CercaEccezioni
         ' below can still change that.
-        If evento.IdEvento = "4624" Or evento.IdEvento = "4634" Then If {3, 4, 5, 6, 8}.Contains(evento.LogonType) Then bloccaEvento = False
+        If evento.IdEvento = "4624" Or evento.IdEvento = "4634" Then If {3, 4, 5, 6, 8}.Contains(evento.LogonType) Then tieniEvento = False
 
-        bloccaEvento = CercaEccezioni(evento.IdEvento, evento.UserLog, 0, evento.ccat, message, bloccaEvento)
+        tieniEvento = CercaEccezioni(evento.IdEvento, evento.UserLog, 0, evento.ccat, message, tieniEvento)
 
         'if computer accede ad una risorsa lasciamo questo evento
-        If evento.IdEvento = "4634" And evento.LogonType = 3 Then bloccaEvento = False 'era lasciato
+        If evento.IdEvento = "4634" And evento.LogonType = 3 Then tieniEvento = False 'era lasciato
         'LOGIN FALLITO - moto di accesso errato
-        If evento.IdEvento = "4625" AndAlso evento.Message.Contains("86400") Then bloccaEvento = False
+        If evento.IdEvento = "4625" AndAlso evento.Message.Contains("86400") Then tieniEvento = False
         'evento di non rilevanza per noi
-        If evento.IdEvento = "1102" And evento.UserLog = "%2" Then bloccaEvento = False 'log clearing - information - rumore 
+        If evento.IdEvento = "1102" And evento.UserLog = "%2" Then tieniEvento = False 'log clearing - information - rumore 
 
         'riabilita questi eventi
         If evento.IdEvento = "4719" Or evento.IdEvento = "4659" Or
-            evento.IdEvento = "4740" Or evento.IdEvento = "4647" Then bloccaEvento = True
+            evento.IdEvento = "4740" Or evento.IdEvento = "4647" Then tieniEvento = True
 
         If {"4663", "4656", "4670", "4659"}.Contains(evento.IdEvento) Then
             evento.ccat = "File System"
@@ -223,9 +218,9 @@ Partial Public Class Main
             ' cartelleList keeps all file events, otherwise the path must contain one of the
             ' entries, compared without case.
             If cartelleList.Count > 0 Then  'verifica lista aree interesse enumerate in files.ini
-                bloccaEvento = cartelleList.Any(Function(c) filePath.ToLower.Contains(c.ToLower))
+                tieniEvento = cartelleList.Any(Function(c) filePath.ToLower.Contains(c.ToLower))
             Else
-                bloccaEvento = True 'allora le legge tutte
+                tieniEvento = True 'allora le legge tutte
             End If
 
             ' Removable access is dropped outright when USB tracking is off, before the explorer
@@ -235,12 +230,12 @@ Partial Public Class Main
             End If
 
             '****** eccezioni
-            If evento.IdEvento = "4663" AndAlso accessmask = "%%1538" AndAlso processPath.ToLower.Contains("explorer.exe") Then bloccaEvento = False 'Readdata / listdirectory 
-            If evento.IdEvento = "4663" AndAlso accessmask = "%%4416" AndAlso processPath.ToLower.Contains("explorer.exe") Then bloccaEvento = False 'readattributes
-            If evento.IdEvento = "4656" AndAlso accessmask = "%%1538" AndAlso processPath.ToLower.Contains("explorer.exe") Then bloccaEvento = False 'Readdata / listdirectory 
+            If evento.IdEvento = "4663" AndAlso accessmask = "%%1538" AndAlso processPath.ToLower.Contains("explorer.exe") Then tieniEvento = False 'Readdata / listdirectory 
+            If evento.IdEvento = "4663" AndAlso accessmask = "%%4416" AndAlso processPath.ToLower.Contains("explorer.exe") Then tieniEvento = False 'readattributes
+            If evento.IdEvento = "4656" AndAlso accessmask = "%%1538" AndAlso processPath.ToLower.Contains("explorer.exe") Then tieniEvento = False 'Readdata / listdirectory 
 
             ' Names ending in $ are computer accounts.
-            If evento.UserLog.EndsWith("$") Or evento.UserLog.ToUpper = "SYSTEM" Then bloccaEvento = False 'rumore, non Useridevento = account computer 
+            If evento.UserLog.EndsWith("$") Or evento.UserLog.ToUpper = "SYSTEM" Then tieniEvento = False 'rumore, non Useridevento = account computer 
         End If
 
         If evento.IdEvento = "6416" Then
@@ -250,31 +245,30 @@ Partial Public Class Main
             If {"USB", "DiskDrive", "SmartCardReader"}.Contains(dev) Then
                 evento.Tipo = dev
                 evento.Origine = New String(GetPropertySafe(record.Properties, 5, evento.IdEvento).Take(50).ToArray())
-                bloccaEvento = True
+                tieniEvento = True
             Else
-                bloccaEvento = False
+                tieniEvento = False
             End If
         End If
 
         Dim procName As String = System.IO.Path.GetFileName(evento.ProcessoNome).ToLower
-        If {"dfsrs.exe", "dfsr.exe", "winreupdateinstaller.exe"}.Contains(procName) Then bloccaEvento = False
+        If {"dfsrs.exe", "dfsr.exe", "winreupdateinstaller.exe"}.Contains(procName) Then tieniEvento = False
         ' This is a substring test on the file name, so an empty entry in processiList would drop
         ' every event.
-        If processiList.Any(Function(x) procName.Contains(x)) Then bloccaEvento = False
+        If processiList.Any(Function(x) procName.Contains(x)) Then tieniEvento = False
 
 
         'non ha senso tracciare utenze di sistema come dwm 
         If evento.UserLog <> String.Empty AndAlso (evento.UserLog.ToLower().Contains("dwm") _
             Or evento.UserLog.ToLower().Contains("umfd")) Then
             evento.UserLog = ""
-            bloccaEvento = False
+            tieniEvento = False
         End If
 
         ' True means the event is buffered and written, False means it is dropped. Later
         ' assignments above override earlier ones, so the order of these checks is the filter's
         ' rule set.
-        ok = bloccaEvento
-        Return ok
+        Return tieniEvento
     End Function
     ''' <summary>
     ''' Any exception from the getter is logged with the context label and replaced by the default.
@@ -332,13 +326,13 @@ Partial Public Class Main
 
             For Each evento In bufferEventi
                 Try
-                    Dim mWeek As Integer = 0
+                    Dim mese As Integer = 0
                     Dim mYear As Integer = 0
                     Dim Week As Integer = 0
                     Dim Day As Integer = 0
                     Dim d As DateTime = evento.DataOra
                     Try
-                        mWeek = d.Month
+                        mese = d.Month
                         mYear = d.Year
                         ' With FirstDay, the week holding January 1 is week 1 even if it has a
                         ' single day, and the next Monday starts week 2.
@@ -383,7 +377,7 @@ Partial Public Class Main
                         VaieCripta(evento.IdEvento, evento.ccat, evento.Tipo, evento.Origine,
                                         evento.PC, evento.UserLog, d.ToString("yyyy-MM-dd HH:mm:ss"),
                                         evento.Message, evento.NomeLog, "1", "0", "",
-                                        IfNull(evento.IdAccesso, ""), mWeek, mYear, Week, Day, evento.RecordId, IfNull(evento.CorrelationId, "N/A"), evento.LogonType, fileXmllog)
+                                        IfNull(evento.IdAccesso, ""), mese, mYear, Week, Day, evento.RecordId, IfNull(evento.CorrelationId, "N/A"), evento.LogonType, fileXmllog)
                         eseguiMove = True
                     End If
 

@@ -222,7 +222,7 @@ Partial Public Class Main
             WInfos.BIOS_Version = String.Empty
 
             Dim WMITipoMacchina As String
-            Dim WMIDataUltimoReboot As Long
+            Dim spazioLiberoGB As Long
             Dim versAgent As String
             ' Any WMI failure is only logged. The file is still written with whichever fields were
             ' filled before the failure.
@@ -255,10 +255,10 @@ Partial Public Class Main
                     End Sub, 30)
 
                 ' Query 3: Win32_NetworkAdapterConfiguration
-                Dim queryMem As New System.Management.ObjectQuery("SELECT * FROM Win32_NetworkAdapterConfiguration WHERE IPEnabled = True")
-                EseguiWmiQuery(scope, queryMem, "Win32_NetworkAdapterConfiguration",
-                    Sub(mObjMem)
-                        FillInfoFromNetworkAdapter(mObjMem, WInfos)
+                Dim queryRete As New System.Management.ObjectQuery("SELECT * FROM Win32_NetworkAdapterConfiguration WHERE IPEnabled = True")
+                EseguiWmiQuery(scope, queryRete, "Win32_NetworkAdapterConfiguration",
+                    Sub(mObjRete)
+                        FillInfoFromNetworkAdapter(mObjRete, WInfos)
                     End Sub, 30)
 
                 ' Query 4: Win32_BIOS
@@ -279,22 +279,22 @@ Partial Public Class Main
             WMITipoMacchina = String.Empty
             ' Defaults are set before the Try, so a failure leaves "", 0 and "" for the values not
             ' yet read.
-            WMIDataUltimoReboot = 0
+            spazioLiberoGB = 0
             versAgent = String.Empty
             ' All three steps share one Try. If CaricaInfoDisco throws, versAgent is never read
             ' and stays empty. PrendiTipoMacchina catches its own errors and returns "ND".
             Try
                 'Prendo il Tipo Macchina
                 WMITipoMacchina = PrendiTipoMacchina(m_PC)
-                'Prendo la Data dell'ultimo reboot
-                WMIDataUltimoReboot = CaricaInfoDisco(m_PC, "", "")
+                'Prendo lo spazio libero su disco
+                spazioLiberoGB = CaricaInfoDisco(m_PC, "", "")
                 'Prendo la versione dell'Agent
                 versAgent = Application.ProductVersion
             Catch ex As Exception
                 Globals.ScriviTxt("ERR| PrendiVariabiliWmi: " & ex.Message, "RegInfo")
             End Try
             ScriviInfoWindows(m_PC, WInfos.SO, WInfos.SP, WInfos.CPU, WInfos.MAC, WInfos.BIOS_Version,
-                              WMITipoMacchina, WMIDataUltimoReboot, versAgent, temppathxml)
+                              WMITipoMacchina, spazioLiberoGB, versAgent, temppathxml)
             Globals.ScriviTxt("INFO| Client:" & versAgent & " - " & m_PC, "RegInfo")
 
             If System.IO.File.Exists(temppathxml) Then

@@ -75,7 +75,7 @@ Partial Public Class Main
     ''' Only EventLogRecord instances are processed, and anything else is ignored. Every exception
     ''' is logged and swallowed, so one bad record never stops the read loop.
     ''' </summary>
-    Private Shared Sub ProcessaEvento(eventInstance As EventRecord, Tipo As String)
+    Private Shared Sub ProcessaEvento(eventInstance As EventRecord, nomeLog As String)
         Try
             Dim eventLogRecord As EventLogRecord = TryCast(eventInstance, EventLogRecord)
             If eventLogRecord IsNot Nothing Then
@@ -256,7 +256,7 @@ Partial Public Class Main
 
                     If IsLogin Then PrendiLog = True
 
-                    If Tipo.ToLower = "security" Then
+                    If nomeLog.ToLower = "security" Then
                         'Sistema con Login e logoff
 
                         If EventId <> "4624" Then
@@ -264,7 +264,7 @@ Partial Public Class Main
                             ' IsLoginEvent, overriding the value set from IsLogin above.
                             PrendiLog = IsLoginEvent(EventId)
 
-                            If Tipo.ToLower <> "security" Then
+                            If nomeLog.ToLower <> "security" Then
                                 IsLogin = True
                             End If
                         End If
@@ -297,7 +297,7 @@ Partial Public Class Main
                     Dim ProcessoEseguibile As String = String.Empty
                     Dim OrigineDominio As String = String.Empty
                     Dim OrigineAccount As String = String.Empty
-                    Dim logonguid As String = String.Empty
+                    Dim idLogon As String = String.Empty
 
                     Dim targetuser As String = String.Empty
                     Dim targetdomain As String = String.Empty
@@ -307,7 +307,7 @@ Partial Public Class Main
                     Dim Processoname As String = String.Empty
                     Dim ProcessoNomeCompleto As String = String.Empty
                     Dim processocreatore As String = String.Empty
-                    Dim usercreatore As String = String.Empty
+                    Dim nomeProcessoCreatore As String = String.Empty
 
                     If EventId = "4688" OrElse EventId = "4689" Then
                         IsTracking = True
@@ -335,8 +335,8 @@ Partial Public Class Main
                         targetaccount = CercaInMessaggio(Messaggio, "nomeaccount:", ":")
                         If String.IsNullOrEmpty(targetaccount) Then targetaccount = CercaInMessaggio(Messaggio, "accountname:", ":")
 
-                        logonguid = CercaInMessaggio(Messaggio, "idaccesso:", ":")
-                        If String.IsNullOrEmpty(logonguid) Then logonguid = CercaInMessaggio(Messaggio, "logonid:", ":")
+                        idLogon = CercaInMessaggio(Messaggio, "idaccesso:", ":")
+                        If String.IsNullOrEmpty(idLogon) Then idLogon = CercaInMessaggio(Messaggio, "logonid:", ":")
 
 
                         ProcessoId = CercaInMessaggio(Messaggio, "idnuovoprocesso:", ":")
@@ -365,10 +365,10 @@ Partial Public Class Main
                         processocreatore = CercaInMessaggio(Messaggio, "idprocessocreatore:", ":")
                         If String.IsNullOrEmpty(processocreatore) Then processocreatore = CercaInMessaggio(Messaggio, "creatorprocessid:", ":")
 
-                        usercreatore = CercaInMessaggio(Messaggio, "nomeprocessocreatore:", ":")
-                        If String.IsNullOrEmpty(usercreatore) Then usercreatore = CercaInMessaggio(Messaggio, "creatorprocessname:", ":")
+                        nomeProcessoCreatore = CercaInMessaggio(Messaggio, "nomeprocessocreatore:", ":")
+                        If String.IsNullOrEmpty(nomeProcessoCreatore) Then nomeProcessoCreatore = CercaInMessaggio(Messaggio, "creatorprocessname:", ":")
 
-                        If Not String.IsNullOrEmpty(usercreatore) Then
+                        If Not String.IsNullOrEmpty(nomeProcessoCreatore) Then
                             Dim pathcreatore As String = GetStringaLeft(ProcessoNomeCompleto, "\")
                         End If
 
@@ -412,22 +412,22 @@ Partial Public Class Main
                     End If
 
                     'filtro processi errati
-                    Dim Account As String = ProcessoNomeCompleto
+                    Dim nomeEseguibile As String = ProcessoNomeCompleto
 
-                    If Not String.IsNullOrWhiteSpace(Account) Then
+                    If Not String.IsNullOrWhiteSpace(nomeEseguibile) Then
                         ' Only the lowercased file name is kept. The comparison with processiList
                         ' below is exact, so entries must be lowercase file names like "dfsr.exe".
-                        Account = Path.GetFileName(Account).ToLower()
+                        nomeEseguibile = Path.GetFileName(nomeEseguibile).ToLower()
                     End If
 
                     Dim nomeeseg As String
 
-                    If Account <> "" Then
+                    If nomeEseguibile <> "" Then
                         nomeeseg = EstraiNomeEseguibile(Messaggio).ToLower()
                     End If
 
-                    If Account = "dfsrs.exe" OrElse Account = "dfsr.exe" OrElse Account = "winreupdateinstaller.exe" Then PrendiLog = False
-                    If processiList.Any(Function(x) x = Account) Then
+                    If nomeEseguibile = "dfsrs.exe" OrElse nomeEseguibile = "dfsr.exe" OrElse nomeEseguibile = "winreupdateinstaller.exe" Then PrendiLog = False
+                    If processiList.Any(Function(x) x = nomeEseguibile) Then
                         PrendiLog = False
                     End If
 
@@ -543,7 +543,7 @@ Partial Public Class Main
                             .TargetUtente = TargetID,
                             .TargetDominio = targetdomain,
                             .TargetAccount = targetaccount,
-                            .TargetID = logonguid,
+                            .TargetID = idLogon,
                             .RecordId = IDLong.ToString,
                             .Filename = ""
                         }
@@ -587,7 +587,7 @@ Partial Public Class Main
 
     End Function
 
-    Public Shared Sub ScriviXml(id As String, cat As String, tipo As String, orig As String, pc As String, utente As String, d As Date, mess As String, nome As String, IsLogin As Byte, IsAdmin As Byte, NomeAdmin As String, idaccesso As String, EventRecord As String, cID As String, lType As Integer, name As String)
+    Public Shared Sub ScriviXml(id As String, cat As String, tipo As String, orig As String, pc As String, utente As String, d As Date, mess As String, nome As String, IsLogin As Byte, IsAdmin As Byte, NomeAdmin As String, idaccesso As String, EventRecord As String, cID As String, lType As Integer, fname As String)
         ' In a .NET custom format, ":" becomes the culture's time separator. The Replace turns a
         ' result like "14.05.09" back into "14:05:09".
         Dim dat As String = Format(d, "yyyy-MM-dd HH:mm:ss").ToString().Replace(".", ":")
@@ -601,7 +601,7 @@ Partial Public Class Main
 
         ' The origin is cut to its first 50 characters, and the date is passed as preformatted
         ' text with its month, year, week and day parts.
-        VaieCripta(id, cat, tipo, Left(orig, 50), pc, utente, dat, mess, nome, CStr(IsLogin), CStr(IsAdmin), NomeAdmin, idaccesso, mese, anno, settimana, giono, EventRecord, cID, lType, name)
+        VaieCripta(id, cat, tipo, Left(orig, 50), pc, utente, dat, mess, nome, CStr(IsLogin), CStr(IsAdmin), NomeAdmin, idaccesso, mese, anno, settimana, giono, EventRecord, cID, lType, fname)
 
     End Sub
 

@@ -277,7 +277,7 @@ Partial Public Class Main
             ' stay inside it.
             Using record As EventRecord = e.EventRecord
                 ' === Variabili di supporto ===
-                Dim guid As String = record.Id.ToString()
+                Dim idEvento As String = record.Id.ToString()
                 Dim user As String = String.Empty
                 Dim hostname As String = String.Empty
                 Dim CodeProvider As String = String.Empty
@@ -290,7 +290,7 @@ Partial Public Class Main
 
                 ' The ID is compared as a string after ToString, so the cases must be written as
                 ' "307", "310" and "305".
-                Select Case guid
+                Select Case idEvento
 
 
                     Case "307" ' Stampa completata: utente, host, stampante, driver, pagine stampate, documento
@@ -314,8 +314,8 @@ Partial Public Class Main
                     Case "305"
                         ChiaveEsito = Traduzioni.Traduci("ideventi.305", m_LinguaAttiva)
                         user = ""
-                        hostname = GetPropertySafe(record.Properties, 1, guid)
-                        EventInfo = GetPropertySafe(record.Properties, 3, guid)
+                        hostname = GetPropertySafe(record.Properties, 1, idEvento)
+                        EventInfo = GetPropertySafe(record.Properties, 3, idEvento)
                 End Select
 
                 ' === Creazione XML ===
@@ -376,7 +376,7 @@ Partial Public Class Main
             If e.EventRecord Is Nothing Then Return
             Using record As EventRecord = e.EventRecord
                 ' === Variabili di supporto ===
-                Dim guid As String = record.Id.ToString()
+                Dim idEvento As String = record.Id.ToString()
                 Dim formatted As String = record.FormatDescription()
                 Dim user As String = String.Empty
                 Dim hostName As String = String.Empty
@@ -388,7 +388,7 @@ Partial Public Class Main
                 Dim EventType As String = String.Empty
                 Dim Code As Byte = 0 ' Esito--> Sucess
 
-                If guid = "4103" Then
+                If idEvento = "4103" Then
                     ' SequenceNumber indica il numero della riga di comando eseguita nella console
                     ' Nella descrizione mette il comando eseguito
                     ' Per il "true description" non possiamo usare record.FormatDescription().
@@ -422,7 +422,7 @@ Partial Public Class Main
                     ' Left keeps at most 50 characters; shorter or empty names pass unchanged.
                     EventType = Left(commandName, 50)
 
-                ElseIf guid = "4104" Then
+                ElseIf idEvento = "4104" Then
                     ' Progressive n° di righe eseguite    ' ScriptBlock Text    ' ha come ID il GUID
                     ' modo per analizzare un file eseguito su MS prompt di comando
 
@@ -601,12 +601,12 @@ Partial Public Class Main
                                threatName, pathThreat, severity, categoryName, signatureVersion, engineVersion, processName, errorDescription)
 
             ' Copia nella cartella out e cancella originale
-            Dim destFolder As String = Path.Combine(fullOutDef, fileNameDef)
-            If File.Exists(destFolder) Then
-                File.Copy(fullPathDef, destFolder, overwrite:=True)
+            Dim destFile As String = Path.Combine(fullOutDef, fileNameDef)
+            If File.Exists(destFile) Then
+                File.Copy(fullPathDef, destFile, overwrite:=True)
                 SafeDelete(fullPathDef)
             Else
-                File.Move(fullPathDef, destFolder)
+                File.Move(fullPathDef, destFile)
             End If
         Catch ex As Exception
             ScriviTxt("ERR| Defender_OnEventRecordWritten error: " & ex.Message, "RegDefender")

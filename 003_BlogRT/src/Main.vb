@@ -33,14 +33,14 @@ Partial Public Class Main
             If m_pathSplashTopRemote <> "" Then
                 Dim percorsoLog As String = m_pathSplashTopRemote
                 If File.Exists(m_pathSplashTopRemote) Then
-                    Using MyFileStream As New FileIO.TextFieldParser(percorsoLog)
+                    Using parser As New FileIO.TextFieldParser(percorsoLog)
                         ' ReadLine returns the raw line, so no field widths are needed for this
                         ' parser.
-                        MyFileStream.TextFieldType = Microsoft.VisualBasic.FileIO.FieldType.FixedWidth
-                        Do Until MyFileStream.EndOfData
+                        parser.TextFieldType = Microsoft.VisualBasic.FileIO.FieldType.FixedWidth
+                        Do Until parser.EndOfData
 
                             Try
-                                Dim MyCurrentLine As String = MyFileStream.ReadLine()
+                                Dim MyCurrentLine As String = parser.ReadLine()
                                 Dim pData As String = GetStringaLeft(GetStringa(MyCurrentLine, "[").TrimEnd, ">")
                                 ' The date built from the line has no year, so every entry gets
                                 ' the year of the log file's last write time.
@@ -88,16 +88,16 @@ Partial Public Class Main
 
                                 ' This is the millisecond of the current clock, not a value taken
                                 ' from the log entry.
-                                Dim mysec As String = Date.Now.Millisecond.ToString
+                                Dim millisecondi As String = Date.Now.Millisecond.ToString
                                 If bWrite = True Then
                                     If Action = 0 Then
-                                        ScriviXml("ST0", "SplashTop", "8", m_pcStream, m_PC, m_user, CType(pDataPrec, Date), NewLine, "Login: SplashTop Client", 1, 0, "", m_user, mysec, "", -1, tempxml)
+                                        ScriviXml("ST0", "SplashTop", "8", m_pcStream, m_PC, m_user, CType(pDataPrec, Date), NewLine, "Login: SplashTop Client", 1, 0, "", m_user, millisecondi, "", -1, tempxml)
                                     Else
                                         If Action = 1 Then
-                                            ScriviXml("ST1", "SplashTop", "8", m_pcStream, m_PC, m_user, CType(pDataPrec, Date), NewLine, "Login: SplashTop Client", 1, 0, "", m_user, mysec, "", -1, tempxml)
+                                            ScriviXml("ST1", "SplashTop", "8", m_pcStream, m_PC, m_user, CType(pDataPrec, Date), NewLine, "Login: SplashTop Client", 1, 0, "", m_user, millisecondi, "", -1, tempxml)
                                         Else
                                             If Action = 2 Then
-                                                ScriviXml("ST2", "SplashTop", "8", m_pcStream, m_PC, m_user, CType(pDataPrec, Date), NewLine, "Logoff: SplashTop Client", 1, 0, "", m_user, mysec, "", -1, tempxml)
+                                                ScriviXml("ST2", "SplashTop", "8", m_pcStream, m_PC, m_user, CType(pDataPrec, Date), NewLine, "Logoff: SplashTop Client", 1, 0, "", m_user, millisecondi, "", -1, tempxml)
                                             End If
                                         End If
                                     End If
@@ -115,7 +115,7 @@ Partial Public Class Main
                                 ScriviTxt("ERR| SplashTop: " & ex.Message, "RegRemote")
                             End Try
                         Loop
-                        MyFileStream.Close()
+                        parser.Close()
                         If File.Exists(tempxml) Then
                             ' The file is moved when the name is free. Otherwise the existing out
                             ' file is overwritten and the temporary file removed.
@@ -180,12 +180,12 @@ Partial Public Class Main
             If m_pathSplashTopRemote <> "" Then
                 Dim percorsoLog As String = m_pathSplashTopRemote
                 If File.Exists(m_pathSplashTopRemote) Then
-                    Using MyFileStream As New FileIO.TextFieldParser(percorsoLog)
-                        MyFileStream.TextFieldType = Microsoft.VisualBasic.FileIO.FieldType.FixedWidth
-                        Do Until MyFileStream.EndOfData
+                    Using parser As New FileIO.TextFieldParser(percorsoLog)
+                        parser.TextFieldType = Microsoft.VisualBasic.FileIO.FieldType.FixedWidth
+                        Do Until parser.EndOfData
 
                             Try
-                                Dim MyCurrentLine As String = MyFileStream.ReadLine()
+                                Dim MyCurrentLine As String = parser.ReadLine()
                                 Dim pData As String = GetStringaLeft(GetStringa(MyCurrentLine, "[").TrimEnd, ">")
                                 Dim yr As String = (IO.File.GetLastWriteTime(m_pathSplashTopRemote)).Year
                                 Dim mm As String = GetStringa(pData, " ")
@@ -232,16 +232,16 @@ Partial Public Class Main
                                     Action = 2
                                 End If
 
-                                Dim mysec As String = Date.Now.Millisecond.ToString
+                                Dim millisecondi As String = Date.Now.Millisecond.ToString
                                 If bWrite = True Then
                                     If Action = 0 Then
-                                        ScriviXml("ST0", "SplashTop", "8", m_pcStream, m_PC, m_user, CType(pDataPrec, Date), NewLine, "Login: SplashTop", 1, 0, "", m_user, mysec, "", -1, tempxml)
+                                        ScriviXml("ST0", "SplashTop", "8", m_pcStream, m_PC, m_user, CType(pDataPrec, Date), NewLine, "Login: SplashTop", 1, 0, "", m_user, millisecondi, "", -1, tempxml)
                                     Else
                                         If Action = 1 Then
-                                            ScriviXml("ST1", "SplashTop", "8", m_pcStream, m_PC, m_user, CType(pDataPrec, Date), NewLine, "Login: SplashTop", 1, 0, "", m_user, mysec, "", -1, tempxml)
+                                            ScriviXml("ST1", "SplashTop", "8", m_pcStream, m_PC, m_user, CType(pDataPrec, Date), NewLine, "Login: SplashTop", 1, 0, "", m_user, millisecondi, "", -1, tempxml)
                                         Else
                                             If Action = 2 Then
-                                                ScriviXml("ST2", "SplashTop", "8", m_pcStream, m_PC, m_user, CType(pDataPrec, Date), NewLine, "Logoff: SplashTop", 1, 0, "", m_user, mysec, "", -1, tempxml)
+                                                ScriviXml("ST2", "SplashTop", "8", m_pcStream, m_PC, m_user, CType(pDataPrec, Date), NewLine, "Logoff: SplashTop", 1, 0, "", m_user, millisecondi, "", -1, tempxml)
                                             End If
                                         End If
                                     End If
@@ -256,7 +256,7 @@ Partial Public Class Main
                                 ScriviTxt("ERR| SplashTop: " & ex.Message, "RegRemote")
                             End Try
                         Loop
-                        MyFileStream.Close()
+                        parser.Close()
                         If File.Exists(tempxml) Then
                             If Not File.Exists(pathout & NomeNewXml) Then
                                 File.Move(tempxml, pathout & NomeNewXml)
@@ -325,7 +325,7 @@ Partial Public Class Main
                                     Dim FileLines As String = fIp.ReadLine
                                     Dim pDataPrec As String = GetStringa(FileLines, ";")
                                     Dim NewLine As String = GetStringaLeft(FileLines, "]").TrimStart
-                                    Dim mysec As String = Date.Now.Millisecond.ToString
+                                    Dim millisecondi As String = Date.Now.Millisecond.ToString
                                     Dim bWrite As Boolean = False
                                     Dim Action As Byte = 0
                                     ' Username and Process lines keep Action 0 and are written as
@@ -351,16 +351,16 @@ Partial Public Class Main
                                     End If
                                     If bWrite Then
                                         If Action = 0 Then
-                                            ScriviXml("I0", "IperiusRemote", "8", m_PC, m_PC, m_user, CType(pDataPrec, Date), NewLine, "Process: Iperius", 1, 0, "", m_user, mysec, "", -1, tempxml)
+                                            ScriviXml("I0", "IperiusRemote", "8", m_PC, m_PC, m_user, CType(pDataPrec, Date), NewLine, "Process: Iperius", 1, 0, "", m_user, millisecondi, "", -1, tempxml)
                                         Else
                                             If Action = 1 Then
-                                                ScriviXml("I1", "IperiusRemote", "8", m_PC, m_PC, m_user, CType(pDataPrec, Date), NewLine, "Login: Iperius", 1, 0, "", m_user, mysec, "", -1, tempxml)
+                                                ScriviXml("I1", "IperiusRemote", "8", m_PC, m_PC, m_user, CType(pDataPrec, Date), NewLine, "Login: Iperius", 1, 0, "", m_user, millisecondi, "", -1, tempxml)
                                             Else
                                                 If Action = 2 Then
-                                                    ScriviXml("I2", "IperiusRemote", "8", m_PC, m_PC, m_user, CType(pDataPrec, Date), NewLine, "Logoff: Iperius", 1, 0, "", m_user, mysec, "", -1, tempxml)
+                                                    ScriviXml("I2", "IperiusRemote", "8", m_PC, m_PC, m_user, CType(pDataPrec, Date), NewLine, "Logoff: Iperius", 1, 0, "", m_user, millisecondi, "", -1, tempxml)
                                                 Else
                                                     If Action = 3 Then
-                                                        ScriviXml("I3", "IperiusRemote", "8", m_PC, m_PC, m_user, CType(pDataPrec, Date), NewLine, "Remote: Iperius", 1, 0, "", m_user, mysec, "", -1, tempxml)
+                                                        ScriviXml("I3", "IperiusRemote", "8", m_PC, m_PC, m_user, CType(pDataPrec, Date), NewLine, "Remote: Iperius", 1, 0, "", m_user, millisecondi, "", -1, tempxml)
                                                     End If
                                                 End If
                                             End If
@@ -431,17 +431,17 @@ Partial Public Class Main
                 For Each mu As String In users
                     Dim pathfile As String = mu & "\appdata\roaming\teamviewer\Connections.txt"
                     If File.Exists(pathfile) Then
-                        Using MyFileStream As New FileIO.TextFieldParser(pathfile)
-                            MyFileStream.TextFieldType = Microsoft.VisualBasic.FileIO.FieldType.FixedWidth
+                        Using parser As New FileIO.TextFieldParser(pathfile)
+                            parser.TextFieldType = Microsoft.VisualBasic.FileIO.FieldType.FixedWidth
                             ' These are six fixed columns of 32 characters each. A line that
                             ' cannot be split this way raises MalformedLineException, which is
                             ' logged and the line skipped. TrimWhiteSpace defaults to True, so
                             ' padding is removed and a blank user column gives "".
-                            MyFileStream.SetFieldWidths(32, 32, 32, 32, 32, 32)
+                            parser.SetFieldWidths(32, 32, 32, 32, 32, 32)
 
-                            Do Until MyFileStream.EndOfData
+                            Do Until parser.EndOfData
                                 Try
-                                    Dim MyCurrentLine As String() = MyFileStream.ReadFields()
+                                    Dim MyCurrentLine As String() = parser.ReadFields()
                                     Dim pc As String = MyCurrentLine(0)
                                     Dim user As String = MyCurrentLine(3)
                                     Dim flag As Byte = 1
@@ -457,13 +457,13 @@ Partial Public Class Main
                                     If user = "" Then
                                         flag = 0
                                     End If
-                                    Dim mysec As String = Date.Now.Millisecond.ToString
+                                    Dim millisecondi As String = Date.Now.Millisecond.ToString
                                     ' A start value that does not convert to Date throws
                                     ' InvalidCastException past the inner Catch. The outer Catch
                                     ' then stops processing for all remaining profiles, and this
                                     ' Connections.txt is not renamed; the sessions already written
                                     ' still reach out\ (Finally).
-                                    ScriviXml("TV", utenteRemoto, "8", pc, m_PC, user, CType(pDataIn, Date), testo, "Login: TeamViewer Remote", 1, flag, user, password, mysec, "", -1, tempxml)
+                                    ScriviXml("TV", utenteRemoto, "8", pc, m_PC, user, CType(pDataIn, Date), testo, "Login: TeamViewer Remote", 1, flag, user, password, millisecondi, "", -1, tempxml)
                                     If cts.Token.IsCancellationRequested Then
                                         ScriviTxt("WARN| IsCancellationRequested", "RegRemote")
                                         m_run = False
