@@ -134,56 +134,56 @@ Public Class TransEvents
     ''' Tries the keys in a fixed order and stops at the first non-empty result, so more specific
     ''' keys must come first. The CercaInMessaggio keys contain no spaces, so they only match text
     ''' with its spaces removed. A non-empty userlog skips the search but still goes through the "-"
-    ''' and SYSTEM check at the end. xtype must not be Nothing once the regex fallback is reached.
+    ''' and SYSTEM check at the end. messaggio must not be Nothing once the regex fallback is reached.
     ''' </summary>
-    Public Shared Function CercaUserLog(ByVal userlog As String, ByVal xtype As String) As String
+    Public Shared Function CercaUserLog(ByVal userlog As String, ByVal messaggio As String) As String
         Dim status As String = String.Empty
 
         ' Two-step lookup. The first call yields the text from "newlogon:" onward, so the second
         ' call finds the account name of the new logon rather than an account name that appears
         ' earlier in the message.
         If String.IsNullOrEmpty(userlog) Then
-            userlog = CercaInMessaggio(xtype, "newlogon:", ":")
+            userlog = CercaInMessaggio(messaggio, "newlogon:", ":")
             userlog = CercaInMessaggio(userlog, "accountname:", ":")
         End If
 
         If String.IsNullOrEmpty(userlog) Then
-            userlog = CercaInMessaggio(xtype, "anaccountwasloggedoff", ":")
+            userlog = CercaInMessaggio(messaggio, "anaccountwasloggedoff", ":")
             userlog = CercaInMessaggio(userlog, "accountname:", ":")
         End If
 
-        If String.IsNullOrEmpty(userlog) Then userlog = CercaInMessaggio(xtype, "nombredecuenta:", ":")
-        If String.IsNullOrEmpty(userlog) Then userlog = CercaInMessaggio(xtype, "kontoname:", ":")  'Tedesco
+        If String.IsNullOrEmpty(userlog) Then userlog = CercaInMessaggio(messaggio, "nombredecuenta:", ":")
+        If String.IsNullOrEmpty(userlog) Then userlog = CercaInMessaggio(messaggio, "kontoname:", ":")  'Tedesco
 
-        If String.IsNullOrEmpty(userlog) Then userlog = CercaInMessaggio(xtype, "clientusername:", ":")
-        If String.IsNullOrEmpty(userlog) Then userlog = CercaInMessaggio(xtype, "username:", ":")
-        If String.IsNullOrEmpty(userlog) Then userlog = CercaInMessaggio(xtype, "accountname:", ":")
+        If String.IsNullOrEmpty(userlog) Then userlog = CercaInMessaggio(messaggio, "clientusername:", ":")
+        If String.IsNullOrEmpty(userlog) Then userlog = CercaInMessaggio(messaggio, "username:", ":")
+        If String.IsNullOrEmpty(userlog) Then userlog = CercaInMessaggio(messaggio, "accountname:", ":")
         If String.IsNullOrEmpty(userlog) Then
-            userlog = CercaInMessaggio(xtype, "nuovoaccesso:", ":")
+            userlog = CercaInMessaggio(messaggio, "nuovoaccesso:", ":")
             userlog = CercaInMessaggio(userlog, "nomeaccount:", ":")
         End If
 
         If String.IsNullOrEmpty(userlog) Then
-            userlog = CercaInMessaggio(xtype, "accountdicuisonostateutilizzatelecredenziali:", ":")
+            userlog = CercaInMessaggio(messaggio, "accountdicuisonostateutilizzatelecredenziali:", ":")
             userlog = CercaInMessaggio(userlog, "nomeaccount:", ":")
         End If
 
         If String.IsNullOrEmpty(userlog) Then
-            userlog = CercaInMessaggio(xtype, "userwhosecredentialswereused:", ":")
+            userlog = CercaInMessaggio(messaggio, "userwhosecredentialswereused:", ":")
             userlog = CercaInMessaggio(userlog, "targetusername:", ":")
         End If
 
         If String.IsNullOrEmpty(userlog) Then
-            userlog = CercaInMessaggio(xtype, "accountwhosecredentialswereused:", ":")
+            userlog = CercaInMessaggio(messaggio, "accountwhosecredentialswereused:", ":")
             userlog = CercaInMessaggio(userlog, "accountname:", ":")
         End If
 
-        If String.IsNullOrEmpty(userlog) Then userlog = CercaInMessaggio(xtype, "nomeaccount:", ":")
-        If String.IsNullOrEmpty(userlog) Then userlog = CercaInMessaggio(xtype, "nomeutente:", ":")
+        If String.IsNullOrEmpty(userlog) Then userlog = CercaInMessaggio(messaggio, "nomeaccount:", ":")
+        If String.IsNullOrEmpty(userlog) Then userlog = CercaInMessaggio(messaggio, "nomeutente:", ":")
         ' The comparison is case-sensitive, while CercaInMessaggio results are lowercase. Only a
         ' caller-supplied "N/D" is replaced here.
         If String.IsNullOrEmpty(userlog) OrElse userlog = "N/D" Then
-            userlog = CercaInMessaggio(xtype, "userid:", ":")
+            userlog = CercaInMessaggio(messaggio, "userid:", ":")
         End If
 
         'Correzione dovuta ai nuovi eventlog per macchine non join nel domino
@@ -205,7 +205,7 @@ Public Class TransEvents
             }
 
             For Each regexPattern As String In pattern
-                Dim corrispondenza As Match = Regex.Match(xtype, regexPattern, RegexOptions.IgnoreCase)
+                Dim corrispondenza As Match = Regex.Match(messaggio, regexPattern, RegexOptions.IgnoreCase)
 
                 If corrispondenza.Success Then
                     userlog = corrispondenza.Groups(1).Value
@@ -230,7 +230,7 @@ Public Class TransEvents
             ' "-" or SYSTEM, the loop moves on to the next key, not to a later occurrence of the
             ' same key. userlog stays empty when no key qualifies.
             For Each regexPattern As String In pattern
-                Dim corrispondenza As Match = Regex.Match(xtype, regexPattern, RegexOptions.IgnoreCase)
+                Dim corrispondenza As Match = Regex.Match(messaggio, regexPattern, RegexOptions.IgnoreCase)
 
                 If corrispondenza.Success Then
                     Dim foundValue As String = corrispondenza.Groups(1).Value
@@ -394,72 +394,72 @@ Public Class TransEvents
     ''' With tipo 0 it returns the localized description; any other tipo returns cercaanonimi as
     ''' "True" or "False". The logon-type branch sets a first name, then every event-ID block below
     ''' can overwrite it, so the last matching block decides. istanceId must not be Nothing, since
-    ''' ToString is called on it. xtype must not be Nothing when xlogon is -1, or for IDs whose
+    ''' ToString is called on it. messaggio must not be Nothing when xlogon is -1, or for IDs whose
     ''' blocks read it.
     ''' </summary>
-    Public Shared Function CercaNomeLog(ByVal xtype As String,
+    Public Shared Function CercaNomeLog(ByVal messaggio As String,
                                         ByVal display As String,
                                         ByVal tipo As Byte,
                                         ByVal istanceId As String,
                                         Optional xlogon As Integer = -1) As String
         Dim name As String = String.Empty
         Dim cercaanonimi As Boolean = False
-        Dim x0 As Integer = xlogon
+        Dim tipoAccesso As Integer = xlogon
         ' -1 means the logon type was not supplied, so it is parsed from the text. A result of 0
         ' skips every logon-type branch and falls through to the event-ID checks.
-        If x0 = -1 Then
-            x0 = EstraiTipoDiAccesso(xtype)
+        If tipoAccesso = -1 Then
+            tipoAccesso = EstraiTipoDiAccesso(messaggio)
         End If
-        If x0 = 2 Then
+        If tipoAccesso = 2 Then
             If istanceId = "4634" Then
                 name = Traduzioni.Traduci("main.logoff.acutente", m_LinguaAttiva)
             Else
                 name = Traduzioni.Traduci("main.nomel.acutente.bl", m_LinguaAttiva)
             End If
             cercaanonimi = True
-        ElseIf x0 = 3 Then
+        ElseIf tipoAccesso = 3 Then
             If istanceId = "4634" Then
                 name = Traduzioni.Traduci("main.logoff.rete", m_LinguaAttiva)
             Else
                 name = Traduzioni.Traduci("main.nomel.rete.bl", m_LinguaAttiva)
             End If
             cercaanonimi = False
-        ElseIf x0 = 4 Then
+        ElseIf tipoAccesso = 4 Then
             name = "Login: Batch"
             cercaanonimi = False
-        ElseIf x0 = 5 Then
+        ElseIf tipoAccesso = 5 Then
             name = Traduzioni.Traduci("glo.nomel.logservizio.bl", m_LinguaAttiva)
             cercaanonimi = False
-        ElseIf x0 = 6 Then
+        ElseIf tipoAccesso = 6 Then
             name = "Login: Proxy"
             cercaanonimi = False
-        ElseIf x0 = 7 Then
+        ElseIf tipoAccesso = 7 Then
             If istanceId = "4634" Then
                 name = Traduzioni.Traduci("main.logoff.unlock", m_LinguaAttiva)
             Else
                 name = Traduzioni.Traduci("glo.nomel.sblocutente.bl", m_LinguaAttiva)
             End If
             cercaanonimi = True
-        ElseIf x0 = 8 Then
+        ElseIf tipoAccesso = 8 Then
             name = Traduzioni.Traduci("glo.nomel.accanonimo.bl", m_LinguaAttiva)
             cercaanonimi = False
-        ElseIf x0 = 9 Then
+        ElseIf tipoAccesso = 9 Then
             name = Traduzioni.Traduci("glo.nomel.avveseguib.bl", m_LinguaAttiva)
             cercaanonimi = False
-        ElseIf x0 = 10 Then
+        ElseIf tipoAccesso = 10 Then
             If istanceId = "4634" Then
                 name = Traduzioni.Traduci("main.logoff.acremoto", m_LinguaAttiva)
             Else
                 name = Traduzioni.Traduci("main.nomel.acremoto.bl", m_LinguaAttiva)
             End If
             cercaanonimi = True
-        ElseIf x0 = 11 Then
+        ElseIf tipoAccesso = 11 Then
             cercaanonimi = True
             name = Traduzioni.Traduci("taskmachine.acccache", m_LinguaAttiva)
-        ElseIf x0 = 12 Then
+        ElseIf tipoAccesso = 12 Then
             cercaanonimi = True
             name = "Login: Cached Remote"
-        ElseIf x0 = 13 Then
+        ElseIf tipoAccesso = 13 Then
             cercaanonimi = True
             name = "Login: Cached Unlock"
         ElseIf istanceId = "4800" Then
@@ -612,9 +612,9 @@ Public Class TransEvents
         ' this list. Example: the line "errorcode:0xc000006a" yields "0xc000006a".
         If istanceId.ToString = "4776" Then
             cercaanonimi = True
-            Dim x As String = CercaInMessaggio(xtype.ToLower, "errorcode:", ":")
-            If x = "" Then x = CercaInMessaggio(xtype, "codicedierrore:", ":")
-            If x = "" Then x = CercaInMessaggio(xtype, "códigodeerror:", ":")
+            Dim x As String = CercaInMessaggio(messaggio.ToLower, "errorcode:", ":")
+            If x = "" Then x = CercaInMessaggio(messaggio, "codicedierrore:", ":")
+            If x = "" Then x = CercaInMessaggio(messaggio, "códigodeerror:", ":")
             x = x.ToLower
             If x <> "" And x <> "0x0" Then
                 '0x6 = Account sconosciuto
@@ -650,11 +650,11 @@ Public Class TransEvents
             ' "substatus:0xc000006a", comes back. GetStringaLeft(x, ":") below then yields
             ' "0xc000006a". Substatus is tried before status so that it wins when both are
             ' present.
-            Dim x As String = CercaInMessaggio(xtype.ToLower, "substatus:", "substatus:")
-            If x = "" Then x = CercaInMessaggio(xtype.ToLower, "statosecondario:", "statosecondario:")
-            If x = "" Then x = CercaInMessaggio(xtype.ToLower, "status:", "status:")
-            If x = "" Then x = CercaInMessaggio(xtype.ToLower, "stato:", "stato:")
-            If x = "" Then x = CercaInMessaggio(xtype.ToLower, "estado:", "estado:")
+            Dim x As String = CercaInMessaggio(messaggio.ToLower, "substatus:", "substatus:")
+            If x = "" Then x = CercaInMessaggio(messaggio.ToLower, "statosecondario:", "statosecondario:")
+            If x = "" Then x = CercaInMessaggio(messaggio.ToLower, "status:", "status:")
+            If x = "" Then x = CercaInMessaggio(messaggio.ToLower, "stato:", "stato:")
+            If x = "" Then x = CercaInMessaggio(messaggio.ToLower, "estado:", "estado:")
             x = GetStringaLeft(x, ":")
 
             Select Case x
@@ -693,15 +693,15 @@ Public Class TransEvents
             End Select
 
             ' Appends the logon type in parentheses. Types 0, 6, 12 and 13 get no suffix.
-            If x0 = 2 Then name = name & " (" & Traduzioni.Traduci("proc.fail.2", m_LinguaAttiva) & ")"
-            If x0 = 3 Then name = name & " (" & Traduzioni.Traduci("proc.fail.3", m_LinguaAttiva) & ")"
-            If x0 = 4 Then name = name & " (" & Traduzioni.Traduci("proc.fail.4", m_LinguaAttiva) & ")"
-            If x0 = 5 Then name = name & " (" & Traduzioni.Traduci("proc.fail.5", m_LinguaAttiva) & ")"
-            If x0 = 7 Then name = name & " (" & Traduzioni.Traduci("proc.fail.7", m_LinguaAttiva) & ")"
-            If x0 = 8 Then name = name & " (" & Traduzioni.Traduci("proc.fail.8", m_LinguaAttiva) & ")"
-            If x0 = 9 Then name = name & " (" & Traduzioni.Traduci("proc.fail.9", m_LinguaAttiva) & ")"
-            If x0 = 10 Then name = name & " (" & Traduzioni.Traduci("proc.fail.10", m_LinguaAttiva) & ")"
-            If x0 = 11 Then name = name & " (" & Traduzioni.Traduci("proc.fail.11", m_LinguaAttiva) & ")"
+            If tipoAccesso = 2 Then name = name & " (" & Traduzioni.Traduci("proc.fail.2", m_LinguaAttiva) & ")"
+            If tipoAccesso = 3 Then name = name & " (" & Traduzioni.Traduci("proc.fail.3", m_LinguaAttiva) & ")"
+            If tipoAccesso = 4 Then name = name & " (" & Traduzioni.Traduci("proc.fail.4", m_LinguaAttiva) & ")"
+            If tipoAccesso = 5 Then name = name & " (" & Traduzioni.Traduci("proc.fail.5", m_LinguaAttiva) & ")"
+            If tipoAccesso = 7 Then name = name & " (" & Traduzioni.Traduci("proc.fail.7", m_LinguaAttiva) & ")"
+            If tipoAccesso = 8 Then name = name & " (" & Traduzioni.Traduci("proc.fail.8", m_LinguaAttiva) & ")"
+            If tipoAccesso = 9 Then name = name & " (" & Traduzioni.Traduci("proc.fail.9", m_LinguaAttiva) & ")"
+            If tipoAccesso = 10 Then name = name & " (" & Traduzioni.Traduci("proc.fail.10", m_LinguaAttiva) & ")"
+            If tipoAccesso = 11 Then name = name & " (" & Traduzioni.Traduci("proc.fail.11", m_LinguaAttiva) & ")"
         End If
 
         If istanceId.ToString = "730" Then name = "FileMaker: Accesso Falito"
@@ -880,22 +880,22 @@ Public Class TransEvents
         ' replaces the lsass.exe text. The port keys have no space after the colon.
         If istanceId.ToString = "4648" Then
             name = Traduzioni.Traduci("events.4648", m_LinguaAttiva)
-            If xtype.ToLower.Contains("lsass.exe") Then
+            If messaggio.ToLower.Contains("lsass.exe") Then
                 name = Traduzioni.Traduci("events.4648.remote", m_LinguaAttiva)
             End If
-            If xtype.ToLower.Contains("explorer.exe") Then
+            If messaggio.ToLower.Contains("explorer.exe") Then
                 name = Traduzioni.Traduci("events.4648.explorer", m_LinguaAttiva)
             End If
-            If xtype.ToLower.Contains("porta:445") Then
+            If messaggio.ToLower.Contains("porta:445") Then
                 name = Traduzioni.Traduci("events.4648.smb", m_LinguaAttiva)
             End If
-            If xtype.ToLower.Contains("port:445") Then
+            If messaggio.ToLower.Contains("port:445") Then
                 name = Traduzioni.Traduci("events.4648.smb", m_LinguaAttiva)
             End If
             cercaanonimi = True
-            If xtype.ToLower.Contains("blogengine.exe") Then cercaanonimi = False
-            If xtype.ToLower.Contains("bloginventory.exe") Then cercaanonimi = False
-            If xtype.ToLower.Contains("blogviewer.exe") Then cercaanonimi = False
+            If messaggio.ToLower.Contains("blogengine.exe") Then cercaanonimi = False
+            If messaggio.ToLower.Contains("bloginventory.exe") Then cercaanonimi = False
+            If messaggio.ToLower.Contains("blogviewer.exe") Then cercaanonimi = False
         End If
         '' Gestione degli eventi del log "Security"
         If istanceId.ToString = "4608" Then
@@ -1174,7 +1174,7 @@ Public Class TransEvents
     ''' it is returned.
     ''' </summary>
     Public Shared Function CercaEccezioni(ByVal EventID As String, ByVal UserLog As String,
-                            ByVal IsAdmin As Byte, ByVal Cat As String, ByVal xType As String, ByVal isLogin As Boolean) As Boolean
+                            ByVal IsAdmin As Byte, ByVal Cat As String, ByVal messaggio As String, ByVal isLogin As Boolean) As Boolean
         Dim trovato As Boolean = CBool(IfNull(isLogin, CStr(False)))
         Try
             If (EventID = "18453" Or EventID = "18454") And IsAdmin = 0 Then
@@ -1187,9 +1187,9 @@ Public Class TransEvents
             If EventID = "5156" And UserLog = "5152" Then
                 trovato = False
             End If
-            ' AndAlso keeps xType.ToLower from running for other IDs, so a Nothing xType can only
+            ' AndAlso keeps messaggio.ToLower from running for other IDs, so a Nothing messaggio can only
             ' throw for 4625.
-            If EventID = "4625" AndAlso InStr(xType.ToLower, "kerberos") > 0 Then
+            If EventID = "4625" AndAlso InStr(messaggio.ToLower, "kerberos") > 0 Then
                 trovato = False
             End If
             If EventID = "258" And Cat = "0" Then
@@ -1258,9 +1258,9 @@ Public Class TransEvents
             End If
             ' This is extracted for every event but only used for 4776. An empty code or "0x0"
             ' leaves the value unchanged.
-            Dim x As String = CercaInMessaggio(xType, "errorcode:", ":")
-            If x = "" Then x = CercaInMessaggio(xType, "codicedierrore:", ":")
-            If x = "" Then x = CercaInMessaggio(xType, "códigodeerror:", ":")
+            Dim x As String = CercaInMessaggio(messaggio, "errorcode:", ":")
+            If x = "" Then x = CercaInMessaggio(messaggio, "codicedierrore:", ":")
+            If x = "" Then x = CercaInMessaggio(messaggio, "códigodeerror:", ":")
             If EventID = "4776" And (x <> "" And x <> "0x0") Then
                 trovato = True
             End If

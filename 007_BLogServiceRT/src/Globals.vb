@@ -57,7 +57,6 @@ Public Class Globals
         'Ricupera una certa stringa di testo
         'in più rispetto alla fuzione mid() nel caso che finoA sia binario
         Dim risultato As String
-        Dim apice As String = FinoA
 
 
         If testo = "" Then
@@ -73,11 +72,11 @@ Public Class Globals
         Dim carattere As String = Mid(testo, Indice, 1)
         risultato = ""
 
-        While Indice <= testomax And carattere <> apice
+        While Indice <= testomax And carattere <> FinoA
 
             carattere = Mid(testo, Indice, 1)
 
-            If carattere <> apice Then
+            If carattere <> FinoA Then
                 risultato = risultato & carattere
             End If
 
@@ -95,7 +94,6 @@ Public Class Globals
         'Ricupera una certa stringa di testo
         'rispetto alla fuzione Left() nel caso che finoA sia binario
         Dim risultato As String
-        Dim apice As String = FinoA
 
         If testo = "" Then
             Return ""
@@ -110,10 +108,10 @@ Public Class Globals
         Dim carattere As String = Mid(testo, testomin, 1)
         risultato = ""
 
-        While testomin >= Indice And carattere <> apice
+        While testomin >= Indice And carattere <> FinoA
 
             carattere = Mid(testo, testomin, 1)
-            If Not carattere = apice Then
+            If Not carattere = FinoA Then
                 risultato = carattere & risultato
             End If
             testomin = testomin - 1

@@ -175,7 +175,7 @@ Public Class Config
     End Sub
     Private Sub Config_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         Dim bCreateService As Boolean
-        Dim serviceName As String = Application.StartupPath & "\BLogServiceRT.exe"
+        Dim servicePath As String = Application.StartupPath & "\BLogServiceRT.exe"
         'controllo se il servizio esiste.
         '       se non esiste, lo creo.
 
@@ -191,11 +191,11 @@ Public Class Config
         End Try
         Try
             If bCreateService Then
-                If File.Exists(serviceName) Then
+                If File.Exists(servicePath) Then
                     Dim procInfo As ProcessStartInfo = New ProcessStartInfo
                     procInfo.UseShellExecute = False
                     procInfo.FileName = "sc.exe"
-                    procInfo.Arguments = "create BLogServiceRT binPath=""" & serviceName & """ start= auto"
+                    procInfo.Arguments = "create BLogServiceRT binPath=""" & servicePath & """ start= auto"
                     Process.Start(procInfo)
 
                     ' Process.Start does not wait, so the fixed pause gives the create command
