@@ -275,7 +275,7 @@ Partial Public Class Main
                     ' Order matters because later assignments win. CercaEccezioni sees the flag
                     ' built so far, but the rules that follow can still reverse its result,
                     ' including the forced keeps for 4719, 4659 and 4740.
-                    PrendiLog = TransEvents.CercaEccezioni(EventId, IfNull(userlog, ""), OkLogin, IfNull(catfiltro, ""), Messaggio, IfNull(PrendiLog, False))
+                    PrendiLog = TransEvents.CercaEccezioni(EventId, IfNull(userlog, ""), OkLogin, IfNull(catfiltro, ""), Messaggio, PrendiLog)
 
                     If EventId = "4648" Then
                         Dim idprocesso As String = CercaInMessaggio(Messaggio, "idprocesso:", ":")
@@ -590,7 +590,7 @@ Partial Public Class Main
     Public Shared Sub ScriviXml(id As String, cat As String, tipo As String, orig As String, pc As String, utente As String, d As Date, mess As String, nome As String, IsLogin As Byte, IsAdmin As Byte, NomeAdmin As String, idaccesso As String, EventRecord As String, cID As String, lType As Integer, fname As String)
         ' In a .NET custom format, ":" becomes the culture's time separator. The Replace turns a
         ' result like "14.05.09" back into "14:05:09".
-        Dim dat As String = Format(d, "yyyy-MM-dd HH:mm:ss").ToString().Replace(".", ":")
+        Dim dat As String = Format(d, "yyyy-MM-dd HH:mm:ss").Replace(".", ":")
         Dim mese As Integer = d.Month
         Dim anno As Integer = d.Year
         ' Gives a week number from 1 to 53 that is not counted in fixed 7-day blocks from January
@@ -606,7 +606,7 @@ Partial Public Class Main
     End Sub
 
     Public Shared Sub ScriviPrt(id As String, cat As String, tipo As String, orig As String, pc As String, utente As String, d As Date, mess As String, nome As String, IsLogin As Byte, IsAdmin As Byte, NomeAdmin As String, idaccesso As String, EventRecord As Integer, Destinazione As String, Pagine As Integer, fname As String)
-        Dim dat As String = Format(d, "yyyy-MM-dd HH:mm:ss").ToString().Replace(".", ":")
+        Dim dat As String = Format(d, "yyyy-MM-dd HH:mm:ss").Replace(".", ":")
         Dim mese As Integer = d.Month
         Dim anno As Integer = d.Year
         Dim settimana As Integer = CInt(d.DayOfYear / 7) + 1

@@ -597,7 +597,7 @@ Partial Public Class Main
             IniziaXmlDefender(fullPathDef) ' File vuoto nuovo
 
             ' Scrivi evento in fullCreaPath del nuovo XML
-            VaieCriptaDefender(fullPathDef, EsitoDefender, Descrizione, CType(record, EventLogRecord).FormatDescription, dtGenerato, sourceHostEnglish, LogSeqID, detectionUser, "MS Defender",
+            VaieCriptaDefender(fullPathDef, EsitoDefender, Descrizione, record.FormatDescription, dtGenerato, sourceHostEnglish, LogSeqID, detectionUser, "MS Defender",
                                threatName, pathThreat, severity, categoryName, signatureVersion, engineVersion, processName, errorDescription)
 
             ' Copia nella cartella out e cancella originale

@@ -1175,7 +1175,7 @@ Public Class TransEvents
     ''' </summary>
     Public Shared Function CercaEccezioni(ByVal EventID As String, ByVal UserLog As String,
                             ByVal IsAdmin As Byte, ByVal Cat As String, ByVal messaggio As String, ByVal isLogin As Boolean) As Boolean
-        Dim trovato As Boolean = CBool(IfNull(isLogin, CStr(False)))
+        Dim trovato As Boolean = isLogin
         Try
             If (EventID = "18453" Or EventID = "18454") And IsAdmin = 0 Then
                 trovato = False

@@ -54,7 +54,7 @@ Public Class TranslateManager
         If Not x Is Nothing Then
             ' The language code is used as the attribute name, so "it" reads the attribute
             ' it="..." of the key element.
-            valore = (CType(x, Xml.XmlElement)).Attributes(lang).Value
+            valore = x.Attributes(lang).Value
         End If
         Return valore
     End Function
