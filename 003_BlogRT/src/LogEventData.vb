@@ -195,17 +195,15 @@ Public Class LogEventData
             ' Logon type is at index 8 for 4624. If TryParse fails it sets LogonType to 0, not -1
             ' as GetLogonTypeFromEvent returns. Any other ID leaves LogonType at its current
             ' value.
-            Dim valoreLogon As String = eventRecord.Properties(8).Value.ToString()
             'Prova a fare il parsing
-            Integer.TryParse(valoreLogon, LogonType)
+            Integer.TryParse(eventRecord.Properties(8).Value.ToString(), LogonType)
         End If
         'Cerca il tipo di accesso
         If IdEvento = "4625" AndAlso eventRecord.Properties.Count > 10 Then
             ' For 4625 the logon type is at index 10, because the failure event has a different
             ' layout from 4624.
-            Dim valoreLogon As String = eventRecord.Properties(10).Value.ToString()
             'Prova a fare il parsing
-            Integer.TryParse(valoreLogon, LogonType)
+            Integer.TryParse(eventRecord.Properties(10).Value.ToString(), LogonType)
         End If
         'Cerca gli eventi tracciabili con Correlation ID
         If IdEvento = "4688" Or IdEvento = "4689" Then

@@ -317,9 +317,7 @@ Partial Public Class Main
         Try
             'WMI Query
             'Connect to WMI Namespace
-            Dim scopeString As String
-            scopeString = "\\.\root\CIMV2"
-            Dim [scope] As New System.Management.ManagementScope(scopeString)
+            Dim [scope] As New System.Management.ManagementScope("\\.\root\CIMV2")
             Dim queryS As New System.Management.ObjectQuery("SELECT * FROM Win32_ComputerSystem")
             Dim querySearch As New System.Management.ManagementObjectSearcher([scope], queryS)
             Dim pcRole As System.Management.ManagementObjectCollection = querySearch.Get()
@@ -370,9 +368,7 @@ Partial Public Class Main
             Dim NomeFile As String = CreaNomeFile(NomePC, "UPD--", "")
             Dim temppathxml As String = PathTmp & NomeFile
             'Info Update OS
-            Dim scopeString As String
-            scopeString = "\\.\root\CIMV2"
-            Dim scope As New System.Management.ManagementScope(scopeString)
+            Dim scope As New System.Management.ManagementScope("\\.\root\CIMV2")
             scope.Connect()
 
             Dim queryS As New System.Management.ObjectQuery("SELECT * FROM Win32_QuickFixEngineering")

@@ -658,9 +658,7 @@ Partial Public Class Main
                 Directory.CreateDirectory(basePath)
             End If
 
-            Dim file As String = CreaNomeFile(thisPC, "RT--", "S")
-
-            Return basePath & file
+            Return basePath & CreaNomeFile(thisPC, "RT--", "S")
         Catch ex As Exception
             ScriviTxt("ERR| RicreaNomeFile: " & ex.Message, "Reg")
         End Try
@@ -681,9 +679,7 @@ Partial Public Class Main
                 Directory.CreateDirectory(basePath)
             End If
 
-            Dim file As String = CreaNomeFile(thisPC, "TRK--", "T")
-
-            Return basePath & file
+            Return basePath & CreaNomeFile(thisPC, "TRK--", "T")
         Catch ex As Exception
             ScriviTxt("ERR| RicreaNomeFileTrack: " & ex.Message, "Reg")
             Return String.Empty
