@@ -34,9 +34,6 @@ internal sealed class FrameChangedArgs<T> : EventArgs
 }
 
 // Plays a FrameSet for its owner: a timer moves to the next frame and raises FrameChanged on the owner's thread.
-// The owners (UpdateDisplay, UpdateNotificationPanel, UpdateNotifyIconDisplay, WaitSpinner) all answer
-// IControlInvoker.IsHandleCreated with whether they are disposed and IControlInvoker.IsDisposed with whether
-// they can be invoked, so they are read in that sense here.
 internal sealed class Carousel<T> : IDisposable
 {
     private readonly IControlInvoker owner;
@@ -89,11 +86,11 @@ internal sealed class Carousel<T> : IDisposable
             index = (index + 1) % frames.Count;
             frame = frames.GetFrame(index);
         }
-        if (owner.IsHandleCreated)
+        if (owner.HasBeenDisposed)
             return;
         var args = new FrameChangedArgs<T>(frame);
         if (owner.InvokeRequired) {
-            if (owner.IsDisposed && owner.Visible)
+            if (owner.CanInvoke && owner.Visible)
                 try {
                     owner.BeginInvoke(new Action(() => FrameChanged?.Invoke(this, args)));
                 } catch (InvalidOperationException) {

@@ -739,12 +739,12 @@ internal partial class UpdateNotificationPanel : UserControl, IControlInvoker
         remove { Events.RemoveHandler(WidthChangedEvent, value); }
     }
 
-    bool IControlInvoker.IsDisposed
+    bool IControlInvoker.CanInvoke
     {
         get { return base.IsHandleCreated; }
     }
 
-    bool IControlInvoker.IsHandleCreated
+    bool IControlInvoker.HasBeenDisposed
     {
         get { return base.IsDisposed; }
     }

@@ -78,9 +78,9 @@ internal class WaitSpinner : Control, IControlInvoker
 
     bool IControlInvoker.Visible => base.Visible;
 
-    bool IControlInvoker.IsDisposed => true;
+    bool IControlInvoker.CanInvoke => true;
 
-    bool IControlInvoker.IsHandleCreated => base.IsDisposed;
+    bool IControlInvoker.HasBeenDisposed => base.IsDisposed;
 
     protected override void OnPaint(PaintEventArgs pe)
     {

@@ -42,11 +42,11 @@ internal enum ScaleMode
 
 internal interface IControlInvoker
 {
-    bool IsHandleCreated { get; }
+    bool HasBeenDisposed { get; }
 
     bool Visible { get; }
 
-    bool IsDisposed { get; }
+    bool CanInvoke { get; }
 
     bool InvokeRequired { get; }
 

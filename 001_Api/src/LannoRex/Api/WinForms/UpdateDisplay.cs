@@ -1253,7 +1253,7 @@ namespace LannoRex.Api.WinForms
             this.EnterRecheckMode();
         }
 
-        bool IControlInvoker.IsDisposed => this.IsHandleCreated;
+        bool IControlInvoker.CanInvoke => this.IsHandleCreated;
 
         /// <summary>
         /// Raises the <see cref="UpdateReady"/> event.
@@ -1276,7 +1276,7 @@ namespace LannoRex.Api.WinForms
             remove => this.Events.RemoveHandler(UpdateReadyEvent, value);
         }
 
-        bool IControlInvoker.IsHandleCreated => this.IsDisposed;
+        bool IControlInvoker.HasBeenDisposed => this.IsDisposed;
 
         bool IControlInvoker.Visible => this.Visible;
     }

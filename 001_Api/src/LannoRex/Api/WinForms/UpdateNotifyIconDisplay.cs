@@ -1144,12 +1144,12 @@ namespace LannoRex.Api.WinForms
 
         #region IControlInvoker
 
-        bool IControlInvoker.IsHandleCreated
+        bool IControlInvoker.HasBeenDisposed
         {
             get { return this.disposed; }
         }
 
-        bool IControlInvoker.IsDisposed
+        bool IControlInvoker.CanInvoke
         {
             get { return true; }
         }
