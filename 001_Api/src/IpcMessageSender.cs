@@ -41,10 +41,10 @@ internal class PipeClient : IUpdateChecker, IPipeService
     public Task<PipeResponse> SendRequest<T>(string type, T data)
     {
         var content = JsonSerializer.Serialize(new PipeRequest() { Payload = JsonSerializer.Serialize(data), Name = type });
-        return CheckForUpdateAsync(content);
+        return SendAsync(content);
     }
 
-    public Task<PipeResponse> CheckForUpdateAsync(string content)
+    public Task<PipeResponse> SendAsync(string content)
     {
         var tsc = new TaskCompletionSource<PipeResponse>();
         if (this.clientPipe.IsConnected)

@@ -14,19 +14,19 @@ internal class PipeServer : IUpdateNotifier, IPipeService
     public event EventHandler<StatusEventArgs> Connected;
     public event EventHandler<MessageEventArgs> Closed;
 
-    event EventHandler<ResultEventArgs> IUpdateNotifier.DownloadProgressChanged
+    event EventHandler<ResultEventArgs> IUpdateNotifier.MessageReceived
     {
         add => this.MessageReceived += value;
         remove => this.MessageReceived -= value;
     }
 
-    event EventHandler<StatusEventArgs> IUpdateNotifier.DownloadCompleted
+    event EventHandler<StatusEventArgs> IUpdateNotifier.Connected
     {
         add => this.Connected += value;
         remove => this.Connected -= value;
     }
 
-    event EventHandler<MessageEventArgs> IUpdateNotifier.DownloadFailed
+    event EventHandler<MessageEventArgs> IUpdateNotifier.Closed
     {
         add => this.Closed += value;
         remove => this.Closed -= value;
@@ -34,7 +34,7 @@ internal class PipeServer : IUpdateNotifier, IPipeService
 
     public readonly string Id;
 
-    string IUpdateNotifier.Channel => this.Id;
+    string IUpdateNotifier.Id => this.Id;
 
     public PipeServer(string pipeName, int maximumNumberOfServerInstances)
     {
@@ -174,7 +174,7 @@ internal class PipeServer : IUpdateNotifier, IPipeService
     {
         this.Connected?.Invoke(this, new StatusEventArgs
         {
-            Status = this.Id
+            ConnectionId = this.Id
         });
     }
 
@@ -182,7 +182,7 @@ internal class PipeServer : IUpdateNotifier, IPipeService
     {
         this.Closed?.Invoke(this, new MessageEventArgs()
         {
-            Message = this.Id
+            ConnectionId = this.Id
         });
     }
 

@@ -2,5 +2,5 @@ using System;
 
 internal class MessageEventArgs : EventArgs
 {
-    public string Message { get; set; }
+    public string ConnectionId { get; set; }
 }

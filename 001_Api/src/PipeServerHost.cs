@@ -16,19 +16,19 @@ internal class PipeServerHost : IUpdateNotifier, IPipeService
     public event EventHandler<StatusEventArgs> Connected;
     public event EventHandler<ResultEventArgs> MessageReceived;
 
-    event EventHandler<ResultEventArgs> IUpdateNotifier.DownloadProgressChanged
+    event EventHandler<ResultEventArgs> IUpdateNotifier.MessageReceived
     {
         add => this.MessageReceived += value;
         remove => this.MessageReceived -= value;
     }
 
-    event EventHandler<StatusEventArgs> IUpdateNotifier.DownloadCompleted
+    event EventHandler<StatusEventArgs> IUpdateNotifier.Connected
     {
         add => this.Connected += value;
         remove => this.Connected -= value;
     }
 
-    event EventHandler<MessageEventArgs> IUpdateNotifier.DownloadFailed
+    event EventHandler<MessageEventArgs> IUpdateNotifier.Closed
     {
         add => this.Closed += value;
         remove => this.Closed -= value;
@@ -48,7 +48,7 @@ internal class PipeServerHost : IUpdateNotifier, IPipeService
 
     public string PipeName => this.name;
 
-    string IUpdateNotifier.Channel => this.name;
+    string IUpdateNotifier.Id => this.name;
 
     public void Start()
     {
@@ -94,9 +94,9 @@ internal class PipeServerHost : IUpdateNotifier, IPipeService
 
     private void RemoveConnection(IUpdateNotifier ipc)
     {
-        ipc.DownloadCompleted -= this.Ipc_ConnectionStarted;
-        ipc.DownloadProgressChanged -= this.Ipc_Received;
-        ipc.DownloadFailed -= this.Ipc_ConnectionClosed;
+        ipc.Connected -= this.Ipc_ConnectionStarted;
+        ipc.MessageReceived -= this.Ipc_Received;
+        ipc.Closed -= this.Ipc_ConnectionClosed;
     }
 
     private void PostConnectionClosed(MessageEventArgs arg)
@@ -130,7 +130,7 @@ internal class PipeServerHost : IUpdateNotifier, IPipeService
     private void Ipc_ConnectionClosed(object sender, MessageEventArgs arg)
     {
         this.PostConnectionClosed(arg);
-        this.RemoveConnection(arg.Message);
+        this.RemoveConnection(arg.ConnectionId);
     }
 
     #endregion

@@ -2,5 +2,5 @@ using System;
 
 internal class StatusEventArgs : EventArgs
 {
-    public string Status { get; set; }
+    public string ConnectionId { get; set; }
 }

@@ -586,7 +586,7 @@ internal class UpdateIpcHub
         {
             if (_delegatingReceivers.TryGetValue(guid, out IUpdateNotifier receiver))
             {
-                receiver.DownloadProgressChanged -= OnMessageReceived;
+                receiver.MessageReceived -= OnMessageReceived;
                 receiver.Stop();
                 _delegatingReceivers.Remove(guid);
             }

@@ -79,17 +79,17 @@ internal interface IPipeService
 
 internal interface IUpdateChecker : IPipeService
 {
-    System.Threading.Tasks.Task<PipeResponse> CheckForUpdateAsync(string request);
+    System.Threading.Tasks.Task<PipeResponse> SendAsync(string request);
 }
 
 internal interface IUpdateNotifier : IPipeService
 {
-    string Channel { get; }
-    event System.EventHandler<ResultEventArgs> DownloadProgressChanged;
+    string Id { get; }
+    event System.EventHandler<ResultEventArgs> MessageReceived;
 
-    event System.EventHandler<StatusEventArgs> DownloadCompleted;
+    event System.EventHandler<StatusEventArgs> Connected;
 
-    event System.EventHandler<MessageEventArgs> DownloadFailed;
+    event System.EventHandler<MessageEventArgs> Closed;
 }
 
 internal enum ProgressStage
