@@ -384,40 +384,40 @@ internal
 		application;
 
 	private System.Windows.Forms.ToolStripMenuItem
-		applyItem;
+		startCheckItem;
 
 	private System.Windows.Forms.ToolStripMenuItem
-		applyRetryItem;
+		retryCheckItem;
 
 	private System.Windows.Forms.ToolStripMenuItem
-		closeItem;
+		applyUpdateItem;
 
 	private System.Windows.Forms.ToolStripMenuItem
-		restartItem;
+		cancelItem;
 
 	private System.Windows.Forms.ToolStripMenuItem
-		checkItem;
+		showDetailsItem;
 
 	public
 		UpdateContextMenu2(UpdateViewModel viewModel, IUpdateApplication application) {
 		this.viewModel = viewModel;
 		this.application = application;
 		this.viewModel.PropertyChanged += OnViewModelPropertyChanged;
-		applyItem = new System.Windows.Forms.ToolStripMenuItem(global::LannoRex.Api.Properties.Resources.cuv);
-		applyRetryItem = new System.Windows.Forms.ToolStripMenuItem(global::LannoRex.Api.Properties.Resources.cuw);
-		closeItem = new System.Windows.Forms.ToolStripMenuItem(global::LannoRex.Api.Properties.Resources.cuy);
-		restartItem = new System.Windows.Forms.ToolStripMenuItem(global::LannoRex.Api.Properties.Resources.cuu);
-		checkItem = new System.Windows.Forms.ToolStripMenuItem(global::LannoRex.Api.Properties.Resources.cux);
-		applyItem.Click += OnApplyClick;
-		applyRetryItem.Click += OnApplyClick;
-		closeItem.Click += OnCloseClick;
-		restartItem.Click += OnRestartClick;
-		checkItem.Click += OnCheckClick;
-		Items.Add(applyItem);
-		Items.Add(applyRetryItem);
-		Items.Add(closeItem);
-		Items.Add(restartItem);
-		Items.Add(checkItem);
+		startCheckItem = new System.Windows.Forms.ToolStripMenuItem(global::LannoRex.Api.Properties.Resources.cuv);
+		retryCheckItem = new System.Windows.Forms.ToolStripMenuItem(global::LannoRex.Api.Properties.Resources.cuw);
+		applyUpdateItem = new System.Windows.Forms.ToolStripMenuItem(global::LannoRex.Api.Properties.Resources.cuy);
+		cancelItem = new System.Windows.Forms.ToolStripMenuItem(global::LannoRex.Api.Properties.Resources.cuu);
+		showDetailsItem = new System.Windows.Forms.ToolStripMenuItem(global::LannoRex.Api.Properties.Resources.cux);
+		startCheckItem.Click += OnStartCheckClick;
+		retryCheckItem.Click += OnStartCheckClick;
+		applyUpdateItem.Click += OnApplyUpdateClick;
+		cancelItem.Click += OnCancelClick;
+		showDetailsItem.Click += OnShowDetailsClick;
+		Items.Add(startCheckItem);
+		Items.Add(retryCheckItem);
+		Items.Add(applyUpdateItem);
+		Items.Add(cancelItem);
+		Items.Add(showDetailsItem);
 		UpdateItems();
 	}
 
@@ -425,11 +425,11 @@ internal
 		if(disposing) {
 			viewModel.PropertyChanged -= OnViewModelPropertyChanged;
 			Items.Clear();
-			applyItem.Dispose();
-			applyRetryItem.Dispose();
-			closeItem.Dispose();
-			restartItem.Dispose();
-			checkItem.Dispose();
+			startCheckItem.Dispose();
+			retryCheckItem.Dispose();
+			applyUpdateItem.Dispose();
+			cancelItem.Dispose();
+			showDetailsItem.Dispose();
 		}
 
 		base.Dispose(disposing);
@@ -446,52 +446,52 @@ internal
 			bool visible = viewModel.State == UpdateState2.Idle ||
 			               viewModel.LastError == null && viewModel.State == UpdateState2.NoUpdateAvailable ||
 			               viewModel.State == UpdateState2.Updating && viewModel.LastError != null;
-			applyItem.Tag = applyItem.Visible = visible;
-			applyRetryItem.Tag = applyRetryItem.Visible = viewModel.LastError != null &&
+			startCheckItem.Tag = startCheckItem.Visible = visible;
+			retryCheckItem.Tag = retryCheckItem.Visible = viewModel.LastError != null &&
 			                                              (viewModel.State == UpdateState2.Checking || viewModel.State == UpdateState2.Downloading);
-			closeItem.Tag = closeItem.Visible = viewModel.State == UpdateState2.ReadyToApply;
-			restartItem.Tag = restartItem.Visible = viewModel.LastError == null &&
+			applyUpdateItem.Tag = applyUpdateItem.Visible = viewModel.State == UpdateState2.ReadyToApply;
+			cancelItem.Tag = cancelItem.Visible = viewModel.LastError == null &&
 			                                        (viewModel.State == UpdateState2.Checking || viewModel.State == UpdateState2.Downloading);
 		}
 		else {
-			applyItem.Tag = applyItem.Visible = false;
-			applyRetryItem.Tag = applyRetryItem.Visible = false;
-			closeItem.Tag = closeItem.Visible = false;
-			restartItem.Tag = restartItem.Visible = false;
+			startCheckItem.Tag = startCheckItem.Visible = false;
+			retryCheckItem.Tag = retryCheckItem.Visible = false;
+			applyUpdateItem.Tag = applyUpdateItem.Visible = false;
+			cancelItem.Tag = cancelItem.Visible = false;
 		}
 
-		checkItem.Tag = checkItem.Visible = true;
+		showDetailsItem.Tag = showDetailsItem.Visible = true;
 	}
 
 	private void
-		OnApplyClick(object sender, System.EventArgs e) {
+		OnStartCheckClick(object sender, System.EventArgs e) {
 		if(!(bool)((System.Windows.Forms.ToolStripMenuItem)sender).Tag)
+			return;
+
+		application.StartCheck();
+	}
+
+	private void
+		OnApplyUpdateClick(object sender, System.EventArgs e) {
+		if(!(bool)applyUpdateItem.Tag)
 			return;
 
 		application.ApplyUpdate();
 	}
 
 	private void
-		OnCloseClick(object sender, System.EventArgs e) {
-		if(!(bool)closeItem.Tag)
+		OnCancelClick(object sender, System.EventArgs e) {
+		if(!(bool)cancelItem.Tag)
 			return;
 
-		application.CloseApplication();
+		application.Cancel();
 	}
 
 	private void
-		OnRestartClick(object sender, System.EventArgs e) {
-		if(!(bool)restartItem.Tag)
+		OnShowDetailsClick(object sender, System.EventArgs e) {
+		if(!(bool)showDetailsItem.Tag)
 			return;
 
-		application.RestartApplication();
-	}
-
-	private void
-		OnCheckClick(object sender, System.EventArgs e) {
-		if(!(bool)checkItem.Tag)
-			return;
-
-		application.CheckForUpdate();
+		application.ShowDetails();
 	}
 }

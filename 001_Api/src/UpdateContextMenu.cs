@@ -6,7 +6,7 @@ internal sealed class UpdateContextMenu : ContextMenuStrip
 {
 	private UpdateViewModel viewModel;
 	private IUpdateApplication application;
-	private ToolStripMenuItem applyUpdateItem, retryUpdateItem, closeItem, restartItem, checkItem;
+	private ToolStripMenuItem startCheckItem, retryCheckItem, applyUpdateItem, cancelItem, showDetailsItem;
 	private LockableItemCollection lockedItems;
 	private ToolStripItemCollection baseItems;
 
@@ -16,17 +16,17 @@ internal sealed class UpdateContextMenu : ContextMenuStrip
 		application = form;
 		viewModel.PropertyChanged += OnViewModelPropertyChanged;
 
-		applyUpdateItem = new ToolStripMenuItem(LannoRex.Api.Properties.Resources.cuv);
-		retryUpdateItem = new ToolStripMenuItem(LannoRex.Api.Properties.Resources.cuw);
-		closeItem = new ToolStripMenuItem(LannoRex.Api.Properties.Resources.cuy);
-		restartItem = new ToolStripMenuItem(LannoRex.Api.Properties.Resources.cuu);
-		checkItem = new ToolStripMenuItem(LannoRex.Api.Properties.Resources.cux);
+		startCheckItem = new ToolStripMenuItem(LannoRex.Api.Properties.Resources.cuv);
+		retryCheckItem = new ToolStripMenuItem(LannoRex.Api.Properties.Resources.cuw);
+		applyUpdateItem = new ToolStripMenuItem(LannoRex.Api.Properties.Resources.cuy);
+		cancelItem = new ToolStripMenuItem(LannoRex.Api.Properties.Resources.cuu);
+		showDetailsItem = new ToolStripMenuItem(LannoRex.Api.Properties.Resources.cux);
 		
+		startCheckItem.Click += OnStartCheckClick;
+		retryCheckItem.Click += OnStartCheckClick;
 		applyUpdateItem.Click += OnApplyUpdateClick;
-		retryUpdateItem.Click += OnApplyUpdateClick;
-		closeItem.Click += OnCloseClick;
-		restartItem.Click += OnRestartClick;
-		checkItem.Click += OnCheckClick;
+		cancelItem.Click += OnCancelClick;
+		showDetailsItem.Click += OnShowDetailsClick;
 
 		EnsureItems();
 
@@ -48,7 +48,7 @@ internal sealed class UpdateContextMenu : ContextMenuStrip
 		{
 			if (baseItems != null)
 				return baseItems;
-			if (checkItem != null)
+			if (showDetailsItem != null)
 			{
 				EnsureItems();
 				return lockedItems;
@@ -69,21 +69,21 @@ internal sealed class UpdateContextMenu : ContextMenuStrip
 		if (lockedItems == null || lockedItems.Count == 0)
 		{
 			baseItems = base.Items;
+			baseItems.Add(startCheckItem);
+			baseItems.Add(retryCheckItem);
 			baseItems.Add(applyUpdateItem);
-			baseItems.Add(retryUpdateItem);
-			baseItems.Add(closeItem);
-			baseItems.Add(restartItem);
-			baseItems.Add(checkItem);
+			baseItems.Add(cancelItem);
+			baseItems.Add(showDetailsItem);
 
 			if (lockedItems == null)
 				lockedItems = new LockableItemCollection(this);
 			else
 				lockedItems.Unlock();
+			lockedItems.Add(startCheckItem);
+			lockedItems.Add(retryCheckItem);
 			lockedItems.Add(applyUpdateItem);
-			lockedItems.Add(retryUpdateItem);
-			lockedItems.Add(closeItem);
-			lockedItems.Add(restartItem);
-			lockedItems.Add(checkItem);
+			lockedItems.Add(cancelItem);
+			lockedItems.Add(showDetailsItem);
 			lockedItems.Lock();
 
 			baseItems = null;
@@ -99,19 +99,19 @@ internal sealed class UpdateContextMenu : ContextMenuStrip
 	{
 		if (viewModel.Controller == null)
 		{
+			startCheckItem.Tag = startCheckItem.Visible = false;
+			retryCheckItem.Tag = retryCheckItem.Visible = false;
 			applyUpdateItem.Tag = applyUpdateItem.Visible = false;
-			retryUpdateItem.Tag = retryUpdateItem.Visible = false;
-			closeItem.Tag = closeItem.Visible = false;
-			restartItem.Tag = restartItem.Visible = false;
+			cancelItem.Tag = cancelItem.Visible = false;
 		}
 		else
 		{
-			applyUpdateItem.Tag = applyUpdateItem.Visible = viewModel.State == UpdateState2.Idle || (viewModel.LastError == null && viewModel.State == UpdateState2.NoUpdateAvailable) || (viewModel.State == UpdateState2.Updating && viewModel.LastError != null);
-			retryUpdateItem.Tag = retryUpdateItem.Visible = viewModel.LastError != null && (viewModel.State == UpdateState2.Checking || viewModel.State == UpdateState2.Downloading);
-			closeItem.Tag = closeItem.Visible = viewModel.State == UpdateState2.ReadyToApply;
-			restartItem.Tag = restartItem.Visible = viewModel.LastError == null && (viewModel.State == UpdateState2.Checking || viewModel.State == UpdateState2.Downloading);
+			startCheckItem.Tag = startCheckItem.Visible = viewModel.State == UpdateState2.Idle || (viewModel.LastError == null && viewModel.State == UpdateState2.NoUpdateAvailable) || (viewModel.State == UpdateState2.Updating && viewModel.LastError != null);
+			retryCheckItem.Tag = retryCheckItem.Visible = viewModel.LastError != null && (viewModel.State == UpdateState2.Checking || viewModel.State == UpdateState2.Downloading);
+			applyUpdateItem.Tag = applyUpdateItem.Visible = viewModel.State == UpdateState2.ReadyToApply;
+			cancelItem.Tag = cancelItem.Visible = viewModel.LastError == null && (viewModel.State == UpdateState2.Checking || viewModel.State == UpdateState2.Downloading);
 		}
-		checkItem.Tag = checkItem.Visible = true;
+		showDetailsItem.Tag = showDetailsItem.Visible = true;
 	}
 
 	protected override void SetVisibleCore(bool value)
@@ -121,36 +121,36 @@ internal sealed class UpdateContextMenu : ContextMenuStrip
 		base.SetVisibleCore(value);
 	}
 
-	private void OnApplyUpdateClick(object sender, System.EventArgs e)
+	private void OnStartCheckClick(object sender, System.EventArgs e)
 	{
 		if (!(bool)((ToolStripMenuItem)sender).Tag)
+			return;
+
+		application.StartCheck();
+	}
+
+	private void OnApplyUpdateClick(object sender, System.EventArgs e)
+	{
+		if (!(bool)applyUpdateItem.Tag)
 			return;
 
 		application.ApplyUpdate();
 	}
 
-	private void OnCloseClick(object sender, System.EventArgs e)
+	private void OnCancelClick(object sender, System.EventArgs e)
 	{
-		if (!(bool)closeItem.Tag)
+		if (!(bool)cancelItem.Tag)
 			return;
 
-		application.CloseApplication();
+		application.Cancel();
 	}
 
-	private void OnRestartClick(object sender, System.EventArgs e)
+	private void OnShowDetailsClick(object sender, System.EventArgs e)
 	{
-		if (!(bool)restartItem.Tag)
+		if (!(bool)showDetailsItem.Tag)
 			return;
 
-		application.RestartApplication();
-	}
-
-	private void OnCheckClick(object sender, System.EventArgs e)
-	{
-		if (!(bool)checkItem.Tag)
-			return;
-
-		application.CheckForUpdate();
+		application.ShowDetails();
 	}
 
 	private class LockableItemCollection : ToolStripItemCollection

@@ -70,7 +70,7 @@ internal sealed class UpdateViewModel : INotifyPropertyChanged
 
             this.EvalRunningOperation();
 
-            this.UpdateNofity(string.Empty);
+            this.UpdateNotify(string.Empty);
         }
     }
 
@@ -169,7 +169,7 @@ internal sealed class UpdateViewModel : INotifyPropertyChanged
         }
     }
 
-    internal void ApplyPendingUpdate()
+    internal void StartCheck()
     {
         UpdateController? controller = this.updateController;
         if ((controller is not null) && (controller.ControllerState == DisplayStyle.None))
@@ -197,7 +197,7 @@ internal sealed class UpdateViewModel : INotifyPropertyChanged
 
     private void UpdateController_UpdatesChanged(object? sender, EventArgs e)
     {
-        this.UpdateNofity(ResourceStrings.GetString("", 60343));
+        this.UpdateNotify(ResourceStrings.GetString("", 60343));
     }
 
     private void UpdateController_CurrentUpdateChanged(object? sender, EventArgs e)
@@ -206,7 +206,7 @@ internal sealed class UpdateViewModel : INotifyPropertyChanged
         this.currentUpdate = this.updateController!.CurrentUpdate;
         if (!ReferenceEquals(previousUpdate, this.currentUpdate))
         {
-            this.UpdateNofity(ResourceStrings.GetString("", 60101));
+            this.UpdateNotify(ResourceStrings.GetString("", 60101));
         }
 
         if (this.updateController.ControllerState == DisplayStyle.None)
@@ -258,7 +258,7 @@ internal sealed class UpdateViewModel : INotifyPropertyChanged
         this.currentUpdate = this.updateController!.CurrentUpdate;
         if (!ReferenceEquals(previousUpdate, this.currentUpdate))
         {
-            this.UpdateNofity(ResourceStrings.GetString("", 59954));
+            this.UpdateNotify(ResourceStrings.GetString("", 59954));
         }
 
         if (e.Error is not null)
@@ -315,7 +315,7 @@ internal sealed class UpdateViewModel : INotifyPropertyChanged
         }
     }
 
-    private void RefreshUpdatesCompleted(object? sender, CheckForUpdateCompletedEventArgs e)
+    private void OnInstallCompleted(object? sender, CheckForUpdateCompletedEventArgs e)
     {
         if (e.Error is not null)
         {
@@ -366,7 +366,7 @@ internal sealed class UpdateViewModel : INotifyPropertyChanged
             this.UpdateProgress(0, null);
         }
 
-        this.UpdateNofity(e.PropertyName);
+        this.UpdateNotify(e.PropertyName);
     }
 
     private void UpdateController_UpdateStarting(object? sender, UpdateStartingEventArgs e)
@@ -374,7 +374,7 @@ internal sealed class UpdateViewModel : INotifyPropertyChanged
         if (e.Response == UpdateStartingResponse.CloseAndUpdate)
         {
             this.status = UpdateState2.Updating;
-            this.UpdateNofity("UpdateState");
+            this.UpdateNotify("UpdateState");
         }
     }
 
@@ -388,7 +388,7 @@ internal sealed class UpdateViewModel : INotifyPropertyChanged
         this.updateController.StateChangedInternal -= this.UpdateController_StateChanged;
         this.updateController.CheckCompletedNotifier -= this.UpdateController_CheckForUpdateCompleted;
         this.updateController.DownloadCompletedNotifier -= this.UpdateController_DownloadingCompleted;
-        this.updateController.InstallCompletedNotifier -= this.RefreshUpdatesCompleted;
+        this.updateController.InstallCompletedNotifier -= this.OnInstallCompleted;
         this.updateController.PropertyChangedInternal -= this.UpdateController_PropertyChanged;
         this.updateController.UpdateStarting -= this.UpdateController_UpdateStarting;
     }
@@ -403,7 +403,7 @@ internal sealed class UpdateViewModel : INotifyPropertyChanged
         this.updateController.StateChangedInternal += this.UpdateController_StateChanged;
         this.updateController.CheckCompletedNotifier += this.UpdateController_CheckForUpdateCompleted;
         this.updateController.DownloadCompletedNotifier += this.UpdateController_DownloadingCompleted;
-        this.updateController.InstallCompletedNotifier += this.RefreshUpdatesCompleted;
+        this.updateController.InstallCompletedNotifier += this.OnInstallCompleted;
         this.updateController.PropertyChangedInternal += this.UpdateController_PropertyChanged;
         this.updateController.UpdateStarting += this.UpdateController_UpdateStarting;
     }
@@ -434,17 +434,17 @@ internal sealed class UpdateViewModel : INotifyPropertyChanged
         if (downloadedBytes != this.downloadedBytes)
         {
             this.downloadedBytes = downloadedBytes;
-            this.UpdateNofity("BytesDownloaded");
+            this.UpdateNotify("BytesDownloaded");
         }
 
         if (totalBytes != this.totalBytes)
         {
             this.totalBytes = totalBytes.Value;
-            this.UpdateNofity("TotalBytes");
+            this.UpdateNotify("TotalBytes");
         }
     }
 
-    private void UpdateNofity(string propertyName)
+    private void UpdateNotify(string propertyName)
     {
         this.OnPropertyChanged(new PropertyChangedEventArgs(propertyName));
     }
@@ -459,12 +459,12 @@ internal sealed class UpdateViewModel : INotifyPropertyChanged
 
         if (this.status != oldStatus)
         {
-            this.UpdateNofity("UpdateState");
+            this.UpdateNotify("UpdateState");
         }
 
         if (this.exception != oldException)
         {
-            this.UpdateNofity("Error");
+            this.UpdateNotify("Error");
         }
     }
 

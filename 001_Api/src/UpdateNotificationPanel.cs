@@ -669,7 +669,7 @@ internal partial class UpdateNotificationPanel : UserControl, IControlInvoker
     {
         if (_cancelButton.Visible)
         {
-            _manager.RestartApplication();
+            _manager.Cancel();
         }
     }
 
@@ -677,7 +677,7 @@ internal partial class UpdateNotificationPanel : UserControl, IControlInvoker
     {
         if (_downloadButton.Visible)
         {
-            _manager.ApplyUpdate();
+            _manager.StartCheck();
         }
     }
 
@@ -685,7 +685,7 @@ internal partial class UpdateNotificationPanel : UserControl, IControlInvoker
     {
         if (_retryButton.Visible)
         {
-            _manager.ApplyUpdate();
+            _manager.StartCheck();
         }
     }
 
@@ -693,7 +693,7 @@ internal partial class UpdateNotificationPanel : UserControl, IControlInvoker
     {
         if (_applyButton.Visible)
         {
-            _manager.CloseApplication();
+            _manager.ApplyUpdate();
         }
     }
 

@@ -124,10 +124,10 @@ internal interface IUpdateApplication
 {
     string ApplicationName { get; }
 
-    void CheckForUpdate();
+    void ShowDetails();
+    void StartCheck();
+    void Cancel();
     void ApplyUpdate();
-    void RestartApplication();
-    void CloseApplication();
     event System.EventHandler StateChanged;
 }
 

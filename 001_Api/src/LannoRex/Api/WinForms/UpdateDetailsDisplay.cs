@@ -579,7 +579,7 @@ namespace LannoRex.Api.WinForms
                 && this.initialCheckPerformed == false)
             {
                 this.initialCheckPerformed = true;
-                ((IUpdateApplication)this).ApplyUpdate();
+                ((IUpdateApplication)this).StartCheck();
             }
         }
 
@@ -638,7 +638,7 @@ namespace LannoRex.Api.WinForms
             {
                 if (this.dataBridge.State == UpdateState2.NoUpdateAvailable || this.dataBridge.State == UpdateState2.Idle)
                 {
-                    ((IUpdateApplication)this).ApplyUpdate();
+                    ((IUpdateApplication)this).StartCheck();
                 }
             }
         }
@@ -649,19 +649,19 @@ namespace LannoRex.Api.WinForms
 
         #region IUpdateApplication implementation
 
-        void IUpdateApplication.CheckForUpdate() { }
+        void IUpdateApplication.ShowDetails() { }
 
-        void IUpdateApplication.ApplyUpdate()
+        void IUpdateApplication.StartCheck()
         {
             if (this.UpdateController != null
                 && this.UpdateController.ControllerState == DisplayStyle.NoAction
                 && this.UpdateController.IsDisposed == false)
             {
-                this.dataBridge.ApplyPendingUpdate();
+                this.dataBridge.StartCheck();
             }
         }
 
-        void IUpdateApplication.RestartApplication()
+        void IUpdateApplication.Cancel()
         {
             if (this.UpdateController != null
                 && this.UpdateController.IsBusy == true)
@@ -670,7 +670,7 @@ namespace LannoRex.Api.WinForms
             }
         }
 
-        void IUpdateApplication.CloseApplication()
+        void IUpdateApplication.ApplyUpdate()
         {
             if (this.UpdateController != null
                 && this.UpdateController.CurrentUpdate != null

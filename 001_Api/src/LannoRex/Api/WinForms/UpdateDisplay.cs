@@ -964,7 +964,7 @@ namespace LannoRex.Api.WinForms
                 this.Visible && !this.recheckTimerQueued)
             {
                 this.recheckTimerQueued = true;
-                ((IUpdateApplication)this).ApplyUpdate();
+                ((IUpdateApplication)this).StartCheck();
             }
         }
 
@@ -1033,7 +1033,7 @@ namespace LannoRex.Api.WinForms
                 return;
 
             if (this.updateTarget.State == UpdateState2.NoUpdateAvailable || this.updateTarget.State == UpdateState2.Idle)
-                ((IUpdateApplication)this).ApplyUpdate();
+                ((IUpdateApplication)this).StartCheck();
         }
 
         private void FadeInStart()
@@ -1129,7 +1129,7 @@ namespace LannoRex.Api.WinForms
                 base.OnClick(e);
         }
 
-        public void ShowDetailsPopup() => ((IUpdateApplication)this).CheckForUpdate();
+        public void ShowDetailsPopup() => ((IUpdateApplication)this).ShowDetails();
 
         public void PerformClick()
         {
@@ -1146,15 +1146,15 @@ namespace LannoRex.Api.WinForms
                     if (this.updateTarget.Controller is { IsBusy: false })
                     {
                         if (this.updateTarget.State == UpdateState2.Idle)
-                            ((IUpdateApplication)this).ApplyUpdate();
+                            ((IUpdateApplication)this).StartCheck();
                         else if (this.updateTarget.State == UpdateState2.ReadyToApply)
-                            ((IUpdateApplication)this).CloseApplication();
-                        else if (this.updateTarget.LastError != null)
                             ((IUpdateApplication)this).ApplyUpdate();
+                        else if (this.updateTarget.LastError != null)
+                            ((IUpdateApplication)this).StartCheck();
                     }
                 }
                 else if (this.clickAction == UpdateControlClickAction.ShowDetailsForm)
-                    ((IUpdateApplication)this).CheckForUpdate();
+                    ((IUpdateApplication)this).ShowDetails();
 
                 this.OnClick(EventArgs.Empty);
             }
@@ -1191,20 +1191,20 @@ namespace LannoRex.Api.WinForms
 
         private void RaiseOnUpdateReady() => this.OnUpdateReady(EventArgs.Empty);
 
-        void IUpdateApplication.CheckForUpdate()
+        void IUpdateApplication.ShowDetails()
         {
             if (!this.designer.IsVisible)
                 this.designer.ShowAt(this.FindForm(), this.RectangleToScreen(this.ClientRectangle));
         }
 
-        void IUpdateApplication.ApplyUpdate()
+        void IUpdateApplication.StartCheck()
         {
             var controller = this.UpdateController;
             if (controller != null && controller.ControllerState == DisplayStyle.Idle && !controller.IsDisposed)
-                this.updateTarget.ApplyPendingUpdate();
+                this.updateTarget.StartCheck();
         }
 
-        void IUpdateApplication.RestartApplication()
+        void IUpdateApplication.Cancel()
         {
             var controller = this.UpdateController;
             if (controller == null || !controller.IsBusy)
@@ -1213,7 +1213,7 @@ namespace LannoRex.Api.WinForms
             this.UpdateController!.CancelAsync();
         }
 
-        void IUpdateApplication.CloseApplication()
+        void IUpdateApplication.ApplyUpdate()
         {
             var controller = this.UpdateController;
             var update = this.UpdateController?.CurrentUpdate;

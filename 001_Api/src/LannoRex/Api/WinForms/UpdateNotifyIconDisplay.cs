@@ -785,7 +785,7 @@ namespace LannoRex.Api.WinForms
                     if (!this.showPending)
                     {
                         this.showPending = true;
-                        ((IUpdateApplication)this).ApplyUpdate();
+                        ((IUpdateApplication)this).StartCheck();
                     }
                 }
             }
@@ -836,7 +836,7 @@ namespace LannoRex.Api.WinForms
             {
                 if (this.userInterface.State ==  UpdateState2.NoUpdateAvailable
                     || this.userInterface.State == UpdateState2.Idle)
-                    ((IUpdateApplication)this).ApplyUpdate();
+                    ((IUpdateApplication)this).StartCheck();
             }
         }
 
@@ -860,11 +860,11 @@ namespace LannoRex.Api.WinForms
                 if (this.userInterface.Controller != null && !this.userInterface.Controller.IsBusy)
                 {
                     if (this.userInterface.State == UpdateState2.Idle)
-                        application.ApplyUpdate();
+                        application.StartCheck();
                     else if (this.userInterface.State == UpdateState2.ReadyToApply)
-                        application.CloseApplication();
-                    else if (this.userInterface.LastError != null)
                         application.ApplyUpdate();
+                    else if (this.userInterface.LastError != null)
+                        application.StartCheck();
                 }
             }
             else if (this.clickAction ==  Wpf.UpdateControlClickAction.ShowDetailsForm)
@@ -872,7 +872,7 @@ namespace LannoRex.Api.WinForms
                 if (this.visualBehavior.IsVisible)
                     this.visualBehavior.Close();
                 else
-                    application.CheckForUpdate();
+                    application.ShowDetails();
             }
 
             this.OnClick(EventArgs.Empty);
@@ -885,7 +885,7 @@ namespace LannoRex.Api.WinForms
         /// </summary>
         public void ShowDetailsPopup()
         {
-            ((IUpdateApplication)this).CheckForUpdate();
+            ((IUpdateApplication)this).ShowDetails();
         }
 
         #region Events
@@ -955,7 +955,7 @@ namespace LannoRex.Api.WinForms
 
         #region IUpdateApplication
 
-        void IUpdateApplication.CheckForUpdate()
+        void IUpdateApplication.ShowDetails()
         {
             if (!this.visualBehavior.IsVisible)
             {
@@ -1068,23 +1068,23 @@ namespace LannoRex.Api.WinForms
             return NativeMethods.TaskbarEdge.Bottom;
         }
 
-        void IUpdateApplication.ApplyUpdate()
+        void IUpdateApplication.StartCheck()
         {
             if (this.UpdateController != null
                 && this.UpdateController.ControllerState == DisplayStyle.Idle
                 && !this.UpdateController.IsDisposed)
             {
-                this.userInterface.ApplyPendingUpdate();
+                this.userInterface.StartCheck();
             }
         }
 
-        void IUpdateApplication.RestartApplication()
+        void IUpdateApplication.Cancel()
         {
             if (this.UpdateController != null && this.UpdateController.IsBusy)
                 this.UpdateController.CancelAsync();
         }
 
-        void IUpdateApplication.CloseApplication()
+        void IUpdateApplication.ApplyUpdate()
         {
             if (this.UpdateController != null
                 && this.UpdateController.CurrentUpdate != null

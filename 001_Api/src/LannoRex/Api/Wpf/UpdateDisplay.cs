@@ -1590,7 +1590,7 @@ namespace LannoRex.Api.Wpf
 				if (	this._viewModel.State == UpdateState2.NoUpdateAvailable 
 					 || this._viewModel.State == UpdateState2.Idle)
 				{
-					((IUpdateApplication)this).ApplyUpdate();
+					((IUpdateApplication)this).StartCheck();
 				}
 			}
 		}
@@ -2074,7 +2074,7 @@ namespace LannoRex.Api.Wpf
 			{				
 				_autoCheckTriggered = true; // trigger 1st update check
 
-				((IUpdateApplication)this).ApplyUpdate();
+				((IUpdateApplication)this).StartCheck();
 			}
 		}
 
@@ -2083,12 +2083,12 @@ namespace LannoRex.Api.Wpf
 		/// </summary>
 		public void StartUpdateCheck()
 		{
-			((IUpdateApplication)this).ApplyUpdate();
+			((IUpdateApplication)this).StartCheck();
 		}
 
 		private void OnContextMenuOpenDetailsClick(object sender, RoutedEventArgs e)
 		{
-			((IUpdateApplication)this).CheckForUpdate();
+			((IUpdateApplication)this).ShowDetails();
 		}
 
 		internal void OnActionButtonClick(object sender, RoutedEventArgs e)
@@ -2100,7 +2100,7 @@ namespace LannoRex.Api.Wpf
 					return;
 				}
 
-				((IUpdateApplication)this).ApplyUpdate();
+				((IUpdateApplication)this).StartCheck();
 				return;
 			}
 
@@ -2108,14 +2108,14 @@ namespace LannoRex.Api.Wpf
 			{
 				case LannoRex.Api.Wpf.UpdateState.Idle:
 				case LannoRex.Api.Wpf.UpdateState.NoUpdateAvailable:
-					((IUpdateApplication)this).ApplyUpdate();
+					((IUpdateApplication)this).StartCheck();
 					break;
 				case LannoRex.Api.Wpf.UpdateState.Checking:
 				case LannoRex.Api.Wpf.UpdateState.Downloading:
-					((IUpdateApplication)this).RestartApplication();
+					((IUpdateApplication)this).Cancel();
 					break;
 				case LannoRex.Api.Wpf.UpdateState.ReadyToApply:
-					((IUpdateApplication)this).CloseApplication();
+					((IUpdateApplication)this).ApplyUpdate();
 					break;
 			}
 		}
@@ -2138,15 +2138,15 @@ namespace LannoRex.Api.Wpf
 				{
 					if (_viewModel.State == UpdateState2.Idle)
 					{
-						application.ApplyUpdate();
+						application.StartCheck();
 					}
 					else if (_viewModel.State == UpdateState2.ReadyToApply)
 					{
-						application.CloseApplication();
+						application.ApplyUpdate();
 					}
 					else if (_viewModel.LastError != null)
 					{
-						application.ApplyUpdate();
+						application.StartCheck();
 					}
 				}
 
@@ -2155,11 +2155,11 @@ namespace LannoRex.Api.Wpf
 
 			if (ClickAction == UpdateControlClickAction.ShowDetailsForm)
 			{
-				application.CheckForUpdate();
+				application.ShowDetails();
 			}
 		}
 
-		void IUpdateApplication.CloseApplication()
+		void IUpdateApplication.ApplyUpdate()
 		{
 			UpdateController controller = this.UpdateController;
 
@@ -2210,7 +2210,7 @@ namespace LannoRex.Api.Wpf
 		/// <summary>
 		/// Requests an update check
 		/// </summary>
-		void IUpdateApplication.ApplyUpdate()
+		void IUpdateApplication.StartCheck()
 		{
 			UpdateController controller = this.UpdateController;
 
@@ -2218,11 +2218,11 @@ namespace LannoRex.Api.Wpf
 				&& controller.ControllerState == DisplayStyle.Idle
 				&& !controller.IsDisposed)
 			{
-				this._viewModel.ApplyPendingUpdate();
+				this._viewModel.StartCheck();
 			}
 		}
 
-		void IUpdateApplication.RestartApplication()
+		void IUpdateApplication.Cancel()
 		{
 			UpdateController controller = this.UpdateController;
 
@@ -2233,7 +2233,7 @@ namespace LannoRex.Api.Wpf
 			}
 		}
 
-		void IUpdateApplication.CheckForUpdate()
+		void IUpdateApplication.ShowDetails()
 		{
 			this.IsDetailsOpen = true;
 		}
