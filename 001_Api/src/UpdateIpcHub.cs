@@ -59,17 +59,17 @@ internal class UpdateIpcHub
     /// </summary>
     private class IpcWaiter : IDisposable
     {
-        private DateTime _pingTime;
+        private DateTime _startedAt;
         private Guid _callerGuid;
-        private int _managerId;
+        private int _processId;
         private object _result;
         private bool _gotResult;
         private ManualResetEvent _event;
-        public IpcWaiter(Guid callerGuid, int managerId)
+        public IpcWaiter(Guid callerGuid, int processId)
         {
-            _pingTime = DateTime.Now;
+            _startedAt = DateTime.Now;
             _callerGuid = callerGuid;
-            _managerId = managerId;
+            _processId = processId;
             _event = new ManualResetEvent(false);
         }
         public void Dispose()
@@ -78,7 +78,7 @@ internal class UpdateIpcHub
         }
         public DateTime StartedAt
         {
-            get { return _pingTime; }
+            get { return _startedAt; }
         }
         public Guid InstanceGuid
         {
@@ -86,7 +86,7 @@ internal class UpdateIpcHub
         }
         public int ProcessId
         {
-            get { return _managerId; }
+            get { return _processId; }
         }
         public object Response
         {
@@ -273,7 +273,7 @@ internal class UpdateIpcHub
         // get all processes
         Process[] myProcesses = Process.GetProcesses();
 
-        int currentProcess = Process.GetCurrentProcess().Id;
+        int currentProcessId = Process.GetCurrentProcess().Id;
         string currentProcessFile = Process.GetCurrentProcess().MainModule!.FileName;
 
         Dictionary<int, object> retValues = new();
@@ -284,7 +284,7 @@ internal class UpdateIpcHub
         foreach (Process process in myProcesses)
         {
             // current process is not relevant
-            if (process.Id == currentProcess) continue;
+            if (process.Id == currentProcessId) continue;
 
             // get the host for this process
             string channelName = GetHostChannelName(hostId, process.Id);
@@ -336,7 +336,7 @@ internal class UpdateIpcHub
                 client.SendRequest(ResourceStrings.GetString("", 59539), new UpdateStartResult
                 {
                     ProductId = hostId,
-                    Revision = currentProcess,
+                    Revision = currentProcessId,
                     Title = currentProcessFile,
                     Description = description,
                     Priority = priority,
@@ -451,8 +451,8 @@ internal class UpdateIpcHub
     /// </remarks>
     public static void Register(UpdateController controller, Guid hostId)
     {
-        RegistrationContext initLock = new();
-        initLock.TargetGuid = hostId;
+        RegistrationContext registration = new();
+        registration.TargetGuid = hostId;
 
         // are we done?
         lock (_manLock)
@@ -470,7 +470,7 @@ internal class UpdateIpcHub
             bool firstHostInstance = true;
             foreach (ControllerRegistration provider in _controllers)
             {
-                if (provider.InstanceId == initLock.TargetGuid)
+                if (provider.InstanceId == registration.TargetGuid)
                 {
                     // no, we're not
                     firstHostInstance = false;
@@ -479,12 +479,12 @@ internal class UpdateIpcHub
             }
             // register the controller (add it to the list of registered
             // controllers)
-            _controllers.Add(new(controller, initLock.TargetGuid));
+            _controllers.Add(new(controller, registration.TargetGuid));
 
             if (firstHostInstance)
             {
                 // it hasn't been initialized, so we must initialize it
-                Task.Factory.StartNew(initLock.Register);
+                Task.Factory.StartNew(registration.Register);
             }
 
             // finally check that we don't have any loose references floating around

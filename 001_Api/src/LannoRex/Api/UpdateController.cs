@@ -2698,14 +2698,14 @@ namespace LannoRex.Api {
             }
         }
 
-        internal UpdateStartingResponse RequestUpdateStart(string updateLocation, string updateFileName, int requestKind, object requestState) {
-            UpdateStartingResponse response = HandleUpdateStarting(updateLocation, updateFileName, requestKind, requestState);
+        internal UpdateStartingResponse RequestUpdateStart(string exePath, string customData, int priority, object proposedResponse) {
+            UpdateStartingResponse response = HandleUpdateStarting(exePath, customData, priority, proposedResponse);
             return response;
         }
 
-        internal UpdateStartingResponse HandleUpdateStarting(string updateLocation, string updateFileName, int requestKind, object requestState) {
-            if (requestKind == 0) {
-                UpdateStartingResponse response = (UpdateStartingResponse)requestState;
+        internal UpdateStartingResponse HandleUpdateStarting(string exePath, string customData, int priority, object proposedResponse) {
+            if (priority == 0) {
+                UpdateStartingResponse response = (UpdateStartingResponse)proposedResponse;
                 CancelEventArgs shutdownArgs = new CancelEventArgs(response == UpdateStartingResponse.CancelUpdate);
                 OnShutdownRequested(shutdownArgs);
                 if (shutdownArgs.Cancel) {
@@ -2714,7 +2714,7 @@ namespace LannoRex.Api {
                     response = UpdateStartingResponse.CloseAndUpdate;
                 }
 
-                UpdateStartingEventArgs updateStarting = new UpdateStartingEventArgs(updateLocation, updateFileName, false, response);
+                UpdateStartingEventArgs updateStarting = new UpdateStartingEventArgs(exePath, customData, false, response);
                 OnUpdateStarting(updateStarting);
                 return updateStarting.Response;
             }
