@@ -14,8 +14,8 @@ internal class HttpDownloader : UpdateDownloader2
     private bool useDefaultCredentials;
 
 
-    internal HttpDownloader(UpdateController uc, string name, string nameSpace, string applicationBase, bool useDefaultCredentials, ScaleMode releaseSrc, IWebProxy webProxy, string userAgent, IList<UpdateInformation> updateList)
-        : base(name, nameSpace, applicationBase, releaseSrc, uc.ApplicationId, uc.PublicKeyToken, userAgent, updateList)
+    internal HttpDownloader(UpdateController uc, string userName, string password, string domain, bool useDefaultCredentials, ScaleMode mode, IWebProxy webProxy, string sourceLocation, IList<UpdateInformation> updateList)
+        : base(userName, password, domain, mode, uc.ApplicationId, uc.PublicKeyToken, sourceLocation, updateList)
     {
 
         this.webProxy = webProxy;

@@ -7,7 +7,7 @@ using System.Runtime.InteropServices;
 
 partial class UpdateDownloader : UpdateDownloader2
 {
-    internal UpdateDownloader(string product, string executable, string directory, ScaleMode display, Guid? token, string identifier, string session, IList<LannoRex.Api.UpdateInformation> updates) : base(product, executable, directory, display, token, identifier, session, updates)
+    internal UpdateDownloader(string userName, string password, string domain, ScaleMode mode, Guid? applicationId, string publicKey, string sourceLocation, IList<LannoRex.Api.UpdateInformation> updates) : base(userName, password, domain, mode, applicationId, publicKey, sourceLocation, updates)
     {
     }
 

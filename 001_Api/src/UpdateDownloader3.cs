@@ -32,17 +32,17 @@ internal class UpdateDownloader3 : UpdateDownloader2
     /// Initializes a new instance of the <see cref="UpdateDownloader3" /> class.
     /// </summary>
     /// <param name="controller">The update controller.</param>
-    /// <param name="addr">Address.</param>
-    /// <param name="localFile">Local (target) file.</param>
-    /// <param name="checksum">The checksum of the file.</param>
-    /// <param name="checksumType">Checksum type.</param>
+    /// <param name="userName">The user name.</param>
+    /// <param name="password">The password.</param>
+    /// <param name="domain">The domain.</param>
+    /// <param name="mode">The download mode.</param>
     /// <param name="httpWebProxy">The HTTP web proxy.</param>
-    /// <param name="package">The name of the update package.</param>
-    /// <param name="options">Relevant update information items provided by the client application.</param>
-    internal UpdateDownloader3(UpdateController controller, string addr, string localFile,
-        string checksum, ScaleMode checksumType, IWebProxy httpWebProxy, string package, IList<UpdateInformation> options)
-        : base(addr, localFile, checksum, checksumType, controller.ApplicationId, controller.PublicKeyToken,
-            package, options)
+    /// <param name="sourceLocation">The source location.</param>
+    /// <param name="updates">Relevant update information items provided by the client application.</param>
+    internal UpdateDownloader3(UpdateController controller, string userName, string password,
+        string domain, ScaleMode mode, IWebProxy httpWebProxy, string sourceLocation, IList<UpdateInformation> updates)
+        : base(userName, password, domain, mode, controller.ApplicationId, controller.PublicKeyToken,
+            sourceLocation, updates)
     {
         proxy = httpWebProxy;
         customWebRequestHeaders = controller.CustomHeaders;

@@ -40,7 +40,7 @@ namespace LannoRex.Api
 
           private IList<UpdateInformation> updates;
 
-          private delegate void ProgressCallback(ref long p0, ref long p1);
+          private delegate void ProgressCallback(ref long downloaded, ref long total);
 
           private ProgressCallback progressCallback;
 
