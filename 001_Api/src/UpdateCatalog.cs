@@ -137,7 +137,7 @@ internal class UpdateCatalog
             List<UpdateInformation> hierarchicalUpToDateCheckUpdates = new List<UpdateInformation>();
             foreach (UpdateInformation update in this.mAllUpdates.Values)
             {
-                if (!update.IsMandatory || includeAllUpdates)
+                if (!update.IsTestUpdate || includeAllUpdates)
                     hierarchicalUpToDateCheckUpdates.Add(update);
             }
             hierarchicalUpToDateCheckUpdates.Sort(this.CompareUpdateInformationForSortingByVersionDecending);
@@ -152,7 +152,7 @@ internal class UpdateCatalog
             if (!update.AppliesToVersion(currentVersion))
                 continue;
 
-            if (update.IsMandatory || !getUpdatesPostingDateBasedOnCurrentClocK ||
+            if (update.IsTestUpdate || !getUpdatesPostingDateBasedOnCurrentClocK ||
                 UpdateCatalogLoader.IsWithinWindow(update.PostedDateUtc, updateSourcePostedDay, utcNow, updateSourceIntervalInDays))
                 hierarchicalFutureUpdates.Add(update);
         }
@@ -352,7 +352,7 @@ internal class UpdateCatalog
 
             public UpgradeContext(UpdateInformation update, List<Version> allVersionsInAscendingOrder, Dictionary<Version, object> ascendingOrdered)
             {
-                ReleaseInfo[] supersededRanges = update.GetRequirements();
+                ReleaseInfo[] supersededRanges = update.GetAppliesFromVersions();
                 this.PathVersions = new List<Version>(supersededRanges.Length);
                 foreach (ReleaseInfo supersededRange in supersededRanges)
                 {

@@ -447,24 +447,24 @@ internal class UpdateCatalogLoader
 		string versionString;
 		Version version;
 		DateTime releaseDate;
-		string location;
+		string signature;
 		XmlAttribute attribute;
 		bool force;
 		bool autorun;
 		UpdateElevationType? elevationType;
 		long sizeInBytes;
-		string packageType;
-		string fileName;
+		string customData;
+		string installerLocation;
 		List<ReleaseInfo> installerList;
 		string releaseNotes;
 		Dictionary<string, string> releaseNotesMap;
-		string releaseNotesUrl;
-		Dictionary<string, string> releaseNotesUrlMap;
-		XmlNode node2;
+		string releaseNotesHtml;
+		Dictionary<string, string> releaseNotesHtmlMap;
+		XmlNode childNode;
 
 		installerList = new List<ReleaseInfo>();
 		releaseNotesMap = new Dictionary<string, string>(StringComparer.OrdinalIgnoreCase);
-		releaseNotesUrlMap = new Dictionary<string, string>(StringComparer.OrdinalIgnoreCase);
+		releaseNotesHtmlMap = new Dictionary<string, string>(StringComparer.OrdinalIgnoreCase);
 
 		attribute = node.Attributes[ResourceStrings.GetString("", 57790)];
 		if (attribute != null)
@@ -506,7 +506,7 @@ internal class UpdateCatalogLoader
 		attribute = node.Attributes[ResourceStrings.GetString("", 59338)];
 		if (attribute != null)
 		{
-			location = attribute.Value ?? string.Empty;
+			signature = attribute.Value ?? string.Empty;
 		}
 		else
 		{
@@ -580,17 +580,17 @@ internal class UpdateCatalogLoader
 		attribute = node.Attributes[ResourceStrings.GetString("", 59598)];
 		if (attribute != null)
 		{
-			fileName = attribute.Value ?? string.Empty;
+			installerLocation = attribute.Value ?? string.Empty;
 		}
 		else
 		{
-			fileName = null;
+			installerLocation = null;
 		}
 
-		node2 = node.SelectSingleNode(ResourceStrings.GetString("", 62213), GetNamespaceManager());
-		if (node2 != null)
+		childNode = node.SelectSingleNode(ResourceStrings.GetString("", 62213), GetNamespaceManager());
+		if (childNode != null)
 		{
-			releaseNotes = (node2.InnerText ?? string.Empty).Trim();
+			releaseNotes = (childNode.InnerText ?? string.Empty).Trim();
 		}
 		else
 		{
@@ -598,26 +598,26 @@ internal class UpdateCatalogLoader
 		}
 
 		releaseNotesMap.Add(ResourceStrings.GetString("", 59214), releaseNotes);
-		node2 = node.SelectSingleNode(ResourceStrings.GetString("", 61667), GetNamespaceManager());
-		if (node2 != null)
+		childNode = node.SelectSingleNode(ResourceStrings.GetString("", 61667), GetNamespaceManager());
+		if (childNode != null)
 		{
-			releaseNotesUrl = node2.InnerText ?? string.Empty;
+			releaseNotesHtml = childNode.InnerText ?? string.Empty;
 		}
 		else
 		{
-			releaseNotesUrl = string.Empty;
+			releaseNotesHtml = string.Empty;
 		}
 
-		releaseNotesUrl = Decompress(releaseNotesUrl);
-		releaseNotesUrlMap.Add(ResourceStrings.GetString("", 59214), releaseNotesUrl);
-		node2 = node.SelectSingleNode(ResourceStrings.GetString("", 59609), GetNamespaceManager());
-		if (node2 != null)
+		releaseNotesHtml = Decompress(releaseNotesHtml);
+		releaseNotesHtmlMap.Add(ResourceStrings.GetString("", 59214), releaseNotesHtml);
+		childNode = node.SelectSingleNode(ResourceStrings.GetString("", 59609), GetNamespaceManager());
+		if (childNode != null)
 		{
-			packageType = node2.InnerText ?? string.Empty;
+			customData = childNode.InnerText ?? string.Empty;
 		}
 		else
 		{
-			packageType = string.Empty;
+			customData = string.Empty;
 		}
 
 		foreach (XmlNode installer in node.SelectNodes(ResourceStrings.GetString("", 59101), GetNamespaceManager()))
@@ -646,10 +646,10 @@ internal class UpdateCatalogLoader
 			}
 		}
 
-		XmlNode node3 = node.SelectSingleNode(ResourceStrings.GetString("", 62508), GetNamespaceManager());
-		if (node3 != null)
+		XmlNode translationsNode = node.SelectSingleNode(ResourceStrings.GetString("", 62508), GetNamespaceManager());
+		if (translationsNode != null)
 		{
-			foreach (XmlNode localizedNode in node3.SelectNodes(ResourceStrings.GetString("", 58026), GetNamespaceManager()))
+			foreach (XmlNode localizedNode in translationsNode.SelectNodes(ResourceStrings.GetString("", 58026), GetNamespaceManager()))
 			{
 				attribute = localizedNode.Attributes[ResourceStrings.GetString("", 62246)];
 				if ((attribute != null) &&
@@ -662,36 +662,36 @@ internal class UpdateCatalogLoader
 		}
 
 		releaseNotes = GetLocalizedString(releaseNotes, releaseNotesMap);
-		node3 = node.SelectSingleNode(ResourceStrings.GetString("", 62142), GetNamespaceManager());
-		if (node3 != null)
+		translationsNode = node.SelectSingleNode(ResourceStrings.GetString("", 62142), GetNamespaceManager());
+		if (translationsNode != null)
 		{
-			foreach (XmlNode localizedNode in node3.SelectNodes(ResourceStrings.GetString("", 58026), GetNamespaceManager()))
+			foreach (XmlNode localizedNode in translationsNode.SelectNodes(ResourceStrings.GetString("", 58026), GetNamespaceManager()))
 			{
 				attribute = localizedNode.Attributes[ResourceStrings.GetString("", 62246)];
 				if ((attribute != null) &&
 					!string.IsNullOrEmpty(attribute.Value) &&
-					!releaseNotesUrlMap.ContainsKey(attribute.Value))
+					!releaseNotesHtmlMap.ContainsKey(attribute.Value))
 				{
-					releaseNotesUrlMap.Add(attribute.Value, Decompress(localizedNode.InnerText));
+					releaseNotesHtmlMap.Add(attribute.Value, Decompress(localizedNode.InnerText));
 				}
 			}
 		}
 
-		releaseNotesUrl = GetLocalizedString(releaseNotesUrl, releaseNotesUrlMap);
+		releaseNotesHtml = GetLocalizedString(releaseNotesHtml, releaseNotesHtmlMap);
 		return new UpdateInformation(
 			version,
 			releaseDate,
 			releaseNotes,
 			string.Empty,
 			releaseNotesMap.Count > 1 ? releaseNotesMap : null,
-			releaseNotesUrl,
+			releaseNotesHtml,
 			string.Empty,
-			releaseNotesUrlMap.Count > 1 ? releaseNotesUrlMap : null,
-			packageType,
+			releaseNotesHtmlMap.Count > 1 ? releaseNotesHtmlMap : null,
+			customData,
 			GetUpdatePackageLocation(versionString),
-			location,
+			signature,
 			sizeInBytes,
-			fileName,
+			installerLocation,
 			applicationId,
 			installerList.ToArray(),
 			autorun,

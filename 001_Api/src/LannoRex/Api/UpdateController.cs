@@ -1745,7 +1745,7 @@ namespace LannoRex.Api {
                 options &= ~ApplyUpdateOptions.WaitForCompletion;
             }
 
-            string lannoRexDataPath = constructLocalLannoRexDataPath(updates[0].UpdateGuid);
+            string lannoRexDataPath = constructLocalLannoRexDataPath(updates[0].ApplicationId);
             if (!Directory.Exists(lannoRexDataPath)) {
                 Directory.CreateDirectory(lannoRexDataPath);
             }
@@ -1972,7 +1972,7 @@ namespace LannoRex.Api {
 
             innerException = null;
             foreach (UpdateInformation update in updates) {
-                if (!SignatureVerifier.TryVerifyFile(update.DownloadedFilePath, update.InstallerName, publicKeyToken, applicationId, out innerException)) {
+                if (!SignatureVerifier.TryVerifyFile(update.DownloadedFilePath, update.Signature, publicKeyToken, applicationId, out innerException)) {
                     return false;
                 }
             }
@@ -2301,7 +2301,7 @@ namespace LannoRex.Api {
             if (!File.Exists(possibleDownloadPath)) return;
 
             Exception invalidCertificateOrBase64Decoding;
-            bool isCorrectDownload = SignatureVerifier.TryVerifyFile(possibleDownloadPath, candidateUpdate.InstallerName, PublicKeyToken, ApplicationId,
+            bool isCorrectDownload = SignatureVerifier.TryVerifyFile(possibleDownloadPath, candidateUpdate.Signature, PublicKeyToken, ApplicationId,
                 out invalidCertificateOrBase64Decoding);
             if (invalidCertificateOrBase64Decoding != null) {
                 if (invalidCertificateOrBase64Decoding is XmlSyntaxException) {
@@ -2435,7 +2435,7 @@ namespace LannoRex.Api {
             UpdaterChannel channel = new UpdaterChannel(useUac ? LayoutMode.Elevated : LayoutMode.Standard, waitForProcessId, options,
                 customerVersion, exeImagePath, commandLine, null, null, applicationId, encryptedSerData);
             foreach (UpdateInformation oneUpdate in updates) {
-                channel.AddUpdate(oneUpdate.DownloadedFilePath, oneUpdate.InstallerName, oneUpdate.InstallerLocation, oneUpdate.Version, oneUpdate.SimpleSummary, oneUpdate.CustomData);
+                channel.AddUpdate(oneUpdate.DownloadedFilePath, oneUpdate.Signature, oneUpdate.InstallerLocation, oneUpdate.Version, oneUpdate.SimpleSummary, oneUpdate.CustomData);
             }
 
             string portId = Guid.NewGuid().ToString("D");
@@ -2499,7 +2499,7 @@ namespace LannoRex.Api {
             UpdaterChannel channel = new UpdaterChannel(LayoutMode.Service, waitForProcessId, options, customerVersion, exeImagePath, commandLine,
                 CultureInfo.CurrentCulture.Name, CultureInfo.CurrentUICulture.Name, applicationId, encryptedSerData);
             foreach (UpdateInformation oneUpdate in updates) {
-                channel.AddUpdate(oneUpdate.DownloadedFilePath, oneUpdate.InstallerName, oneUpdate.InstallerLocation, oneUpdate.Version, oneUpdate.SimpleSummary, oneUpdate.CustomData);
+                channel.AddUpdate(oneUpdate.DownloadedFilePath, oneUpdate.Signature, oneUpdate.InstallerLocation, oneUpdate.Version, oneUpdate.SimpleSummary, oneUpdate.CustomData);
             }
 
             string portId = Guid.NewGuid().ToString("D");

@@ -191,7 +191,7 @@ namespace LannoRex.Api
                          {
                               throw new ArgumentNullException(ResourceStrings.GetString("", 58488));
                          }
-                         return BuildTempFilePath(tempDirectory, update.UpdateGuid, update.Version);
+                         return BuildTempFilePath(tempDirectory, update.ApplicationId, update.Version);
                     case ScaleMode.Memory:
                          return string.Empty;
                     default:
@@ -227,7 +227,7 @@ namespace LannoRex.Api
                {
                     foreach (UpdateInformation update in updates)
                     {
-                         if (!IsFileCached(update.InstallerArguments))
+                         if (!IsFileCached(update.PackageLocation))
                          {
                               return false;
                          }
@@ -298,7 +298,7 @@ namespace LannoRex.Api
                                    downloaded = bytesDone + downloaded;
                               };
 
-                              DownloadFile(update.InstallerArguments, update);
+                              DownloadFile(update.PackageLocation, update);
 
                               if (Error != null)
                               {
@@ -358,7 +358,7 @@ namespace LannoRex.Api
                                    if (File.Exists(GetTargetFilePath(update)))
                                    {
                                         Exception? verifyError;
-                                        var verified = SignatureVerifier.TryVerifyFile(GetTargetFilePath(update), update!.InstallerName, publicKey, applicationId, out verifyError);
+                                        var verified = SignatureVerifier.TryVerifyFile(GetTargetFilePath(update), update!.Signature, publicKey, applicationId, out verifyError);
                                         if (verified)
                                         {
                                              update.DownloadedFilePath = GetTargetFilePath(update);
@@ -392,7 +392,7 @@ namespace LannoRex.Api
                                              return;
                                         }
 
-                                        if (resumed && SignatureVerifier.VerifySignature(GetTargetFilePath(update), update.InstallerName, publicKey))
+                                        if (resumed && SignatureVerifier.VerifySignature(GetTargetFilePath(update), update.Signature, publicKey))
                                         {
                                              update.DownloadedFilePath = GetTargetFilePath(update);
                                              return;
@@ -420,7 +420,7 @@ namespace LannoRex.Api
                                    return;
                               }
 
-                              if (!SignatureVerifier.VerifySignature(GetTargetFilePath(update), update.InstallerName, publicKey))
+                              if (!SignatureVerifier.VerifySignature(GetTargetFilePath(update), update.Signature, publicKey))
                               {
                                    throw new System.Security.Cryptography.CryptographicException();
                               }
@@ -488,7 +488,7 @@ namespace LannoRex.Api
                     case string protocol when protocol == Uri.UriSchemeHttp || protocol == Uri.UriSchemeFtp 
                             || protocol == Uri.UriSchemeHttps:
                          if (!controller.DisableLannoRexServerChecks && UrlProbeCache.TryProbeAndCache(
-                              string.IsNullOrEmpty(sourceLocation) ? updates![0].InstallerArguments : sourceLocation, proxy))
+                              string.IsNullOrEmpty(sourceLocation) ? updates![0].PackageLocation : sourceLocation, proxy))
                          {
                               return new UpdateDownloader3(controller, userName, password, domain, mode, proxy, sourceLocation, updates);
                          }
@@ -506,7 +506,7 @@ namespace LannoRex.Api
 
           private static string GetScheme(ScaleMode mode, string sourceLocation, IList<UpdateInformation> updates)
           {
-               var location = mode == ScaleMode.Update ? (updates != null && updates.Count > 0 ? updates[0].InstallerArguments : null) : sourceLocation;
+               var location = mode == ScaleMode.Update ? (updates != null && updates.Count > 0 ? updates[0].PackageLocation : null) : sourceLocation;
 
                try
                {

@@ -16,16 +16,16 @@ namespace LannoRex.Api {
         private string _historicalSummaryHtml;
         private string _summaryHtml;
         private string _customData;
-        private string _installerArguments;
+        private string _packageLocation;
         private string _installerLocation;
         private string _downloadedFilePath;
         private ItemKind _downloadSource;
         private bool? _allowChainingOverride;
         private long _fileSize;
-        private string _installerName;
-        private Guid _uniqueIdentifier;
-        private ReleaseInfo[] _files;
-        private bool _isMandatory;
+        private string _signature;
+        private Guid _applicationId;
+        private ReleaseInfo[] _appliesFromVersions;
+        private bool _isTestUpdate;
         private bool _allowChaining;
         private UpdateElevationType? _elevationType;
         private string _customOptions;
@@ -34,7 +34,7 @@ namespace LannoRex.Api {
         private Dictionary<string, string> _translatedHistoricalSummaryHtml;
         private Dictionary<string, string> _translatedHistoricalSummary;
 
-        internal UpdateInformation(Version version, DateTime timestamp, string summary, string historicalSummary, Dictionary<string, string> translatedSummary, string summaryHtml, string historicalSummaryHtml, Dictionary<string, string> translatedSummaryHtml, string customData, string installerArguments, string installerName, long fileSize, string installerLocation, Guid uniqueIdentifier, ReleaseInfo[] files, bool isMandatory, bool allowChaining, UpdateElevationType? elevationType) {
+        internal UpdateInformation(Version version, DateTime timestamp, string summary, string historicalSummary, Dictionary<string, string> translatedSummary, string summaryHtml, string historicalSummaryHtml, Dictionary<string, string> translatedSummaryHtml, string customData, string packageLocation, string signature, long fileSize, string installerLocation, Guid applicationId, ReleaseInfo[] appliesFromVersions, bool isTestUpdate, bool allowChaining, UpdateElevationType? elevationType) {
             _version = version;
             _timestamp = timestamp;
             _summary = summary;
@@ -44,13 +44,13 @@ namespace LannoRex.Api {
             _historicalSummaryHtml = historicalSummaryHtml;
             _historicalSummary = historicalSummary;
             _customData = customData;
-            _installerArguments = installerArguments;
-            _installerName = installerName;
+            _packageLocation = packageLocation;
+            _signature = signature;
             _fileSize = fileSize;
             _installerLocation = installerLocation;
-            _uniqueIdentifier = uniqueIdentifier;
-            _files = files;
-            _isMandatory = isMandatory;
+            _applicationId = applicationId;
+            _appliesFromVersions = appliesFromVersions;
+            _isTestUpdate = isTestUpdate;
             _allowChaining = allowChaining;
             _elevationType = elevationType;
         }
@@ -204,9 +204,9 @@ namespace LannoRex.Api {
                 return this._elevationType;
             }
         }
-        internal string InstallerName {
+        internal string Signature {
             get {
-                return this._installerName;
+                return this._signature;
             }
         }
         internal string InstallerLocation {
@@ -214,9 +214,9 @@ namespace LannoRex.Api {
                 return this._installerLocation;
             }
         }
-        internal string InstallerArguments {
+        internal string PackageLocation {
             get {
-                return this._installerArguments;
+                return this._packageLocation;
             }
         }
         internal string DownloadedFilePath {
@@ -235,9 +235,9 @@ namespace LannoRex.Api {
                 this._downloadSource = value;
             }
         }
-        internal Guid UpdateGuid {
+        internal Guid ApplicationId {
             get {
-                return this._uniqueIdentifier;
+                return this._applicationId;
             }
         }
         internal bool? AllowChainingOverride {
@@ -248,9 +248,9 @@ namespace LannoRex.Api {
                 this._allowChainingOverride = value;
             }
         }
-        internal bool IsMandatory {
+        internal bool IsTestUpdate {
             get {
-                return this._isMandatory;
+                return this._isTestUpdate;
             }
         }
         internal string CustomOptions {
@@ -261,8 +261,8 @@ namespace LannoRex.Api {
                 this._customOptions = value;
             }
         }
-        internal ReleaseInfo[] GetRequirements() {
-            return this._files;
+        internal ReleaseInfo[] GetAppliesFromVersions() {
+            return this._appliesFromVersions;
         }
 
         /// <summary>
@@ -272,7 +272,7 @@ namespace LannoRex.Api {
         /// <returns><see langword="true" /> if the update applies to <paramref name="version" />; otherwise, <see langword="false" />.</returns>
         public bool AppliesToVersion(Version version) {
             if (this.Version > version) {
-                foreach (ReleaseInfo file in this.GetRequirements()) {
+                foreach (ReleaseInfo file in this.GetAppliesFromVersions()) {
                     if (((file.Version.Major == 0) && (file.Version.Minor == 0)) &&
                         ((file.Version.Build == 0) && (file.Version.Revision == 0))) {
                         // any version
