@@ -65,8 +65,8 @@ internal static class HtmlTextFormatter
 
         if (catalog is not null)
         {
-            font = catalog.InfoLink;
-            fontSize = catalog.Scale;
+            font = catalog.FontFamily;
+            fontSize = catalog.FontSize;
         }
         else
         {

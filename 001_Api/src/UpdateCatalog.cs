@@ -36,22 +36,22 @@ internal class UpdateCatalog
     }
     private static bool? mUseSimpleSubsetOverrideForDebugging;
 
-    internal UpdateCatalog(Dictionary<Version, UpdateInformation> allUpdates, string simpleSummary, string summary, string summaryAsHtmlDocument, float summaryContentWidthInPixels, ItemKind remoteInformation)
+    internal UpdateCatalog(Dictionary<Version, UpdateInformation> allUpdates, string simpleSummary, string summary, string fontFamily, float fontSize, ItemKind catalogKind)
     {
         this.mAllUpdates = allUpdates;
         this.mSimpleSummary = simpleSummary;
         this.mSummary = summary;
-        this.mSummaryAsHtmlDocument = summaryAsHtmlDocument;
-        this.mSummaryContentWidthInPixels = summaryContentWidthInPixels;
-        this.mRemoteInformation = remoteInformation;
+        this.mFontFamily = fontFamily;
+        this.mFontSize = fontSize;
+        this.mCatalogKind = catalogKind;
     }
 
-    public ItemKind Product
+    public ItemKind CatalogKind
     {
-        get { return this.mRemoteInformation; }
+        get { return this.mCatalogKind; }
     }
 
-    public string BaseNotes
+    public string NoUpdateText
     {
         get { return this.mSimpleSummary; }
     }
@@ -75,14 +75,14 @@ internal class UpdateCatalog
         get { return this.mSummary; }
     }
 
-    public string InfoLink
+    public string FontFamily
     {
-        get { return this.mSummaryAsHtmlDocument; }
+        get { return this.mFontFamily; }
     }
 
-    public float Scale
+    public float FontSize
     {
-        get { return this.mSummaryContentWidthInPixels; }
+        get { return this.mFontSize; }
     }
 
     public AvailableUpdateCollection ApplicableUpdates
@@ -129,9 +129,9 @@ internal class UpdateCatalog
         this.mSummary = summaryContentForIUsed.ToString();
     }
 
-    public void RefreshUpdates(Version currentVersion, bool useSimpleAvailablitySubset, bool getUpdatesPostingDateBasedOnCurrentClocK, int updateSourcePostedDay, int updateSourceIntervalInDays)
+    public void RefreshUpdates(Version currentVersion, bool enableTestUpdates, bool controlledRolloutEnabled, int controlledRolloutHours, int rolloutBucket)
     {
-        bool includeAllUpdates = useSimpleAvailablitySubset || UpdateCatalog.IsUpdateFlagEnabled;
+        bool includeAllUpdates = enableTestUpdates || UpdateCatalog.IsUpdateFlagEnabled;
         if (this.mHierarchicalUpToDateCheckUpdates == null || this.mHierarchicalUpdatesIncludeAll != includeAllUpdates)
         {
             List<UpdateInformation> hierarchicalUpToDateCheckUpdates = new List<UpdateInformation>();
@@ -152,8 +152,8 @@ internal class UpdateCatalog
             if (!update.AppliesToVersion(currentVersion))
                 continue;
 
-            if (update.IsTestUpdate || !getUpdatesPostingDateBasedOnCurrentClocK ||
-                UpdateCatalogLoader.IsWithinWindow(update.PostedDateUtc, updateSourcePostedDay, utcNow, updateSourceIntervalInDays))
+            if (update.IsTestUpdate || !controlledRolloutEnabled ||
+                UpdateCatalogLoader.IsWithinWindow(update.PostedDateUtc, controlledRolloutHours, utcNow, rolloutBucket))
                 hierarchicalFutureUpdates.Add(update);
         }
 
@@ -394,16 +394,16 @@ internal class UpdateCatalog
         }
     }
 
-    private readonly float mSummaryContentWidthInPixels;
+    private readonly float mFontSize;
 
     private Dictionary<Version, UpdateInformation> mAllUpdates;
 
-    private readonly ItemKind mRemoteInformation;
+    private readonly ItemKind mCatalogKind;
     private readonly string mSimpleSummary;
     private string mCachedSummaryAsHtml;
     private string mSummary;
     private bool mHasHighlights;
-    private readonly string mSummaryAsHtmlDocument;
+    private readonly string mFontFamily;
     private bool mHierarchicalUpdatesIncludeAll;
 
     private AvailableUpdateCollection mHierarchicalUpToDateCheckUpdates;

@@ -13,7 +13,7 @@ internal class UpdateCatalogLoader
 {
 	private readonly XmlDocument document = new XmlDocument();
 	private readonly UpdateController updateController;
-	private bool isUpdateAvailable;
+	private bool hasFatalError;
 	private bool usesCachedCatalog;
 	private Guid applicationId;
 	private Exception loadError;
@@ -32,11 +32,11 @@ internal class UpdateCatalogLoader
 		ReadCatalog(downloadResult);
 	}
 
-	public bool IsUpdateAvailable
+	public bool HasFatalError
 	{
 		get
 		{
-			return isUpdateAvailable;
+			return hasFatalError;
 		}
 	}
 
@@ -99,7 +99,7 @@ internal class UpdateCatalogLoader
 		downloadResult.Download();
 		if (downloadResult.Error != null)
 		{
-			isUpdateAvailable = downloadResult.HasFatalError;
+			hasFatalError = downloadResult.HasFatalError;
 			SetError(downloadResult.Error);
 		}
 		else if (downloadResult.IsCancelled)
@@ -228,7 +228,7 @@ internal class UpdateCatalogLoader
 		Dictionary<Version, UpdateInformation> updateInformationMap;
 
 		updateInformationMap = new Dictionary<Version, UpdateInformation>();
-		catalog = new UpdateCatalog(updateInformationMap, ReadCaption(), ReadText(), ReadName(), ReadFormatVersion(), ReadItemKind());
+		catalog = new UpdateCatalog(updateInformationMap, ReadCaption(), ReadText(), ReadFontFamily(), ReadFontSize(), ReadItemKind());
 		foreach (XmlNode node in document.SelectNodes(ResourceStrings.GetString("", 60229), GetNamespaceManager()))
 		{
 			UpdateInformation updateInformation;
@@ -265,7 +265,7 @@ internal class UpdateCatalogLoader
 		return ItemKind.Local;
 	}
 
-	private string ReadName()
+	private string ReadFontFamily()
 	{
 		XmlNode node;
 		XmlAttribute attribute;
@@ -286,7 +286,7 @@ internal class UpdateCatalogLoader
 		return ResourceStrings.GetString("", 60872);
 	}
 
-	private float ReadFormatVersion()
+	private float ReadFontSize()
 	{
 		XmlNode node;
 		XmlAttribute attribute;
@@ -779,18 +779,18 @@ internal class UpdateCatalogLoader
 		return false;
 	}
 
-	public static bool IsWithinWindow(DateTime localNow, int timeZoneDifferenceUtcInHours, DateTime localTime, int maxTimeZoneDifferenceInHours)
+	public static bool IsWithinWindow(DateTime postedUtc, int hours, DateTime utcNow, int bucket)
 	{
 		DateTime minLocalTime;
 		DateTime maxLocalTime;
 
-		minLocalTime = localNow.AddHours(timeZoneDifferenceUtcInHours);
-		maxLocalTime = localTime.ToUniversalTime();
+		minLocalTime = postedUtc.AddHours(hours);
+		maxLocalTime = utcNow.ToUniversalTime();
 		if (minLocalTime.CompareTo(maxLocalTime) < 0)
 		{
 			return true;
 		}
 
-		return maxLocalTime.CompareTo(localNow.AddHours(maxTimeZoneDifferenceInHours)) > 0;
+		return maxLocalTime.CompareTo(postedUtc.AddHours(bucket)) > 0;
 	}
 }

@@ -1126,7 +1126,7 @@ namespace LannoRex.Api {
         public string NoUpdateDisplayText {
             get {
                 if (catalog != null) {
-                    return catalog.BaseNotes;
+                    return catalog.NoUpdateText;
                 }
                 return null;
             }
@@ -2125,7 +2125,7 @@ namespace LannoRex.Api {
             if (loader != null) {
                 if (loader.LoadError == null) {
                     UpdateCatalog loadedCatalog = loader.GetCatalog();
-                    if (!offlineCheck && loadedCatalog.Product == ItemKind.Restricted) {
+                    if (!offlineCheck && loadedCatalog.CatalogKind == ItemKind.Restricted) {
                         ex = new ValidationException(Properties.Resources.ValidationException_UpdateFeedNotAllowed);
                     } else {
                         UpdateInformation candidateUpdate;

@@ -15,7 +15,7 @@ namespace LannoRex.Api {
         internal UpdateDialogShowingEventArgs(UpdateCatalog catalog, UpdateInformation update) {
             if (catalog != null) {
                 _availableUpdates = catalog.VisibleUpdates;
-                _stockText = catalog.BaseNotes ?? string.Empty;
+                _stockText = catalog.NoUpdateText ?? string.Empty;
                 _stockHtml = catalog.DisplaySummary ?? string.Empty;
             } else {
                 _availableUpdates = new AvailableUpdateCollection(new UpdateInformation[0]);
