@@ -1,7 +1,7 @@
 internal class DataRecord
 {
-    public string label;
-    public int count;
-    public ErrorSeverity extra;
+    public string name;
+    public int linkCount;
+    public ErrorSeverity kind;
     public long size;
 }

@@ -174,7 +174,7 @@ internal sealed class PackageEntry {
         }
     }
 
-    private byte[] Md5NameArray {
+    private byte[] Utf8NameBytes {
         get {
             if (_itemRelativeNameArray == null) {
                 _itemRelativeNameArray = _Utf8.GetBytes(_itemRelativeName);
@@ -185,19 +185,19 @@ internal sealed class PackageEntry {
 
     private int DataLength {
         get {
-            return 28 + this.Md5NameArray.Length + 16 + 1 + 4;
+            return 28 + this.Utf8NameBytes.Length + 16 + 1 + 4;
         }
     }
 
     private int LastVersionDataLength {
         get {
-            return 28 + this.Md5NameArray.Length + 16 + 1;
+            return 28 + this.Utf8NameBytes.Length + 16 + 1;
         }
     }
 
     private int VeryOldVersionDataLength {
         get {
-            return 28 + this.Md5NameArray.Length + 16;
+            return 28 + this.Utf8NameBytes.Length + 16;
         }
     }
 
@@ -224,7 +224,7 @@ internal sealed class PackageEntry {
         if (!this.IsCompressed) {
             return result;
         }else {
-            return CreateCompressionStream(result);
+            return CreateDecompressionStream(result);
         }
     }
 
@@ -356,7 +356,7 @@ internal sealed class PackageEntry {
         this._itemStream.Seek(_itemLength, SeekOrigin.Current);
     }
 
-    private static Stream CreateCompressionStream(Stream sourceStream) {
+    private static Stream CreateDecompressionStream(Stream sourceStream) {
         return new System.IO.Compression.GZipStream(sourceStream, System.IO.Compression.CompressionMode.Decompress, true);
     }
 }

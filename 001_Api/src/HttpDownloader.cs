@@ -255,7 +255,7 @@ internal class HttpDownloader : UpdateDownloader2
                             string? line = ftpStreamReader.ReadLine();
                             if (ManifestParser.TryParse(line, out DataRecord serverListing))
                             {
-                                if (serverListing.extra == ErrorSeverity.File)
+                                if (serverListing.kind == ErrorSeverity.File)
                                     return serverListing.size;
                             }
                         }

@@ -23,10 +23,10 @@ internal static class ManifestParser
         {
             record = new DataRecord
             {
-                label = m.Groups["name"].Value,
-                count = int.Parse(m.Groups["links"].Value, CultureInfo.InvariantCulture),
+                name = m.Groups["name"].Value,
+                linkCount = int.Parse(m.Groups["links"].Value, CultureInfo.InvariantCulture),
                 size = long.Parse(m.Groups["size"].Value, CultureInfo.InvariantCulture),
-                extra = m.Groups["kind"].Value == "-" ? ErrorSeverity.File : ErrorSeverity.Info,
+                kind = m.Groups["kind"].Value == "-" ? ErrorSeverity.File : ErrorSeverity.Info,
             };
             return true;
         }
@@ -37,10 +37,10 @@ internal static class ManifestParser
             bool folder = string.Equals(m.Groups["size"].Value, "<DIR>", StringComparison.OrdinalIgnoreCase);
             record = new DataRecord
             {
-                label = m.Groups["name"].Value,
-                count = 1,
+                name = m.Groups["name"].Value,
+                linkCount = 1,
                 size = folder ? 0 : long.Parse(m.Groups["size"].Value, CultureInfo.InvariantCulture),
-                extra = folder ? ErrorSeverity.Info : ErrorSeverity.File,
+                kind = folder ? ErrorSeverity.Info : ErrorSeverity.File,
             };
             return true;
         }

@@ -60,7 +60,7 @@ internal static class NativeMethods
     }
 
     // Releases a key opened by RegOpenKeyEx (SafeOwnedHandle releases its handle through here).
-    internal static int GlobalUnlock(IntPtr handle)
+    internal static int RegCloseKey(IntPtr handle)
     {
         RegistryKey key;
         lock (openKeys) {

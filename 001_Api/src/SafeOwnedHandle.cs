@@ -20,6 +20,6 @@ class SafeOwnedHandle : SafeHandleZeroOrMinusOneIsInvalid
 
     protected override bool ReleaseHandle()
     {
-        return (NativeMethods.GlobalUnlock(handle) == 0);
+        return (NativeMethods.RegCloseKey(handle) == 0);
     }
 }

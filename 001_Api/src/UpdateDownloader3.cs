@@ -19,8 +19,8 @@ internal class UpdateDownloader3 : UpdateDownloader2
     private WebHeaderCollection customWebRequestHeaders;
     private readonly string userAgent;
     private readonly string xUserAgent;
-    private readonly string xClientId;
-    private readonly string xVersion;
+    private readonly string clientAccessKey;
+    private readonly string controllerVersion;
     private bool WebRequestKeepAlive = true;
     private readonly LastUpdate lastUpdate;
 
@@ -49,8 +49,8 @@ internal class UpdateDownloader3 : UpdateDownloader2
         WebRequestKeepAlive = controller.WebRequestKeepAlive;
         userAgent = controller.ClientId;
         xUserAgent = controller.ClientIdentifier;
-        xClientId = controller.ClientAccessKey;
-        xVersion = controller.Version.ToString();
+        clientAccessKey = controller.ClientAccessKey;
+        controllerVersion = controller.Version.ToString();
         lastUpdate = controller.ReadLastUpdateInformation();
     }
 
@@ -202,12 +202,12 @@ internal class UpdateDownloader3 : UpdateDownloader2
             webRequest.Headers.Add(@"X-ClientVersion", this.userAgent);
             webRequest.Headers.Add(@"X-SessionId", this.xUserAgent);
         }
-        webRequest.Headers.Add(@"X-TargetVersion", this.xClientId);
+        webRequest.Headers.Add(@"X-TargetVersion", this.clientAccessKey);
         if (string.Compare(package, @"PUT", true) == 0)
         {
             // add system report information if command does submit information to the server
             webRequest.Headers.Add(@"X-MachineName", Environment.MachineName);
-            webRequest.Headers.Add(@"X-OperatingSystem", this.xVersion);
+            webRequest.Headers.Add(@"X-OperatingSystem", this.controllerVersion);
 
             // fetch last update information
             if ((this.lastUpdate != null))
@@ -247,7 +247,7 @@ internal class UpdateDownloader3 : UpdateDownloader2
             }
         }
 
-        LogHeaderMessages(webRequest);
+        ApplyKeepAlive(webRequest);
         webRequest.CachePolicy = new RequestCachePolicy(RequestCacheLevel.Reload);
         webRequest.Proxy = proxy;
         return webRequest;
@@ -318,7 +318,7 @@ internal class UpdateDownloader3 : UpdateDownloader2
     /// Applies the keep-alive setting to a web-request if the request is HTTP-type.
     /// </summary>
     /// <param name="request">The request.</param>
-    private void LogHeaderMessages(WebRequest request)
+    private void ApplyKeepAlive(WebRequest request)
     {
         var httpRequest = request as HttpWebRequest;
         if (httpRequest == null)

@@ -8,7 +8,7 @@ using System.Threading;
 using LannoRex.Api;
 
 // The controller's half of the channel that hands an update over to the updater process (UpdateController.runUpdaterProcess*).
-// Open listens on a loopback port (serverReady is that port); the updater started with "{portId}" "{port}" connects,
+// Open listens on a loopback port (returned through port); the updater started with "{portId}" "{port}" connects,
 // sends the port id, reads the update data and answers with one byte once it is ready, which sets the
 // "LannoRex_UpdaterServiceReady_{portId}" event the controller waits on.
 internal sealed class UpdaterChannel
@@ -46,14 +46,14 @@ internal sealed class UpdaterChannel
         updates.Add(new object[] { downloadedFilePath, installerName, installerLocation, version, summary, customData });
     }
 
-    public IDisposable Open(string portName, out int serverReady)
+    public IDisposable Open(string portName, out int port)
     {
         string portId = portName.Substring(portName.IndexOf('.') + 1);
         var ready = new EventWaitHandle(false, EventResetMode.AutoReset,
             string.Format(CultureInfo.InvariantCulture, @"LannoRex_UpdaterServiceReady_{0}", portId));
         var listener = new TcpListener(IPAddress.Loopback, 0);
         listener.Start();
-        serverReady = ((IPEndPoint)listener.LocalEndpoint).Port;
+        port = ((IPEndPoint)listener.LocalEndpoint).Port;
         var serving = new Thread(() => Serve(listener, portId, ready)) { IsBackground = true };
         serving.Start();
         return new Port(listener, ready);

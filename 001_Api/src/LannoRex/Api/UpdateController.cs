@@ -224,15 +224,15 @@ namespace LannoRex.Api {
                 string fileNameWithoutExtension = Path.GetFileNameWithoutExtension(Path.GetFileNameWithoutExtension(loggedUpdateFilePath));
                 if (fileNameWithoutExtension.Length == 44 &&
                     !loggedUpdatesDictionary.ContainsKey(fileNameWithoutExtension)) {
-                    bool isSimpleGuidString = true;
+                    bool hasDigitTimestamp = true;
                     for (int i = 28; i < 44; i++) {
                         if (fileNameWithoutExtension[i] < '0' || fileNameWithoutExtension[i] > '9') {
-                            isSimpleGuidString = false;
+                            hasDigitTimestamp = false;
                             break;
                         }
                     }
 
-                    if (isSimpleGuidString) {
+                    if (hasDigitTimestamp) {
                         DateTime updateTime;
                         if (DateTime.TryParseExact(
                             fileNameWithoutExtension.Substring(28), "yyyyMMddHHmmssFF",
@@ -2442,10 +2442,10 @@ namespace LannoRex.Api {
             string portName = string.Format(CultureInfo.InvariantCulture, @"LannoRexController.{0}", portId);
 
             try {
-                int serverReady;
-                using (channel.Open(portName, out serverReady)) {
+                int port;
+                using (channel.Open(portName, out port)) {
                     startInfo.Arguments = string.Format(CultureInfo.InvariantCulture, @"""{0}"" ""{1}""",
-                        escapeTrailingBackslashes(portId), escapeTrailingBackslashes(XmlConvert.ToString(serverReady)));
+                        escapeTrailingBackslashes(portId), escapeTrailingBackslashes(XmlConvert.ToString(port)));
                     startInfo.UseShellExecute = false;
 
                     EventWaitHandle serviceReady = new EventWaitHandle(false,
@@ -2506,10 +2506,10 @@ namespace LannoRex.Api {
             string portName = string.Format(CultureInfo.InvariantCulture, @"LannoRexController.{0}", portId);
 
             try {
-                int serverReady;
-                using (channel.Open(portName, out serverReady)) {
+                int port;
+                using (channel.Open(portName, out port)) {
                     startInfo.Arguments = string.Format(CultureInfo.InvariantCulture, @"""{0}"" ""{1}""",
-                        escapeTrailingBackslashes(portId), escapeTrailingBackslashes(XmlConvert.ToString(serverReady)));
+                        escapeTrailingBackslashes(portId), escapeTrailingBackslashes(XmlConvert.ToString(port)));
                     startInfo.UseShellExecute = false;
 
                     EventWaitHandle serviceReady = new EventWaitHandle(false,
