@@ -32,13 +32,13 @@ internal sealed class StatusButton {
 	private Padding m_padding;
 
 	private FrameSet<Image> m_readyToApplyFrames;
-	private FrameSet<Image> m_classicProgressFrames;
-	private FrameSet<Icon> m_classicIconFrames;
-	private String m_statusText;
-	private FrameSet<Image> m_modernReadyToApplyFrames;
-	private FrameSet<Image> m_modernProgressFrames;
-	private FrameSet<Icon> m_modernIconFrames;
-	private String m_detailText;
+	private FrameSet<Image> m_readyToApplyLargeFrames;
+	private FrameSet<Icon> m_readyToApplyIconFrames;
+	private String m_readyToApplyCustomText;
+	private FrameSet<Image> m_noUpdateSmallFrames;
+	private FrameSet<Image> m_noUpdateLargeFrames;
+	private FrameSet<Icon> m_noUpdateIconFrames;
+	private String m_noUpdateCustomText;
 
 	private CacheEntry[] m_modernProgressCache;
 	private CacheEntry[] m_classicProgressCache;
@@ -151,17 +151,17 @@ internal sealed class StatusButton {
 		}
 	}
 
-	public FrameSet<Image> ClassicProgressFrames {
+	public FrameSet<Image> ReadyToApplyLargeFrames {
 		get {
 			EnsureClassicImages();
-			return m_classicProgressFrames ?? m_classicReadyImage;
+			return m_readyToApplyLargeFrames ?? m_classicReadyImage;
 		}
 	}
 
-	public FrameSet<Icon> ClassicIconFrames {
+	public FrameSet<Icon> ReadyToApplyIconFrames {
 		get {
 			EnsureIcons();
-			return m_classicIconFrames ?? m_readyIcon;
+			return m_readyToApplyIconFrames ?? m_readyIcon;
 		}
 	}
 
@@ -180,110 +180,110 @@ internal sealed class StatusButton {
 		}
 	}
 
-	public Image ClassicProgressImage {
+	public Image ReadyToApplyImageLarge {
 		get {
-			if(m_classicProgressFrames != null)
-				return m_classicProgressFrames.GetFrame(0);
+			if(m_readyToApplyLargeFrames != null)
+				return m_readyToApplyLargeFrames.GetFrame(0);
 
 			return null;
 		}
 		set {
 			if(value != null)
-				m_classicProgressFrames = new FrameSet<Image>(value);
+				m_readyToApplyLargeFrames = new FrameSet<Image>(value);
 			else
-				m_classicProgressFrames = null;
+				m_readyToApplyLargeFrames = null;
 		}
 	}
 
-	public Icon ClassicIcon {
+	public Icon ReadyToApplyIcon {
 		get {
-			if(m_classicIconFrames != null)
-				return m_classicIconFrames.GetFrame(0);
+			if(m_readyToApplyIconFrames != null)
+				return m_readyToApplyIconFrames.GetFrame(0);
 
 			return null;
 		}
 		set {
 			if(value != null)
-				m_classicIconFrames = new FrameSet<Icon>(value);
+				m_readyToApplyIconFrames = new FrameSet<Icon>(value);
 			else
-				m_classicIconFrames = null;
+				m_readyToApplyIconFrames = null;
 		}
 	}
 
-	public string StatusText {
-		get { return m_statusText; }
-		set { m_statusText = value; }
+	public string ReadyToApplyCustomText {
+		get { return m_readyToApplyCustomText; }
+		set { m_readyToApplyCustomText = value; }
 	}
 
-	public FrameSet<Image> ModernReadyToApplyFrames {
+	public FrameSet<Image> NoUpdateSmallFrames {
 		get {
 			EnsureModernImages();
-			return m_modernReadyToApplyFrames ?? m_modernNoUpdateImage;
+			return m_noUpdateSmallFrames ?? m_modernNoUpdateImage;
 		}
 	}
 
-	public FrameSet<Image> ModernProgressFrames {
+	public FrameSet<Image> NoUpdateLargeFrames {
 		get {
 			EnsureClassicImages();
-			return m_modernProgressFrames ?? m_classicNoUpdateImage;
+			return m_noUpdateLargeFrames ?? m_classicNoUpdateImage;
 		}
 	}
 
-	public FrameSet<Icon> ModernIconFrames {
+	public FrameSet<Icon> NoUpdateIconFrames {
 		get {
 			EnsureIcons();
-			return m_modernIconFrames ?? m_noUpdateIcon;
+			return m_noUpdateIconFrames ?? m_noUpdateIcon;
 		}
 	}
 
-	public Image ModernReadyToApplyImage {
+	public Image NoUpdateImageSmall {
 		get {
-			if(m_modernReadyToApplyFrames != null)
-				return m_modernReadyToApplyFrames.GetFrame(0);
+			if(m_noUpdateSmallFrames != null)
+				return m_noUpdateSmallFrames.GetFrame(0);
 
 			return null;
 		}
 		set {
 			if(value != null)
-				m_modernReadyToApplyFrames = new FrameSet<Image>(value);
+				m_noUpdateSmallFrames = new FrameSet<Image>(value);
 			else
-				m_modernReadyToApplyFrames = null;
+				m_noUpdateSmallFrames = null;
 		}
 	}
 
-	public Image ModernProgressImage {
+	public Image NoUpdateImageLarge {
 		get {
-			if(m_modernProgressFrames != null)
-				return m_modernProgressFrames.GetFrame(0);
+			if(m_noUpdateLargeFrames != null)
+				return m_noUpdateLargeFrames.GetFrame(0);
 
 			return null;
 		}
 		set {
 			if(value != null)
-				m_modernProgressFrames = new FrameSet<Image>(value);
+				m_noUpdateLargeFrames = new FrameSet<Image>(value);
 			else
-				m_modernProgressFrames = null;
+				m_noUpdateLargeFrames = null;
 		}
 	}
 
-	public Icon ModernIcon {
+	public Icon NoUpdateIcon {
 		get {
-			if(m_modernIconFrames != null)
-				return m_modernIconFrames.GetFrame(0);
+			if(m_noUpdateIconFrames != null)
+				return m_noUpdateIconFrames.GetFrame(0);
 
 			return null;
 		}
 		set {
 			if(value != null)
-				m_modernIconFrames = new FrameSet<Icon>(value);
+				m_noUpdateIconFrames = new FrameSet<Icon>(value);
 			else
-				m_modernIconFrames = null;
+				m_noUpdateIconFrames = null;
 		}
 	}
 
-	public string DetailText {
-		get { return m_detailText; }
-		set { m_detailText = value; }
+	public string NoUpdateCustomText {
+		get { return m_noUpdateCustomText; }
+		set { m_noUpdateCustomText = value; }
 	}
 
 	#endregion
@@ -309,11 +309,11 @@ internal sealed class StatusButton {
 
 		var strings = m_displayMode == ControllerDisplayMode.LongTextAndTimer || m_displayMode == ControllerDisplayMode.LongTextOnly ? (String[])s_longStatusTexts.Clone() : (String[])s_shortStatusTexts.Clone();
 
-		if(!String.IsNullOrEmpty(m_statusText))
-			strings[4] = strings[7] = m_statusText;
+		if(!String.IsNullOrEmpty(m_readyToApplyCustomText))
+			strings[4] = strings[7] = m_readyToApplyCustomText;
 
-		if(!String.IsNullOrEmpty(m_detailText))
-			strings[2] = m_detailText;
+		if(!String.IsNullOrEmpty(m_noUpdateCustomText))
+			strings[2] = m_noUpdateCustomText;
 
 		Int32 width = 0;
 		Int32 height = 16;
@@ -363,9 +363,9 @@ internal sealed class StatusButton {
 				var progress = (Int32)Math.Min((Int64)ProgressSteps, Math.Max(0L, info.DownloadedBytes * ProgressSteps / info.TotalBytes));
 				return new FrameSet<Image>(GetClassicProgressBitmap(progress));
 			} else if(info.State == UpdateState2.NoUpdateAvailable)
-				return ModernProgressFrames;
+				return NoUpdateLargeFrames;
 			else if(info.State == UpdateState2.ReadyToApply)
-				return ClassicProgressFrames;
+				return ReadyToApplyLargeFrames;
 			else if(info.State == UpdateState2.Updating) {
 				if(info.LastError != null)
 					return m_classicUpdatingErrorImage;
@@ -432,7 +432,7 @@ internal sealed class StatusButton {
 				var progress = (Int32)Math.Min(ProgressSteps - 1L, Math.Max(0L, info.DownloadedBytes * ProgressSteps / info.TotalBytes));
 				return new FrameSet<Image>(GetModernProgressBitmap(progress));
 			} else if(info.State == UpdateState2.NoUpdateAvailable)
-				return ModernReadyToApplyFrames;
+				return NoUpdateSmallFrames;
 			else if(info.State == UpdateState2.ReadyToApply)
 				return ReadyToApplyFrames;
 			else if(info.State == UpdateState2.Updating) {
@@ -501,9 +501,9 @@ internal sealed class StatusButton {
 				var progress = (Int32)Math.Min((Int64)ProgressSteps, Math.Max(0L, info.DownloadedBytes * ProgressSteps / info.TotalBytes));
 				return new FrameSet<Icon>(GetProgressIcon(progress));
 			} else if(info.State == UpdateState2.NoUpdateAvailable)
-				return ModernIconFrames;
+				return NoUpdateIconFrames;
 			else if(info.State == UpdateState2.ReadyToApply)
-				return ClassicIconFrames;
+				return ReadyToApplyIconFrames;
 			else if(info.State == UpdateState2.Updating) {
 				if(info.LastError != null)
 					return m_updatingErrorIcon;
@@ -674,8 +674,8 @@ internal sealed class StatusButton {
 
 		var progressPath = new GraphicsPath();
 
-		var centerPoint = new PointF(a2 + offset, offset);
-		var topRightCenterPoint = new PointF(a2 + offset, b2 + offset);
+		var topMiddlePoint = new PointF(a2 + offset, offset);
+		var centerPoint = new PointF(a2 + offset, b2 + offset);
 
 		if(progressPercent >= 100)
 			progressPath.AddEllipse(offset, offset, a - penWidth, b - penWidth);
@@ -690,22 +690,22 @@ internal sealed class StatusButton {
 			  b - penWidth,
 			  -90, arcDegrees + 90);
 
-			progressPath.AddLine(intersection, topRightCenterPoint);
-			progressPath.AddLine(topRightCenterPoint, centerPoint);
+			progressPath.AddLine(intersection, centerPoint);
+			progressPath.AddLine(centerPoint, topMiddlePoint);
 			progressPath.CloseFigure();
 		}
 		return progressPath;
 	}
 
 	public String GetStatusText(UpdateViewModel info, Boolean showStateText) {
-		return BuildStatusText(info, showStateText, StatusText, DetailText);
+		return BuildStatusText(info, showStateText, ReadyToApplyCustomText, NoUpdateCustomText);
 	}
 
-	public static String BuildStatusText(UpdateViewModel info, Boolean showStateText, String checkingText, String noUpdateAvailableText) {
+	public static String BuildStatusText(UpdateViewModel info, Boolean showStateText, String readyToApplyText, String noUpdateAvailableText) {
 		var status = info.State;
 
-		if(status == UpdateState2.ReadyToApply && !String.IsNullOrEmpty(checkingText))
-			return checkingText;
+		if(status == UpdateState2.ReadyToApply && !String.IsNullOrEmpty(readyToApplyText))
+			return readyToApplyText;
 
 		if(info.State == UpdateState2.NoUpdateAvailable && !String.IsNullOrEmpty(noUpdateAvailableText))
 			return noUpdateAvailableText;
@@ -725,14 +725,14 @@ internal sealed class StatusButton {
 	}
 
 	public String GetAltStatusText(UpdateViewModel info, Boolean showStateText) {
-		return BuildAltStatusText(info, showStateText, StatusText, DetailText);
+		return BuildAltStatusText(info, showStateText, ReadyToApplyCustomText, NoUpdateCustomText);
 	}
 
-	public static String BuildAltStatusText(UpdateViewModel info, Boolean showStateText, String checkingText, String noUpdateAvailableText) {
+	public static String BuildAltStatusText(UpdateViewModel info, Boolean showStateText, String readyToApplyText, String noUpdateAvailableText) {
 		var status = info.State;
 
-		if(status == UpdateState2.ReadyToApply && !String.IsNullOrEmpty(checkingText))
-			return checkingText;
+		if(status == UpdateState2.ReadyToApply && !String.IsNullOrEmpty(readyToApplyText))
+			return readyToApplyText;
 
 		if(info.State == UpdateState2.NoUpdateAvailable && !String.IsNullOrEmpty(noUpdateAvailableText))
 			return noUpdateAvailableText;

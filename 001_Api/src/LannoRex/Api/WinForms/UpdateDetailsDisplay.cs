@@ -331,19 +331,19 @@ namespace LannoRex.Api.WinForms
         [LocalizedDescription("Description_ReadyToApplyImageLarge")]
         public Image? ReadyToApplyImageLarge
         {
-            get => this.displayContent.ClassicProgressFrames.GetFrame(0);
+            get => this.displayContent.ReadyToApplyLargeFrames.GetFrame(0);
             set
             {
-                this.displayContent.ClassicProgressImage = value;
+                this.displayContent.ReadyToApplyImageLarge = value;
                 this.contentDisplay.RefreshContent();
             }
         }
 
-        private Boolean ShouldSerializeReadyToApplyImageLarge() => this.displayContent.ClassicProgressImage is not null;
+        private Boolean ShouldSerializeReadyToApplyImageLarge() => this.displayContent.ReadyToApplyImageLarge is not null;
 
         private void ResetReadyToApplyImageLarge()
         {
-            this.displayContent.ClassicProgressImage = null;
+            this.displayContent.ReadyToApplyImageLarge = null;
             this.contentDisplay.RefreshContent();
         }
 
@@ -351,19 +351,19 @@ namespace LannoRex.Api.WinForms
         [LocalizedDescription("Description_NoUpdateImageLarge")]
         public Image? NoUpdateImageLarge
         {
-            get => this.displayContent.ModernProgressFrames.GetFrame(0);
+            get => this.displayContent.NoUpdateLargeFrames.GetFrame(0);
             set
             {
-                this.displayContent.ModernProgressImage = value;
+                this.displayContent.NoUpdateImageLarge = value;
                 this.contentDisplay.RefreshContent();
             }
         }
 
-        private Boolean ShouldSerializeNoUpdateImageLarge() => this.displayContent.ModernProgressImage is not null;
+        private Boolean ShouldSerializeNoUpdateImageLarge() => this.displayContent.NoUpdateImageLarge is not null;
 
         private void ResetNoUpdateImageLarge()
         {
-            this.displayContent.ModernProgressImage = null;
+            this.displayContent.NoUpdateImageLarge = null;
             this.contentDisplay.RefreshContent();
         }
 
@@ -371,19 +371,19 @@ namespace LannoRex.Api.WinForms
         [LocalizedDescription("Description_ReadyToApplyCustomText")]
         public String? ReadyToApplyCustomText
         {
-            get => this.displayContent.StatusText;
+            get => this.displayContent.ReadyToApplyCustomText;
             set
             {
-                this.displayContent.StatusText = value;
+                this.displayContent.ReadyToApplyCustomText = value;
                 this.contentDisplay.RefreshContent();
             }
         }
 
-        private Boolean ShouldSerializeReadyToApplyCustomText() => !String.IsNullOrEmpty(this.displayContent.StatusText);
+        private Boolean ShouldSerializeReadyToApplyCustomText() => !String.IsNullOrEmpty(this.displayContent.ReadyToApplyCustomText);
 
         private void ResetReadyToApplyCustomText()
         {
-            this.displayContent.StatusText = null;
+            this.displayContent.ReadyToApplyCustomText = null;
             this.contentDisplay.RefreshContent();
         }
 
@@ -391,19 +391,19 @@ namespace LannoRex.Api.WinForms
         [LocalizedDescription("Description_NoUpdateCustomText")]
         public String? NoUpdateCustomText
         {
-            get => this.displayContent.DetailText;
+            get => this.displayContent.NoUpdateCustomText;
             set
             {
-                this.displayContent.DetailText = value;
+                this.displayContent.NoUpdateCustomText = value;
                 this.contentDisplay.RefreshContent();
             }
         }
 
-        private Boolean ShouldSerializeNoUpdateCustomText() => !String.IsNullOrEmpty(this.displayContent.DetailText);
+        private Boolean ShouldSerializeNoUpdateCustomText() => !String.IsNullOrEmpty(this.displayContent.NoUpdateCustomText);
 
         private void ResetNoUpdateCustomText()
         {
-            this.displayContent.DetailText = null;
+            this.displayContent.NoUpdateCustomText = null;
             this.contentDisplay.RefreshContent();
         }
 

@@ -292,10 +292,10 @@ namespace LannoRex.Api.WinForms
         [LocalizedDescription("Description_ReadyToApplyImageLarge")]
         public Image ReadyToApplyImageLarge
         {
-            get => this.designerData.ClassicProgressFrames.GetFrame(0)!;
+            get => this.designerData.ReadyToApplyLargeFrames.GetFrame(0)!;
             set
             {
-                this.designerData.ClassicProgressImage = value;
+                this.designerData.ReadyToApplyImageLarge = value;
                 this.designer.Refresh();
             }
         }
@@ -303,14 +303,14 @@ namespace LannoRex.Api.WinForms
         /// <summary>
         /// Gets a value that determines whether the <see cref="ReadyToApplyImageLarge"/> property needs to be persisted.
         /// </summary>
-        private bool ShouldSerializeReadyToApplyImageLarge() => this.designerData.ClassicProgressImage != null;
+        private bool ShouldSerializeReadyToApplyImageLarge() => this.designerData.ReadyToApplyImageLarge != null;
 
         /// <summary>
         /// Resets the <see cref="ReadyToApplyImageLarge"/> property to its default value.
         /// </summary>
         private void ResetReadyToApplyImageLarge()
         {
-            this.designerData.ClassicProgressImage = null!;
+            this.designerData.ReadyToApplyImageLarge = null!;
             this.designer.Refresh();
         }
 
@@ -324,10 +324,10 @@ namespace LannoRex.Api.WinForms
         [LocalizedDescription("Description_NoUpdateImageSmall")]
         public Image NoUpdateImageSmall
         {
-            get => this.designerData.ModernReadyToApplyFrames.GetFrame(0)!;
+            get => this.designerData.NoUpdateSmallFrames.GetFrame(0)!;
             set
             {
-                this.designerData.ModernReadyToApplyImage = value;
+                this.designerData.NoUpdateImageSmall = value;
                 this.Invalidate();
             }
         }
@@ -335,14 +335,14 @@ namespace LannoRex.Api.WinForms
         /// <summary>
         /// Gets a value that determines whether the <see cref="NoUpdateImageSmall"/> property needs to be persisted.
         /// </summary>
-        private bool ShouldSerializeNoUpdateImageSmall() => this.designerData.ModernReadyToApplyImage != null;
+        private bool ShouldSerializeNoUpdateImageSmall() => this.designerData.NoUpdateImageSmall != null;
 
         /// <summary>
         /// Resets the <see cref="NoUpdateImageSmall"/> property to its default value.
         /// </summary>
         private void ResetNoUpdateImageSmall()
         {
-            this.designerData.ModernReadyToApplyImage = null!;
+            this.designerData.NoUpdateImageSmall = null!;
             this.Invalidate();
         }
 
@@ -356,10 +356,10 @@ namespace LannoRex.Api.WinForms
         [LocalizedDescription("Description_NoUpdateImageLarge")]
         public Image NoUpdateImageLarge
         {
-            get => this.designerData.ModernProgressFrames.GetFrame(0)!;
+            get => this.designerData.NoUpdateLargeFrames.GetFrame(0)!;
             set
             {
-                this.designerData.ModernProgressImage = value;
+                this.designerData.NoUpdateImageLarge = value;
                 this.designer.Refresh();
             }
         }
@@ -367,14 +367,14 @@ namespace LannoRex.Api.WinForms
         /// <summary>
         /// Gets a value that determines whether the <see cref="NoUpdateImageLarge"/> property needs to be persisted.
         /// </summary>
-        private bool ShouldSerializeNoUpdateImageLarge() => this.designerData.ModernProgressImage != null;
+        private bool ShouldSerializeNoUpdateImageLarge() => this.designerData.NoUpdateImageLarge != null;
 
         /// <summary>
         /// Resets the <see cref="NoUpdateImageLarge"/> property to its default value.
         /// </summary>
         private void ResetNoUpdateImageLarge()
         {
-            this.designerData.ModernProgressImage = null!;
+            this.designerData.NoUpdateImageLarge = null!;
             this.designer.Refresh();
         }
 
@@ -388,10 +388,10 @@ namespace LannoRex.Api.WinForms
         [LocalizedDescription("Description_ReadyToApplyCustomText")]
         public string ReadyToApplyCustomText
         {
-            get => this.designerData.StatusText!;
+            get => this.designerData.ReadyToApplyCustomText!;
             set
             {
-                this.designerData.StatusText = value;
+                this.designerData.ReadyToApplyCustomText = value;
                 this.ResizeControl();
                 this.UpdateDisplayToolTip();
                 this.Invalidate();
@@ -399,11 +399,11 @@ namespace LannoRex.Api.WinForms
             }
         }
 
-        private bool ShouldSerializeReadyToApplyCustomText() => !string.IsNullOrEmpty(this.designerData.StatusText);
+        private bool ShouldSerializeReadyToApplyCustomText() => !string.IsNullOrEmpty(this.designerData.ReadyToApplyCustomText);
 
         private void ResetReadyToApplyCustomText()
         {
-            this.designerData.StatusText = null!;
+            this.designerData.ReadyToApplyCustomText = null!;
             this.ResizeControl();
             this.UpdateDisplayToolTip();
             this.Invalidate();
@@ -420,10 +420,10 @@ namespace LannoRex.Api.WinForms
         [LocalizedDescription("Description_NoUpdateCustomText")]
         public string NoUpdateCustomText
         {
-            get => this.designerData.DetailText!;
+            get => this.designerData.NoUpdateCustomText!;
             set
             {
-                this.designerData.DetailText = value;
+                this.designerData.NoUpdateCustomText = value;
                 this.ResizeControl();
                 this.UpdateDisplayToolTip();
                 this.Invalidate();
@@ -431,11 +431,11 @@ namespace LannoRex.Api.WinForms
             }
         }
 
-        private bool ShouldSerializeNoUpdateCustomText() => !string.IsNullOrEmpty(this.designerData.DetailText);
+        private bool ShouldSerializeNoUpdateCustomText() => !string.IsNullOrEmpty(this.designerData.NoUpdateCustomText);
 
         private void ResetNoUpdateCustomText()
         {
-            this.designerData.DetailText = null!;
+            this.designerData.NoUpdateCustomText = null!;
             this.ResizeControl();
             this.UpdateDisplayToolTip();
             this.Invalidate();

@@ -366,23 +366,23 @@ namespace LannoRex.Api.WinForms
         {
             get
             {
-                return this.visualAppearance.ClassicIconFrames.GetFrame(0);
+                return this.visualAppearance.ReadyToApplyIconFrames.GetFrame(0);
             }
             set
             {
-                this.visualAppearance.ClassicIcon = value;
+                this.visualAppearance.ReadyToApplyIcon = value;
                 this.UpdateNotifyAreaIconAppearance();
             }
         }
 
         private bool ShouldSerializeReadyToApplyIcon()
         {
-            return this.visualAppearance.ClassicIcon != null;
+            return this.visualAppearance.ReadyToApplyIcon != null;
         }
 
         private void ResetReadyToApplyIcon()
         {
-            this.visualAppearance.ClassicIcon = null;
+            this.visualAppearance.ReadyToApplyIcon = null;
             this.UpdateNotifyAreaIconAppearance();
         }
 
@@ -392,23 +392,23 @@ namespace LannoRex.Api.WinForms
         {
             get
             {
-                return this.visualAppearance.ModernIconFrames.GetFrame(0);
+                return this.visualAppearance.NoUpdateIconFrames.GetFrame(0);
             }
             set
             {
-                this.visualAppearance.ModernIcon = value;
+                this.visualAppearance.NoUpdateIcon = value;
                 this.UpdateNotifyAreaIconAppearance();
             }
         }
 
         private bool ShouldSerializeNoUpdateIcon()
         {
-            return this.visualAppearance.ModernIcon != null;
+            return this.visualAppearance.NoUpdateIcon != null;
         }
 
         private void ResetNoUpdateIcon()
         {
-            this.visualAppearance.ModernIcon = null;
+            this.visualAppearance.NoUpdateIcon = null;
             this.UpdateNotifyAreaIconAppearance();
         }
 
@@ -418,23 +418,23 @@ namespace LannoRex.Api.WinForms
         {
             get
             {
-                return this.visualAppearance.ClassicProgressFrames.GetFrame(0);
+                return this.visualAppearance.ReadyToApplyLargeFrames.GetFrame(0);
             }
             set
             {
-                this.visualAppearance.ClassicProgressImage = value;
+                this.visualAppearance.ReadyToApplyImageLarge = value;
                 this.visualBehavior.Refresh();
             }
         }
 
         private bool ShouldSerializeReadyToApplyImageLarge()
         {
-            return this.visualAppearance.ClassicProgressImage != null;
+            return this.visualAppearance.ReadyToApplyImageLarge != null;
         }
 
         private void ResetReadyToApplyImageLarge()
         {
-            this.visualAppearance.ClassicProgressImage = null;
+            this.visualAppearance.ReadyToApplyImageLarge = null;
         }
 
         [LocalizedCategory("Category_Appearance")]
@@ -443,23 +443,23 @@ namespace LannoRex.Api.WinForms
         {
             get
             {
-                return this.visualAppearance.ModernProgressFrames.GetFrame(0);
+                return this.visualAppearance.NoUpdateLargeFrames.GetFrame(0);
             }
             set
             {
-                this.visualAppearance.ModernProgressImage = value;
+                this.visualAppearance.NoUpdateImageLarge = value;
                 this.visualBehavior.Refresh();
             }
         }
 
         private bool ShouldSerializeNoUpdateImageLarge()
         {
-            return this.visualAppearance.ModernProgressImage != null;
+            return this.visualAppearance.NoUpdateImageLarge != null;
         }
 
         private void ResetNoUpdateImageLarge()
         {
-            this.visualAppearance.ModernProgressImage = null;
+            this.visualAppearance.NoUpdateImageLarge = null;
             this.visualBehavior.Refresh();
         }
 
@@ -469,11 +469,11 @@ namespace LannoRex.Api.WinForms
         {
             get
             {
-                return this.visualAppearance.StatusText;
+                return this.visualAppearance.ReadyToApplyCustomText;
             }
             set
             {
-                this.visualAppearance.StatusText = value;
+                this.visualAppearance.ReadyToApplyCustomText = value;
                 this.UpdateNotifyAreaIconAppearance();
                 this.visualBehavior.Refresh();
             }
@@ -481,12 +481,12 @@ namespace LannoRex.Api.WinForms
 
         private bool ShouldSerializeReadyToApplyCustomText()
         {
-            return !String.IsNullOrEmpty(this.visualAppearance.StatusText);
+            return !String.IsNullOrEmpty(this.visualAppearance.ReadyToApplyCustomText);
         }
 
         private void ResetReadyToApplyCustomText()
         {
-            this.visualAppearance.StatusText = null;
+            this.visualAppearance.ReadyToApplyCustomText = null;
             this.UpdateNotifyAreaIconAppearance();
             this.visualBehavior.Refresh();
         }
@@ -497,11 +497,11 @@ namespace LannoRex.Api.WinForms
         {
             get
             {
-                return this.visualAppearance.DetailText;
+                return this.visualAppearance.NoUpdateCustomText;
             }
             set
             {
-                this.visualAppearance.DetailText = value;
+                this.visualAppearance.NoUpdateCustomText = value;
                 this.UpdateNotifyAreaIconAppearance();
                 this.visualBehavior.Refresh();
             }
@@ -509,12 +509,12 @@ namespace LannoRex.Api.WinForms
 
         private bool ShouldSerializeNoUpdateCustomText()
         {
-            return !String.IsNullOrEmpty(this.visualAppearance.DetailText);
+            return !String.IsNullOrEmpty(this.visualAppearance.NoUpdateCustomText);
         }
 
         private void ResetNoUpdateCustomText()
         {
-            this.visualAppearance.DetailText = null;
+            this.visualAppearance.NoUpdateCustomText = null;
             this.UpdateNotifyAreaIconAppearance();
             this.visualBehavior.Refresh();
         }
