@@ -12,23 +12,23 @@ internal class ContentForm : DropDownHostForm
     {
       InitializeComponent();
 
-      loginControl = new UpdateNotificationPanel(viewModel, statusButton, application);
-      loginControl.UseGradientBackground = true;
+      notificationPanel = new UpdateNotificationPanel(viewModel, statusButton, application);
+      notificationPanel.UseGradientBackground = true;
 
-      MinimumSize = loginControl.MinimumSize;
+      MinimumSize = notificationPanel.MinimumSize;
 
-      Controls.Add(loginControl);
+      Controls.Add(notificationPanel);
 
-      loginControl.CloseRequested += new EventHandler(OnLoginControlDialogCanceling);
+      notificationPanel.CloseRequested += new EventHandler(OnNotificationPanelCloseRequested);
 
-      loginControl.Dock = DockStyle.Fill;
-      loginControl.AutoSize = true; // Mono sizes an AutoSize form from a docked child only when the child is AutoSize
+      notificationPanel.Dock = DockStyle.Fill;
+      notificationPanel.AutoSize = true; // Mono sizes an AutoSize form from a docked child only when the child is AutoSize
 
       AutoSize = true;
 
       AutoSizeMode = AutoSizeMode.GrowAndShrink;
 
-      loginControl.WidthChanged += OnLoginControlDialogSettingsChanging;
+      notificationPanel.WidthChanged += OnNotificationPanelWidthChanged;
       HideOnClose = true;
     }
 
@@ -38,9 +38,9 @@ internal class ContentForm : DropDownHostForm
     {
       if (disposing)
       {
-        if (loginControl != null)
+        if (notificationPanel != null)
         {
-          loginControl.Dispose();
+          notificationPanel.Dispose();
         }
         if (components != null)
         {
@@ -50,57 +50,57 @@ internal class ContentForm : DropDownHostForm
       base.Dispose(disposing);
     }
 
-    private void OnLoginControlDialogSettingsChanging(object sender, ValueEventArgs e)
+    private void OnNotificationPanelWidthChanged(object sender, ValueEventArgs e)
     {
       AutoSize = false;
-      int deltaWidth = Width - loginControl.Width + e.Value;
-      Width = deltaWidth;
+      int newWidth = Width - notificationPanel.Width + e.Value;
+      Width = newWidth;
 
-      loginControl.MinimumSize = new Size(e.Value, loginControl.MinimumSize.Height);
-      loginControl.Width = e.Value;
+      notificationPanel.MinimumSize = new Size(e.Value, notificationPanel.MinimumSize.Height);
+      notificationPanel.Width = e.Value;
 
-      MinimumSize = loginControl.MinimumSize;
+      MinimumSize = notificationPanel.MinimumSize;
       AutoSize = true;
     }
 
     /// <summary>Gets or sets the summary text shown in the panel.</summary>
-    internal string Title
+    internal string SummaryText
     {
       get
       {
-        return loginControl.SummaryText;
+        return notificationPanel.SummaryText;
       }
       set
       {
-        loginControl.SummaryText = value;
+        notificationPanel.SummaryText = value;
       }
     }
 
     /// <summary>Gets or sets the summary HTML shown in the panel.</summary>
-    internal string Caption
+    internal string SummaryHtml
     {
       get
       {
-        return loginControl.SummaryHtml;
+        return notificationPanel.SummaryHtml;
       }
       set
       {
-        loginControl.SummaryHtml = value;
+        notificationPanel.SummaryHtml = value;
       }
     }
 
     /// <summary>Gets or sets whether the panel uses its expanded layout.</summary>
-    internal bool ResizeToContent
+    internal bool ExpandedLayout
     {
       get
       {
-        return loginControl.ExpandedLayout;
+        return notificationPanel.ExpandedLayout;
       }
       set
       {
-        loginControl.ExpandedLayout = value;
-        MinimumSize = loginControl.MinimumSize;
-        loginControl.Size = loginControl.MinimumSize;
+        notificationPanel.ExpandedLayout = value;
+        MinimumSize = notificationPanel.MinimumSize;
+        notificationPanel.Size = notificationPanel.MinimumSize;
       }
     }
 
@@ -125,14 +125,14 @@ internal class ContentForm : DropDownHostForm
       Dispose();
     }
 
-    private void OnLoginControlDialogCanceling(object sender, EventArgs e)
+    private void OnNotificationPanelCloseRequested(object sender, EventArgs e)
     {
       Close();
     }
 
     internal void RefreshContent()
     {
-      loginControl.RefreshContent();
+      notificationPanel.RefreshContent();
     }
 
 
@@ -184,7 +184,7 @@ internal class ContentForm : DropDownHostForm
     }
 
 
-    private UpdateNotificationPanel loginControl;
+    private UpdateNotificationPanel notificationPanel;
 
     private IContainer components = null;
 

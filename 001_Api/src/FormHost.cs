@@ -9,63 +9,63 @@ internal class FormHost : IDisposable
     /// <summary>Initializes a new instance with the panel's view model, status button and application.</summary>
     public FormHost(UpdateViewModel viewModel, StatusButton statusButton, IUpdateApplication application)
     {
-      loginProvider = viewModel;
-      security = statusButton;
-      loginDescription = application;
-      resizeToContent = true;
-      CreateLoginForm();
+      this.viewModel = viewModel;
+      this.statusButton = statusButton;
+      this.application = application;
+      expandedLayout = true;
+      CreateContentForm();
     }
 
     /// <summary>Releases all resources used by the host.</summary>
     public void Dispose()
     {
-      DisposeLoginForm();
+      DisposeContentForm();
     }
 
-    public string Title
+    public string SummaryText
     {
       get
       {
-        return formTitle;
+        return summaryText;
       }
       set
       {
-        formTitle = value;
-        if (loginForm != null)
+        summaryText = value;
+        if (contentForm != null)
         {
-          loginForm.Title = value;
+          contentForm.SummaryText = value;
         }
       }
     }
 
-    public string Caption
+    public string SummaryHtml
     {
       get
       {
-        return formText;
+        return summaryHtml;
       }
       set
       {
-        formText = value;
-        if (loginForm != null)
+        summaryHtml = value;
+        if (contentForm != null)
         {
-          loginForm.Caption = value;
+          contentForm.SummaryHtml = value;
         }
       }
     }
 
-    public bool ResizeToContent
+    public bool ExpandedLayout
     {
       get
       {
-        return resizeToContent;
+        return expandedLayout;
       }
       set
       {
-        resizeToContent = value;
-        if (loginForm != null)
+        expandedLayout = value;
+        if (contentForm != null)
         {
-          loginForm.ResizeToContent = value;
+          contentForm.ExpandedLayout = value;
         }
       }
     }
@@ -79,9 +79,9 @@ internal class FormHost : IDisposable
       set
       {
         topMost = value;
-        if (loginForm != null)
+        if (contentForm != null)
         {
-          loginForm.TopMost = topMost;
+          contentForm.TopMost = topMost;
         }
       }
     }
@@ -95,9 +95,9 @@ internal class FormHost : IDisposable
       set
       {
         startPosition = value;
-        if (loginForm != null)
+        if (contentForm != null)
         {
-          loginForm.StartPosition = startPosition;
+          contentForm.StartPosition = startPosition;
         }
       }
     }
@@ -111,9 +111,9 @@ internal class FormHost : IDisposable
       set
       {
         position = value;
-        if (loginForm != null)
+        if (contentForm != null)
         {
-          loginForm.Location = position;
+          contentForm.Location = position;
         }
       }
     }
@@ -122,9 +122,9 @@ internal class FormHost : IDisposable
     {
       get
       {
-        if (loginForm != null)
+        if (contentForm != null)
         {
-          return loginForm.Width;
+          return contentForm.Width;
         }
         return 0;
       }
@@ -134,9 +134,9 @@ internal class FormHost : IDisposable
     {
       get
       {
-        if (loginForm != null)
+        if (contentForm != null)
         {
-          return loginForm.Height;
+          return contentForm.Height;
         }
         return 0;
       }
@@ -146,102 +146,102 @@ internal class FormHost : IDisposable
     {
       get
       {
-        return loginForm != null && loginForm.Visible;
+        return contentForm != null && contentForm.Visible;
       }
     }
 
     /// <summary>Closes the form.</summary>
     public void Close()
     {
-      if (loginForm != null)
+      if (contentForm != null)
       {
-        loginForm.Close();
+        contentForm.Close();
       }
     }
 
     /// <summary>Shows the form.</summary>
-    public void Show2()
+    public void Show()
     {
-      if (loginForm != null)
+      if (contentForm != null)
       {
-        loginForm.Show();
+        contentForm.Show();
       }
     }
 
     /// <summary>Refreshes the content of the form.</summary>
     public void Refresh()
     {
-      if (loginForm != null)
+      if (contentForm != null)
       {
-        loginForm.RefreshContent();
+        contentForm.RefreshContent();
       }
     }
 
     /// <summary>Shows the form below the given bounds of the owner.</summary>
     public void ShowAt(Form owner, Rectangle bounds)
     {
-      if (loginForm != null)
+      if (contentForm != null)
       {
-        loginForm.ShowBelowAnchor(owner, bounds);
+        contentForm.ShowBelowAnchor(owner, bounds);
       }
     }
 
     /// <summary>Shows the form next to the given bounds of the owner in the given direction.</summary>
     public void ShowDropDownAt(Form owner, Rectangle bounds, ToolStripDropDownDirection direction)
     {
-      if (loginForm != null)
+      if (contentForm != null)
       {
-        loginForm.ShowAtDirection(owner, bounds, direction);
+        contentForm.ShowAtDirection(owner, bounds, direction);
       }
     }
 
-    private void CreateLoginForm()
+    private void CreateContentForm()
     {
-      DisposeLoginForm();
-      CreateLoginFormImpl();
+      DisposeContentForm();
+      CreateContentFormImpl();
     }
 
-    private void DisposeLoginForm()
+    private void DisposeContentForm()
     {
-      if (loginForm != null)
+      if (contentForm != null)
       {
-        loginForm.SessionEnding -= OnLoginFormClosing;
-        loginForm.ForceClose();
-        loginForm.Dispose();
-        loginForm = null;
+        contentForm.SessionEnding -= OnContentFormSessionEnding;
+        contentForm.ForceClose();
+        contentForm.Dispose();
+        contentForm = null;
       }
     }
 
-    private void CreateLoginFormImpl()
+    private void CreateContentFormImpl()
     {
-      loginForm = new ContentForm(loginProvider, security, loginDescription);
-      loginForm.SessionEnding += OnLoginFormClosing;
-      loginForm.Title = formTitle;
-      loginForm.Caption = formText;
-      loginForm.ResizeToContent = resizeToContent;
-      loginForm.TopMost = topMost;
-      loginForm.Location = position;
-      loginForm.StartPosition = startPosition;
+      contentForm = new ContentForm(viewModel, statusButton, application);
+      contentForm.SessionEnding += OnContentFormSessionEnding;
+      contentForm.SummaryText = summaryText;
+      contentForm.SummaryHtml = summaryHtml;
+      contentForm.ExpandedLayout = expandedLayout;
+      contentForm.TopMost = topMost;
+      contentForm.Location = position;
+      contentForm.StartPosition = startPosition;
     }
 
-    private void OnLoginFormClosing(object sender, EventArgs e)
+    private void OnContentFormSessionEnding(object sender, EventArgs e)
     {
-      CreateLoginForm();
+      CreateContentForm();
     }
 
-    private ContentForm loginForm;
+    private ContentForm contentForm;
 
-    private UpdateViewModel loginProvider;
+    private UpdateViewModel viewModel;
 
-    private StatusButton security;
+    private StatusButton statusButton;
 
-    private IUpdateApplication loginDescription;
+    private IUpdateApplication application;
 
-    private string formTitle;
+    private string summaryText;
 
-    private string formText;
+    private string summaryHtml;
 
-    private bool resizeToContent;
+    private bool expandedLayout;
 
     private bool topMost;
 

@@ -227,13 +227,13 @@ namespace LannoRex.Api.WinForms
         [LocalizedDescription("Description_SummaryCustomText")]
         public string SummaryCustomText
         {
-            get => this.designer.Title!;
-            set => this.designer.Title = value;
+            get => this.designer.SummaryText!;
+            set => this.designer.SummaryText = value;
         }
 
-        private bool ShouldSerializeSummaryCustomText() => !string.IsNullOrEmpty(this.designer.Title);
+        private bool ShouldSerializeSummaryCustomText() => !string.IsNullOrEmpty(this.designer.SummaryText);
 
-        private void ResetSummaryCustomText() => this.designer.Title = null!;
+        private void ResetSummaryCustomText() => this.designer.SummaryText = null!;
 
         /// <summary>
         /// Html describing the update summary
@@ -242,13 +242,13 @@ namespace LannoRex.Api.WinForms
         [LocalizedDescription("Description_SummaryCustomHtml")]
         public string SummaryCustomHtml
         {
-            get => this.designer.Caption!;
-            set => this.designer.Caption = value;
+            get => this.designer.SummaryHtml!;
+            set => this.designer.SummaryHtml = value;
         }
 
-        private bool ShouldSerializeSummaryCustomHtml() => !string.IsNullOrEmpty(this.designer.Caption);
+        private bool ShouldSerializeSummaryCustomHtml() => !string.IsNullOrEmpty(this.designer.SummaryHtml);
 
-        private void ResetSummaryCustomHtml() => this.designer.Caption = null!;
+        private void ResetSummaryCustomHtml() => this.designer.SummaryHtml = null!;
 
         /// <summary>
         /// Gets or sets the image that should be displayed when an update is ready to be applied and the control is small.
@@ -560,8 +560,8 @@ namespace LannoRex.Api.WinForms
         [DefaultValue(true)]
         public bool ShowUpdateSummary
         {
-            get => this.designer.ResizeToContent;
-            set => this.designer.ResizeToContent = value;
+            get => this.designer.ExpandedLayout;
+            set => this.designer.ExpandedLayout = value;
         }
 
         /// <summary>

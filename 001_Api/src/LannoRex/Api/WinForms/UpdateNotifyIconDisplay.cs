@@ -318,22 +318,22 @@ namespace LannoRex.Api.WinForms
         {
             get
             {
-                return this.visualBehavior.Title;
+                return this.visualBehavior.SummaryText;
             }
             set
             {
-                this.visualBehavior.Title = value;
+                this.visualBehavior.SummaryText = value;
             }
         }
 
         private bool ShouldSerializeSummaryCustomText()
         {
-            return !String.IsNullOrEmpty(this.visualBehavior.Title);
+            return !String.IsNullOrEmpty(this.visualBehavior.SummaryText);
         }
 
         private void ResetSummaryCustomText()
         {
-            this.visualBehavior.Title = null;
+            this.visualBehavior.SummaryText = null;
         }
 
         [LocalizedCategory("Category_Appearance")]
@@ -342,22 +342,22 @@ namespace LannoRex.Api.WinForms
         {
             get
             {
-                return this.visualBehavior.Caption;
+                return this.visualBehavior.SummaryHtml;
             }
             set
             {
-                this.visualBehavior.Caption = value;
+                this.visualBehavior.SummaryHtml = value;
             }
         }
 
         private bool ShouldSerializeSummaryCustomHtml()
         {
-            return !String.IsNullOrEmpty(this.visualBehavior.Caption);
+            return !String.IsNullOrEmpty(this.visualBehavior.SummaryHtml);
         }
 
         private void ResetSummaryCustomHtml()
         {
-            this.visualBehavior.Caption = null;
+            this.visualBehavior.SummaryHtml = null;
         }
 
         [LocalizedCategory("Category_Appearance")]
@@ -590,11 +590,11 @@ namespace LannoRex.Api.WinForms
         {
             get
             {
-                return this.visualBehavior.ResizeToContent;
+                return this.visualBehavior.ExpandedLayout;
             }
             set
             {
-                this.visualBehavior.ResizeToContent = value;
+                this.visualBehavior.ExpandedLayout = value;
             }
         }
 
@@ -1010,7 +1010,7 @@ namespace LannoRex.Api.WinForms
                 w.StartPosition = FormStartPosition.Manual;
                 w.Location = new Point(x, y);
 
-                w.Show2();
+                w.Show();
             }
         }
 
