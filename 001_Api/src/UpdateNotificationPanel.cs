@@ -17,9 +17,9 @@ internal partial class UpdateNotificationPanel : UserControl, IControlInvoker
     private const long MinimumDifferenceInMillisecondsToUpdateLabel = 200L;
     private static readonly object CloseRequestedEvent = new object();
     private static readonly object WidthChangedEvent = new object();
-    private UpdateViewModel _controller;
-    private IUpdateApplication _manager;
-    private StatusButton _uiManager;
+    private UpdateViewModel _viewModel;
+    private IUpdateApplication _application;
+    private StatusButton _statusButton;
     private Queue<ProgressSample> _queue;
     private DateTime _previousDateTime;
     private ControlGroup _progressGroup;
@@ -31,19 +31,19 @@ internal partial class UpdateNotificationPanel : UserControl, IControlInvoker
     private string _summaryText;
     private string _summaryHtml;
     private int? _previousWidth;
-    private Carousel<Image> _iconManager;
+    private Carousel<Image> _iconCarousel;
 
-    internal UpdateNotificationPanel(UpdateViewModel controller, StatusButton uiManager, IUpdateApplication manager)
+    internal UpdateNotificationPanel(UpdateViewModel viewModel, StatusButton statusButton, IUpdateApplication application)
     {
         InitializeComponent();
-        _controller = controller;
-        _manager = manager;
-        _uiManager = uiManager;
-        _controller.PropertyChanged += OnControllerPropertyChanged;
-        _manager.StateChanged += OnApplicationStateChanged;
+        _viewModel = viewModel;
+        _application = application;
+        _statusButton = statusButton;
+        _viewModel.PropertyChanged += OnViewModelPropertyChanged;
+        _application.StateChanged += OnApplicationStateChanged;
         _queue = new Queue<ProgressSample>();
-        _iconManager = new Carousel<Image>(this);
-        _iconManager.FrameChanged += OnIconLoaded;
+        _iconCarousel = new Carousel<Image>(this);
+        _iconCarousel.FrameChanged += OnIconLoaded;
         _progressGroup = new ControlGroup(_downloadingProgressBar, _downloadingPercentLabel, _estimatedTimeLabel);
         _progressGroup.GroupVisible = false;
         _errorGroup = new ControlGroup(_errorCaptionLabel, _errorSeparatorLabel, _errorHeaderLabel, _errorTextBox);
@@ -63,9 +63,9 @@ internal partial class UpdateNotificationPanel : UserControl, IControlInvoker
         if (disposing)
         {
             Microsoft.Win32.SystemEvents.UserPreferenceChanged -= OnSystemEventsUserPreferenceChanged;
-            _controller.PropertyChanged -= OnControllerPropertyChanged;
-            _manager.StateChanged -= OnApplicationStateChanged;
-            _iconManager.Dispose();
+            _viewModel.PropertyChanged -= OnViewModelPropertyChanged;
+            _application.StateChanged -= OnApplicationStateChanged;
+            _iconCarousel.Dispose();
             components?.Dispose();
         }
         base.Dispose(disposing);
@@ -298,11 +298,11 @@ internal partial class UpdateNotificationPanel : UserControl, IControlInvoker
         UpdateApplicationName();
     }
 
-    private void OnControllerPropertyChanged(object sender, PropertyChangedEventArgs e)
+    private void OnViewModelPropertyChanged(object sender, PropertyChangedEventArgs e)
     {
         if (InvokeRequired)
         {
-            Invoke(new PropertyChangedEventHandler(OnControllerPropertyChanged), sender, e);
+            Invoke(new PropertyChangedEventHandler(OnViewModelPropertyChanged), sender, e);
             return;
         }
 
@@ -329,16 +329,16 @@ internal partial class UpdateNotificationPanel : UserControl, IControlInvoker
 
     private void UpdateOptions()
     {
-        if (_controller.Controller is not null)
+        if (_viewModel.Controller is not null)
         {
-            _downloadButton.Visible = _controller.State == UpdateState2.Unchecked
-                || _controller.LastError is null && _controller.State == UpdateState2.NoUpdateAvailable
-                || _controller.State == UpdateState2.Updating && _controller.LastError is not null;
-            _retryButton.Visible = _controller.LastError is not null
-                && (_controller.State == UpdateState2.Checking || _controller.State == UpdateState2.Downloading);
-            _applyButton.Visible = _controller.State == UpdateState2.ReadyToApply;
-            _cancelButton.Visible = _controller.LastError is null
-                && (_controller.State == UpdateState2.Checking || _controller.State == UpdateState2.Downloading);
+            _downloadButton.Visible = _viewModel.State == UpdateState2.Unchecked
+                || _viewModel.LastError is null && _viewModel.State == UpdateState2.NoUpdateAvailable
+                || _viewModel.State == UpdateState2.Updating && _viewModel.LastError is not null;
+            _retryButton.Visible = _viewModel.LastError is not null
+                && (_viewModel.State == UpdateState2.Checking || _viewModel.State == UpdateState2.Downloading);
+            _applyButton.Visible = _viewModel.State == UpdateState2.ReadyToApply;
+            _cancelButton.Visible = _viewModel.LastError is null
+                && (_viewModel.State == UpdateState2.Checking || _viewModel.State == UpdateState2.Downloading);
         }
         else
         {
@@ -359,7 +359,7 @@ internal partial class UpdateNotificationPanel : UserControl, IControlInvoker
 
     private void UpdateApplicationName()
     {
-        if (_manager is null || string.IsNullOrEmpty(_manager.ApplicationName))
+        if (_application is null || string.IsNullOrEmpty(_application.ApplicationName))
         {
             int errorOffset = _errorLabel.Top - _statusLabel.Top;
             int progressOffset = _progressGroup.SharedTop.Value - _statusLabel.Top;
@@ -376,7 +376,7 @@ internal partial class UpdateNotificationPanel : UserControl, IControlInvoker
             _statusLabel.Top = _applicationNameLabel.Top + _applicationNameLabel.Font.Height - 1;
             _errorLabel.Top = _statusLabel.Top + errorOffset;
             _progressGroup.SharedTop = _statusLabel.Top + progressOffset;
-            _applicationNameLabel.Text = _manager.ApplicationName;
+            _applicationNameLabel.Text = _application.ApplicationName;
             _applicationNameLabel.Visible = true;
         }
         LayoutForDisplayingProperControlConditionally();
@@ -384,17 +384,17 @@ internal partial class UpdateNotificationPanel : UserControl, IControlInvoker
 
     private void UpdateStatus()
     {
-        FrameSet<Image> frames = _uiManager.GetClassicImage(_controller);
-        if (frames != _iconManager.CurrentFrames)
+        FrameSet<Image> frames = _statusButton.GetClassicImage(_viewModel);
+        if (frames != _iconCarousel.CurrentFrames)
         {
-            _iconManager.CurrentFrames = frames;
-            _applicationIcon.Image = _iconManager.CurrentFrame;
+            _iconCarousel.CurrentFrames = frames;
+            _applicationIcon.Image = _iconCarousel.CurrentFrame;
         }
 
-        _statusLabel.Text = _uiManager.GetStatusText(_controller, false);
-        if (_controller.LastError is not null)
+        _statusLabel.Text = _statusButton.GetStatusText(_viewModel, false);
+        if (_viewModel.LastError is not null)
         {
-            _errorTextBox.Text = ExceptionFormatter.FormatMessages(_controller.LastError);
+            _errorTextBox.Text = ExceptionFormatter.FormatMessages(_viewModel.LastError);
             _errorLabel.Visible = true;
             _errorGroup.GroupVisible = true;
             _detailsGroup.GroupVisible = false;
@@ -409,28 +409,28 @@ internal partial class UpdateNotificationPanel : UserControl, IControlInvoker
             _detailsGroup.SetControlVisibility(_notesHeaderLabel, _expandedLayout);
             _detailsGroup.SetControlVisibility(_notesViewer, _expandedLayout);
 
-            if (_controller.CurrentUpdate is not null && _controller.State != UpdateState2.NoUpdateAvailable)
+            if (_viewModel.CurrentUpdate is not null && _viewModel.State != UpdateState2.NoUpdateAvailable)
             {
-                if (_controller.CurrentUpdate.Version is not null)
+                if (_viewModel.CurrentUpdate.Version is not null)
                 {
-                    _versionLabel.Text = _controller.CurrentUpdate.Version.ToString();
+                    _versionLabel.Text = _viewModel.CurrentUpdate.Version.ToString();
                 }
                 else
                 {
                     _versionLabel.Text = string.Empty;
                 }
-                _dateLabel.Text = _controller.CurrentUpdate.PostedDate.ToLongDateString();
-                _sizeLabel.Text = FormatSizeString(_controller.TotalBytes);
+                _dateLabel.Text = _viewModel.CurrentUpdate.PostedDate.ToLongDateString();
+                _sizeLabel.Text = FormatSizeString(_viewModel.TotalBytes);
 
-                if (_controller.State != UpdateState2.Downloading)
+                if (_viewModel.State != UpdateState2.Downloading)
                 {
                     var summaryText = !string.IsNullOrEmpty(_summaryText)
                         ? _summaryText
-                        : _controller.CurrentUpdate.HistoricalSummary;
+                        : _viewModel.CurrentUpdate.HistoricalSummary;
                     var summaryHtml = !string.IsNullOrEmpty(_summaryHtml)
                         ? _summaryHtml
                         : string.IsNullOrEmpty(_summaryText)
-                            ? _controller.CurrentUpdate.HistoricalSummaryHtml
+                            ? _viewModel.CurrentUpdate.HistoricalSummaryHtml
                             : string.Empty;
                     if (!string.IsNullOrEmpty(summaryHtml))
                     {
@@ -448,17 +448,17 @@ internal partial class UpdateNotificationPanel : UserControl, IControlInvoker
                 _dateLabel.Text = string.Empty;
                 _sizeLabel.Text = string.Empty;
 
-                if (_controller.State == UpdateState2.NoUpdateAvailable)
+                if (_viewModel.State == UpdateState2.NoUpdateAvailable)
                 {
                     var noUpdateDisplayText = !string.IsNullOrEmpty(_summaryText)
                         ? _summaryText
-                        : _controller.Controller is not null
-                            ? _controller.Controller.NoUpdateDisplayText
+                        : _viewModel.Controller is not null
+                            ? _viewModel.Controller.NoUpdateDisplayText
                             : string.Empty;
                     var noUpdateDisplayHtml = !string.IsNullOrEmpty(_summaryHtml)
                         ? _summaryHtml
-                        : _controller.Controller is not null && string.IsNullOrEmpty(_summaryText)
-                            ? _controller.Controller.NoUpdateDisplayHtml
+                        : _viewModel.Controller is not null && string.IsNullOrEmpty(_summaryText)
+                            ? _viewModel.Controller.NoUpdateDisplayHtml
                             : string.Empty;
                     if (!string.IsNullOrEmpty(noUpdateDisplayHtml))
                     {
@@ -481,12 +481,12 @@ internal partial class UpdateNotificationPanel : UserControl, IControlInvoker
 
     private void UpdateDownloadProgress()
     {
-        if (_controller.State == UpdateState2.Downloading)
+        if (_viewModel.State == UpdateState2.Downloading)
         {
-            if (_controller.CurrentUpdate is not null && _controller.TotalBytes > 0)
+            if (_viewModel.CurrentUpdate is not null && _viewModel.TotalBytes > 0)
             {
                 _downloadingProgressBar.Style = ProgressBarStyle.Blocks;
-                _downloadingProgressBar.Value = Math.Min(_downloadingProgressBar.Maximum, Math.Max(_downloadingProgressBar.Minimum, (int)(_controller.DownloadedBytes * _downloadingProgressBar.Maximum / _controller.TotalBytes)));
+                _downloadingProgressBar.Value = Math.Min(_downloadingProgressBar.Maximum, Math.Max(_downloadingProgressBar.Minimum, (int)(_viewModel.DownloadedBytes * _downloadingProgressBar.Maximum / _viewModel.TotalBytes)));
                 _downloadingPercentLabel.Text = string.Format(CultureInfo.CurrentCulture, Resources.UI_DownloadersPresentPercent, _downloadingProgressBar.Value * 100 / _downloadingProgressBar.Maximum);
                 _progressGroup.SetControlVisibility(_downloadingPercentLabel, true);
                 double? bytesPerSecond = GetAverageBytesPerSecond();
@@ -503,8 +503,8 @@ internal partial class UpdateNotificationPanel : UserControl, IControlInvoker
                         else
                         {
                             _estimatedTimeLabel.Text = FormatTimeSpanInJustMinutes(
-                                _controller.TotalBytes,
-                                _controller.DownloadedBytes,
+                                _viewModel.TotalBytes,
+                                _viewModel.DownloadedBytes,
                                 bytesPerSecond.Value);
                         }
                     }
@@ -529,7 +529,7 @@ internal partial class UpdateNotificationPanel : UserControl, IControlInvoker
     private double? GetAverageBytesPerSecond()
     {
         DateTime now = DateTime.UtcNow;
-        var lastSpeed = new ProgressSample(now, _controller.DownloadedBytes);
+        var lastSpeed = new ProgressSample(now, _viewModel.DownloadedBytes);
         long ticks = now.Ticks - now.Ticks % MinimumDifferenceInTicksToUpdatePrediction;
         DateTime currentDateTime = new DateTime(ticks);
         var t = new DateTime(currentDateTime.Ticks - MinimumDifferenceInTicksToAveragePrediction);
@@ -649,9 +649,9 @@ internal partial class UpdateNotificationPanel : UserControl, IControlInvoker
 
     private void UpdateControllerVersion()
     {
-        if (_controller.ControllerVersion is not null)
+        if (_viewModel.ControllerVersion is not null)
         {
-            _controllerVersionLabel.Text = _controller.ControllerVersion.ToString();
+            _controllerVersionLabel.Text = _viewModel.ControllerVersion.ToString();
         }
         else
         {
@@ -669,7 +669,7 @@ internal partial class UpdateNotificationPanel : UserControl, IControlInvoker
     {
         if (_cancelButton.Visible)
         {
-            _manager.Cancel();
+            _application.Cancel();
         }
     }
 
@@ -677,7 +677,7 @@ internal partial class UpdateNotificationPanel : UserControl, IControlInvoker
     {
         if (_downloadButton.Visible)
         {
-            _manager.StartCheck();
+            _application.StartCheck();
         }
     }
 
@@ -685,7 +685,7 @@ internal partial class UpdateNotificationPanel : UserControl, IControlInvoker
     {
         if (_retryButton.Visible)
         {
-            _manager.StartCheck();
+            _application.StartCheck();
         }
     }
 
@@ -693,7 +693,7 @@ internal partial class UpdateNotificationPanel : UserControl, IControlInvoker
     {
         if (_applyButton.Visible)
         {
-            _manager.ApplyUpdate();
+            _application.ApplyUpdate();
         }
     }
 

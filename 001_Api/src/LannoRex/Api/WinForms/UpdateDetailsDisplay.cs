@@ -23,8 +23,8 @@ namespace LannoRex.Api.WinForms
         private static readonly Object EventCloseRequested;
         private static readonly Object EventUpdateManagerChanged;
 
-        private readonly UpdateViewModel dataBridge;
-        private readonly StatusButton displayContent;
+        private readonly UpdateViewModel viewModel;
+        private readonly StatusButton statusButton;
         private Boolean autoStart;
         private Timer? recheckTimer;
         private Object? recheckTimerTag;
@@ -59,9 +59,9 @@ namespace LannoRex.Api.WinForms
         public UpdateDetailsDisplay()
         {
             this.applicationName = String.Empty;
-            this.dataBridge = new UpdateViewModel();
-            this.displayContent = new StatusButton();
-            this.contentDisplay = new UpdateNotificationPanel(this.dataBridge, this.displayContent, this);
+            this.viewModel = new UpdateViewModel();
+            this.statusButton = new StatusButton();
+            this.contentDisplay = new UpdateNotificationPanel(this.viewModel, this.statusButton, this);
             this.contentDisplay.PrimaryButtonVisible = false;
             this.contentDisplay.BackgroundImageLayoutChanged += this.ContentDisplay_BackgroundImageLayoutChanged;
             this.contentDisplay.BackgroundImageChanged += this.ContentDisplay_BackgroundImageChanged;
@@ -77,7 +77,7 @@ namespace LannoRex.Api.WinForms
             this.SetupMinimumSize();
 
             this.autoStart = true;
-            this.dataBridge.PropertyChanged += this.ApplicationUpdate_PropertyChanged;
+            this.viewModel.PropertyChanged += this.ApplicationUpdate_PropertyChanged;
         }
 
         private void ContentDisplay_PreferredWidthChanged(Object? sender, ValueEventArgs e) =>
@@ -182,7 +182,7 @@ namespace LannoRex.Api.WinForms
                 return;
             }
 
-            if (e.PropertyName == "UpdateState" && this.dataBridge.LastError == null && this.dataBridge.State == UpdateState2.ReadyToApply)
+            if (e.PropertyName == "UpdateState" && this.viewModel.LastError == null && this.viewModel.State == UpdateState2.ReadyToApply)
             {
                 this.OnUpdateReady();
             }
@@ -331,19 +331,19 @@ namespace LannoRex.Api.WinForms
         [LocalizedDescription("Description_ReadyToApplyImageLarge")]
         public Image? ReadyToApplyImageLarge
         {
-            get => this.displayContent.ReadyToApplyLargeFrames.GetFrame(0);
+            get => this.statusButton.ReadyToApplyLargeFrames.GetFrame(0);
             set
             {
-                this.displayContent.ReadyToApplyImageLarge = value;
+                this.statusButton.ReadyToApplyImageLarge = value;
                 this.contentDisplay.RefreshContent();
             }
         }
 
-        private Boolean ShouldSerializeReadyToApplyImageLarge() => this.displayContent.ReadyToApplyImageLarge is not null;
+        private Boolean ShouldSerializeReadyToApplyImageLarge() => this.statusButton.ReadyToApplyImageLarge is not null;
 
         private void ResetReadyToApplyImageLarge()
         {
-            this.displayContent.ReadyToApplyImageLarge = null;
+            this.statusButton.ReadyToApplyImageLarge = null;
             this.contentDisplay.RefreshContent();
         }
 
@@ -351,19 +351,19 @@ namespace LannoRex.Api.WinForms
         [LocalizedDescription("Description_NoUpdateImageLarge")]
         public Image? NoUpdateImageLarge
         {
-            get => this.displayContent.NoUpdateLargeFrames.GetFrame(0);
+            get => this.statusButton.NoUpdateLargeFrames.GetFrame(0);
             set
             {
-                this.displayContent.NoUpdateImageLarge = value;
+                this.statusButton.NoUpdateImageLarge = value;
                 this.contentDisplay.RefreshContent();
             }
         }
 
-        private Boolean ShouldSerializeNoUpdateImageLarge() => this.displayContent.NoUpdateImageLarge is not null;
+        private Boolean ShouldSerializeNoUpdateImageLarge() => this.statusButton.NoUpdateImageLarge is not null;
 
         private void ResetNoUpdateImageLarge()
         {
-            this.displayContent.NoUpdateImageLarge = null;
+            this.statusButton.NoUpdateImageLarge = null;
             this.contentDisplay.RefreshContent();
         }
 
@@ -371,19 +371,19 @@ namespace LannoRex.Api.WinForms
         [LocalizedDescription("Description_ReadyToApplyCustomText")]
         public String? ReadyToApplyCustomText
         {
-            get => this.displayContent.ReadyToApplyCustomText;
+            get => this.statusButton.ReadyToApplyCustomText;
             set
             {
-                this.displayContent.ReadyToApplyCustomText = value;
+                this.statusButton.ReadyToApplyCustomText = value;
                 this.contentDisplay.RefreshContent();
             }
         }
 
-        private Boolean ShouldSerializeReadyToApplyCustomText() => !String.IsNullOrEmpty(this.displayContent.ReadyToApplyCustomText);
+        private Boolean ShouldSerializeReadyToApplyCustomText() => !String.IsNullOrEmpty(this.statusButton.ReadyToApplyCustomText);
 
         private void ResetReadyToApplyCustomText()
         {
-            this.displayContent.ReadyToApplyCustomText = null;
+            this.statusButton.ReadyToApplyCustomText = null;
             this.contentDisplay.RefreshContent();
         }
 
@@ -391,19 +391,19 @@ namespace LannoRex.Api.WinForms
         [LocalizedDescription("Description_NoUpdateCustomText")]
         public String? NoUpdateCustomText
         {
-            get => this.displayContent.NoUpdateCustomText;
+            get => this.statusButton.NoUpdateCustomText;
             set
             {
-                this.displayContent.NoUpdateCustomText = value;
+                this.statusButton.NoUpdateCustomText = value;
                 this.contentDisplay.RefreshContent();
             }
         }
 
-        private Boolean ShouldSerializeNoUpdateCustomText() => !String.IsNullOrEmpty(this.displayContent.NoUpdateCustomText);
+        private Boolean ShouldSerializeNoUpdateCustomText() => !String.IsNullOrEmpty(this.statusButton.NoUpdateCustomText);
 
         private void ResetNoUpdateCustomText()
         {
-            this.displayContent.NoUpdateCustomText = null;
+            this.statusButton.NoUpdateCustomText = null;
             this.contentDisplay.RefreshContent();
         }
 
@@ -525,10 +525,10 @@ namespace LannoRex.Api.WinForms
         [LocalizedDescription("Description_UpdateController")]
         public UpdateController? UpdateController
         {
-            get => this.dataBridge.Controller;
+            get => this.viewModel.Controller;
             set
             {
-                this.dataBridge.Controller = value;
+                this.viewModel.Controller = value;
                 this.PerformInitialUpdateCheck();
             }
         }
@@ -591,7 +591,7 @@ namespace LannoRex.Api.WinForms
                 && this.UpdateController != null
                 && this.UpdateController.CurrentUpdate == null
                 && this.UpdateController.ControllerState == DisplayStyle.NoAction
-                && this.dataBridge.State == UpdateState2.NoUpdateAvailable
+                && this.viewModel.State == UpdateState2.NoUpdateAvailable
                 && this.recheckTimer is not null)
             {
                 this.recheckTimer.Start();
@@ -636,7 +636,7 @@ namespace LannoRex.Api.WinForms
 
             if (timer.Tag == this.recheckTimerTag)
             {
-                if (this.dataBridge.State == UpdateState2.NoUpdateAvailable || this.dataBridge.State == UpdateState2.Idle)
+                if (this.viewModel.State == UpdateState2.NoUpdateAvailable || this.viewModel.State == UpdateState2.Idle)
                 {
                     ((IUpdateApplication)this).StartCheck();
                 }
@@ -657,7 +657,7 @@ namespace LannoRex.Api.WinForms
                 && this.UpdateController.ControllerState == DisplayStyle.NoAction
                 && this.UpdateController.IsDisposed == false)
             {
-                this.dataBridge.StartCheck();
+                this.viewModel.StartCheck();
             }
         }
 

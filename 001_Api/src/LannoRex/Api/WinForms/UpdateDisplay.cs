@@ -23,9 +23,9 @@ namespace LannoRex.Api.WinForms
         private static readonly object UpdateReadyEvent;
         private static readonly object StateChangedEvent;
 
-        private readonly UpdateViewModel updateTarget;
-        private readonly StatusButton designerData;
-        private readonly FormHost designer;
+        private readonly UpdateViewModel viewModel;
+        private readonly StatusButton statusButton;
+        private readonly FormHost formHost;
         private readonly UpdateContextMenu2 contextMenu;
         private readonly ToolTip toolTip;
         private UpdateControlClickAction clickAction;
@@ -61,23 +61,23 @@ namespace LannoRex.Api.WinForms
         public UpdateDisplay()
         {
             this.applicationName = string.Empty;
-            this.updateTarget = new UpdateViewModel();
-            this.designerData = new StatusButton();
-            this.designer = new (this.updateTarget, this.designerData, this);
-            this.contextMenu = new (this.updateTarget, this);
+            this.viewModel = new UpdateViewModel();
+            this.statusButton = new StatusButton();
+            this.formHost = new (this.viewModel, this.statusButton, this);
+            this.contextMenu = new (this.viewModel, this);
             this.carousel = new (this);
             this.carousel.FrameChanged += this.OnCarouselFrameChanged;
 
             this.AutoSize = true;
-            this.Padding = this.designerData.ContentPadding;
+            this.Padding = this.statusButton.ContentPadding;
             this.ContextMenuStrip = this.contextMenu;
             this.fadeOutTimer = new Timer();
             this.fadeOutTimer.Interval = 30;
             this.fadeOutTimer.Tick += this.OnFadeOutTimerTick;
             this.autoStart = true;
             this.SetStyle(ControlStyles.OptimizedDoubleBuffer | ControlStyles.AllPaintingInWmPaint | ControlStyles.SupportsTransparentBackColor | ControlStyles.Selectable | ControlStyles.ResizeRedraw, true);
-            this.updateTarget.PropertyChanged += this.OnUpdateTargetPropertyChanged;
-            this.designerData.ContentPadding = this.Padding;
+            this.viewModel.PropertyChanged += this.OnViewModelPropertyChanged;
+            this.statusButton.ContentPadding = this.Padding;
             this.toolTip = new ();
             this.UpdateDisplayToolTip();
         }
@@ -88,7 +88,7 @@ namespace LannoRex.Api.WinForms
             {
                 if (disposing)
                 {
-                    this.designer?.Dispose();
+                    this.formHost?.Dispose();
                     this.contextMenu?.Dispose();
                     this.toolTip?.Dispose();
                     this.carousel.Dispose();
@@ -103,10 +103,10 @@ namespace LannoRex.Api.WinForms
             }
         }
 
-        private void OnUpdateTargetPropertyChanged(object? sender, PropertyChangedEventArgs e)
+        private void OnViewModelPropertyChanged(object? sender, PropertyChangedEventArgs e)
         {
             if (this.InvokeRequired && this.IsHandleCreated)
-                this.Invoke(new PropertyChangedEventHandler(this.OnUpdateTargetPropertyChanged), new object?[] { sender, e });
+                this.Invoke(new PropertyChangedEventHandler(this.OnViewModelPropertyChanged), new object?[] { sender, e });
             else
             {
                 this.FadeInStart();
@@ -117,12 +117,12 @@ namespace LannoRex.Api.WinForms
 
                 if (e.PropertyName == "UpdateState")
                 {
-                    if (this.updateTarget.LastError == null && this.updateTarget.State == UpdateState2.ReadyToApply)
+                    if (this.viewModel.LastError == null && this.viewModel.State == UpdateState2.ReadyToApply)
                         this.RaiseOnUpdateReady();
-                    else if (this.updateTarget.CanApplyUpdate())
+                    else if (this.viewModel.CanApplyUpdate())
                     {
-                        if (this.designer.IsVisible)
-                            this.designer.Close();
+                        if (this.formHost.IsVisible)
+                            this.formHost.Close();
                     }
                     else
                         this.StartRecheckTimerIfNeeded();
@@ -167,12 +167,12 @@ namespace LannoRex.Api.WinForms
         [DefaultValue(typeof(System.Windows.Forms.BorderStyle), "FixedSingle")]
         public System.Windows.Forms.BorderStyle BorderStyle
         {
-            get => this.designerData.Border;
+            get => this.statusButton.Border;
             set
             {
                 if (value is < System.Windows.Forms.BorderStyle.None or > System.Windows.Forms.BorderStyle.Fixed3D)
                     throw new InvalidEnumArgumentException("value", (int)value, typeof(System.Windows.Forms.BorderStyle));
-                this.designerData.Border = value;
+                this.statusButton.Border = value;
                 this.ResizeControl();
             }
         }
@@ -227,13 +227,13 @@ namespace LannoRex.Api.WinForms
         [LocalizedDescription("Description_SummaryCustomText")]
         public string SummaryCustomText
         {
-            get => this.designer.SummaryText!;
-            set => this.designer.SummaryText = value;
+            get => this.formHost.SummaryText!;
+            set => this.formHost.SummaryText = value;
         }
 
-        private bool ShouldSerializeSummaryCustomText() => !string.IsNullOrEmpty(this.designer.SummaryText);
+        private bool ShouldSerializeSummaryCustomText() => !string.IsNullOrEmpty(this.formHost.SummaryText);
 
-        private void ResetSummaryCustomText() => this.designer.SummaryText = null!;
+        private void ResetSummaryCustomText() => this.formHost.SummaryText = null!;
 
         /// <summary>
         /// Html describing the update summary
@@ -242,13 +242,13 @@ namespace LannoRex.Api.WinForms
         [LocalizedDescription("Description_SummaryCustomHtml")]
         public string SummaryCustomHtml
         {
-            get => this.designer.SummaryHtml!;
-            set => this.designer.SummaryHtml = value;
+            get => this.formHost.SummaryHtml!;
+            set => this.formHost.SummaryHtml = value;
         }
 
-        private bool ShouldSerializeSummaryCustomHtml() => !string.IsNullOrEmpty(this.designer.SummaryHtml);
+        private bool ShouldSerializeSummaryCustomHtml() => !string.IsNullOrEmpty(this.formHost.SummaryHtml);
 
-        private void ResetSummaryCustomHtml() => this.designer.SummaryHtml = null!;
+        private void ResetSummaryCustomHtml() => this.formHost.SummaryHtml = null!;
 
         /// <summary>
         /// Gets or sets the image that should be displayed when an update is ready to be applied and the control is small.
@@ -260,10 +260,10 @@ namespace LannoRex.Api.WinForms
         [LocalizedDescription("Description_ReadyToApplyImageSmall")]
         public Image ReadyToApplyImageSmall
         {
-            get => this.designerData.ReadyToApplyFrames.GetFrame(0)!;
+            get => this.statusButton.ReadyToApplyFrames.GetFrame(0)!;
             set
             {
-                this.designerData.ReadyToApplyImage = value;
+                this.statusButton.ReadyToApplyImage = value;
                 this.Invalidate();
             }
         }
@@ -271,14 +271,14 @@ namespace LannoRex.Api.WinForms
         /// <summary>
         /// Gets a value that determines whether the <see cref="ReadyToApplyImageSmall"/> property needs to be persisted.
         /// </summary>
-        private bool ShouldSerializeReadyToApplyImageSmall() => this.designerData.ReadyToApplyImage != null;
+        private bool ShouldSerializeReadyToApplyImageSmall() => this.statusButton.ReadyToApplyImage != null;
 
         /// <summary>
         /// Resets the <see cref="ReadyToApplyImageSmall"/> property to its default value.
         /// </summary>
         private void ResetReadyToApplyImageSmall()
         {
-            this.designerData.ReadyToApplyImage = null!;
+            this.statusButton.ReadyToApplyImage = null!;
             this.Invalidate();
         }
 
@@ -292,26 +292,26 @@ namespace LannoRex.Api.WinForms
         [LocalizedDescription("Description_ReadyToApplyImageLarge")]
         public Image ReadyToApplyImageLarge
         {
-            get => this.designerData.ReadyToApplyLargeFrames.GetFrame(0)!;
+            get => this.statusButton.ReadyToApplyLargeFrames.GetFrame(0)!;
             set
             {
-                this.designerData.ReadyToApplyImageLarge = value;
-                this.designer.Refresh();
+                this.statusButton.ReadyToApplyImageLarge = value;
+                this.formHost.Refresh();
             }
         }
 
         /// <summary>
         /// Gets a value that determines whether the <see cref="ReadyToApplyImageLarge"/> property needs to be persisted.
         /// </summary>
-        private bool ShouldSerializeReadyToApplyImageLarge() => this.designerData.ReadyToApplyImageLarge != null;
+        private bool ShouldSerializeReadyToApplyImageLarge() => this.statusButton.ReadyToApplyImageLarge != null;
 
         /// <summary>
         /// Resets the <see cref="ReadyToApplyImageLarge"/> property to its default value.
         /// </summary>
         private void ResetReadyToApplyImageLarge()
         {
-            this.designerData.ReadyToApplyImageLarge = null!;
-            this.designer.Refresh();
+            this.statusButton.ReadyToApplyImageLarge = null!;
+            this.formHost.Refresh();
         }
 
         /// <summary>
@@ -324,10 +324,10 @@ namespace LannoRex.Api.WinForms
         [LocalizedDescription("Description_NoUpdateImageSmall")]
         public Image NoUpdateImageSmall
         {
-            get => this.designerData.NoUpdateSmallFrames.GetFrame(0)!;
+            get => this.statusButton.NoUpdateSmallFrames.GetFrame(0)!;
             set
             {
-                this.designerData.NoUpdateImageSmall = value;
+                this.statusButton.NoUpdateImageSmall = value;
                 this.Invalidate();
             }
         }
@@ -335,14 +335,14 @@ namespace LannoRex.Api.WinForms
         /// <summary>
         /// Gets a value that determines whether the <see cref="NoUpdateImageSmall"/> property needs to be persisted.
         /// </summary>
-        private bool ShouldSerializeNoUpdateImageSmall() => this.designerData.NoUpdateImageSmall != null;
+        private bool ShouldSerializeNoUpdateImageSmall() => this.statusButton.NoUpdateImageSmall != null;
 
         /// <summary>
         /// Resets the <see cref="NoUpdateImageSmall"/> property to its default value.
         /// </summary>
         private void ResetNoUpdateImageSmall()
         {
-            this.designerData.NoUpdateImageSmall = null!;
+            this.statusButton.NoUpdateImageSmall = null!;
             this.Invalidate();
         }
 
@@ -356,26 +356,26 @@ namespace LannoRex.Api.WinForms
         [LocalizedDescription("Description_NoUpdateImageLarge")]
         public Image NoUpdateImageLarge
         {
-            get => this.designerData.NoUpdateLargeFrames.GetFrame(0)!;
+            get => this.statusButton.NoUpdateLargeFrames.GetFrame(0)!;
             set
             {
-                this.designerData.NoUpdateImageLarge = value;
-                this.designer.Refresh();
+                this.statusButton.NoUpdateImageLarge = value;
+                this.formHost.Refresh();
             }
         }
 
         /// <summary>
         /// Gets a value that determines whether the <see cref="NoUpdateImageLarge"/> property needs to be persisted.
         /// </summary>
-        private bool ShouldSerializeNoUpdateImageLarge() => this.designerData.NoUpdateImageLarge != null;
+        private bool ShouldSerializeNoUpdateImageLarge() => this.statusButton.NoUpdateImageLarge != null;
 
         /// <summary>
         /// Resets the <see cref="NoUpdateImageLarge"/> property to its default value.
         /// </summary>
         private void ResetNoUpdateImageLarge()
         {
-            this.designerData.NoUpdateImageLarge = null!;
-            this.designer.Refresh();
+            this.statusButton.NoUpdateImageLarge = null!;
+            this.formHost.Refresh();
         }
 
         /// <summary>
@@ -388,26 +388,26 @@ namespace LannoRex.Api.WinForms
         [LocalizedDescription("Description_ReadyToApplyCustomText")]
         public string ReadyToApplyCustomText
         {
-            get => this.designerData.ReadyToApplyCustomText!;
+            get => this.statusButton.ReadyToApplyCustomText!;
             set
             {
-                this.designerData.ReadyToApplyCustomText = value;
+                this.statusButton.ReadyToApplyCustomText = value;
                 this.ResizeControl();
                 this.UpdateDisplayToolTip();
                 this.Invalidate();
-                this.designer.Refresh();
+                this.formHost.Refresh();
             }
         }
 
-        private bool ShouldSerializeReadyToApplyCustomText() => !string.IsNullOrEmpty(this.designerData.ReadyToApplyCustomText);
+        private bool ShouldSerializeReadyToApplyCustomText() => !string.IsNullOrEmpty(this.statusButton.ReadyToApplyCustomText);
 
         private void ResetReadyToApplyCustomText()
         {
-            this.designerData.ReadyToApplyCustomText = null!;
+            this.statusButton.ReadyToApplyCustomText = null!;
             this.ResizeControl();
             this.UpdateDisplayToolTip();
             this.Invalidate();
-            this.designer.Refresh();
+            this.formHost.Refresh();
         }
 
         /// <summary>
@@ -420,26 +420,26 @@ namespace LannoRex.Api.WinForms
         [LocalizedDescription("Description_NoUpdateCustomText")]
         public string NoUpdateCustomText
         {
-            get => this.designerData.NoUpdateCustomText!;
+            get => this.statusButton.NoUpdateCustomText!;
             set
             {
-                this.designerData.NoUpdateCustomText = value;
+                this.statusButton.NoUpdateCustomText = value;
                 this.ResizeControl();
                 this.UpdateDisplayToolTip();
                 this.Invalidate();
-                this.designer.Refresh();
+                this.formHost.Refresh();
             }
         }
 
-        private bool ShouldSerializeNoUpdateCustomText() => !string.IsNullOrEmpty(this.designerData.NoUpdateCustomText);
+        private bool ShouldSerializeNoUpdateCustomText() => !string.IsNullOrEmpty(this.statusButton.NoUpdateCustomText);
 
         private void ResetNoUpdateCustomText()
         {
-            this.designerData.NoUpdateCustomText = null!;
+            this.statusButton.NoUpdateCustomText = null!;
             this.ResizeControl();
             this.UpdateDisplayToolTip();
             this.Invalidate();
-            this.designer.Refresh();
+            this.formHost.Refresh();
         }
 
         /// <summary>
@@ -560,8 +560,8 @@ namespace LannoRex.Api.WinForms
         [DefaultValue(true)]
         public bool ShowUpdateSummary
         {
-            get => this.designer.ExpandedLayout;
-            set => this.designer.ExpandedLayout = value;
+            get => this.formHost.ExpandedLayout;
+            set => this.formHost.ExpandedLayout = value;
         }
 
         /// <summary>
@@ -598,10 +598,10 @@ namespace LannoRex.Api.WinForms
         [DefaultValue(typeof(Color), "ActiveBorder")]
         public Color BorderColor
         {
-            get => this.designerData.BorderColor;
+            get => this.statusButton.BorderColor;
             set
             {
-                this.designerData.BorderColor = value;
+                this.statusButton.BorderColor = value;
                 this.Invalidate();
             }
         }
@@ -618,12 +618,12 @@ namespace LannoRex.Api.WinForms
         [DefaultValue(typeof(ControllerDisplayMode), "ImageAndLongText")]
         public ControllerDisplayMode DisplayMode
         {
-            get => this.designerData.DisplayMode;
+            get => this.statusButton.DisplayMode;
             set
             {
                 if (value is < ControllerDisplayMode.None or > ControllerDisplayMode.ImageAndLongText)
                     throw new InvalidEnumArgumentException("value", (int)value, typeof(ControllerDisplayMode));
-                this.designerData.DisplayMode = value;
+                this.statusButton.DisplayMode = value;
                 this.ResizeControl();
                 this.Invalidate();
             }
@@ -640,10 +640,10 @@ namespace LannoRex.Api.WinForms
         [DefaultValue(null)]
         public UpdateController? UpdateController
         {
-            get => this.updateTarget.Controller;
+            get => this.viewModel.Controller;
             set
             {
-                this.updateTarget.Controller = value;
+                this.viewModel.Controller = value;
                 this.EnterRecheckMode();
             }
         }
@@ -807,7 +807,7 @@ namespace LannoRex.Api.WinForms
 
         protected override void OnPaddingChanged(EventArgs e)
         {
-            this.designerData.ContentPadding = this.Padding;
+            this.statusButton.ContentPadding = this.Padding;
             this.ResizeControl();
             this.Invalidate();
             base.OnPaddingChanged(e);
@@ -832,8 +832,8 @@ namespace LannoRex.Api.WinForms
         public override Size GetPreferredSize(Size proposedSize)
         {
             using var g = Graphics.FromHwnd(IntPtr.Zero);
-            this.designerData.TextFont = this.Font;
-            var preferredSize = this.designerData.MeasurePreferredSize(g, this.IsRightToLeftForMe());
+            this.statusButton.TextFont = this.Font;
+            var preferredSize = this.statusButton.MeasurePreferredSize(g, this.IsRightToLeftForMe());
             return preferredSize;
         }
 
@@ -854,22 +854,22 @@ namespace LannoRex.Api.WinForms
         private string GetDescriptionText()
         {
             var str = string.IsNullOrEmpty(applicationName)
-                          ? designerData.GetStatusText(this.updateTarget, false)
-                          : this.applicationName + Environment.NewLine + designerData.GetStatusText(this.updateTarget, false);
+                          ? statusButton.GetStatusText(this.viewModel, false)
+                          : this.applicationName + Environment.NewLine + statusButton.GetStatusText(this.viewModel, false);
 
-            if (this.updateTarget.LastError != null)
+            if (this.viewModel.LastError != null)
                 str = str + Environment.NewLine + Resources.ctx;
 
             string strHint = null!;
             if (this.clickAction == UpdateControlClickAction.Update)
             {
-                if (this.updateTarget.Controller is { IsBusy: false })
+                if (this.viewModel.Controller is { IsBusy: false })
                 {
-                    if (this.updateTarget.State == UpdateState2.Idle)
+                    if (this.viewModel.State == UpdateState2.Idle)
                         strHint = Resources.dbt;
-                    else if (this.updateTarget.State == UpdateState2.ReadyToApply)
+                    else if (this.viewModel.State == UpdateState2.ReadyToApply)
                         strHint = Resources.dbr;
-                    else if (this.updateTarget.LastError != null)
+                    else if (this.viewModel.LastError != null)
                         strHint = Resources.dbt;
                 }
             }
@@ -890,11 +890,11 @@ namespace LannoRex.Api.WinForms
         /// </param>
         protected override void OnPaint(PaintEventArgs e)
         {
-            this.designerData.BackColor = this.BackColor;
-            this.designerData.ForeColor = this.ForeColor;
-            this.designerData.TextFont = this.Font;
+            this.statusButton.BackColor = this.BackColor;
+            this.statusButton.ForeColor = this.ForeColor;
+            this.statusButton.TextFont = this.Font;
 
-            this.carousel.CurrentFrames = this.designerData.GetModernImage(this.updateTarget);
+            this.carousel.CurrentFrames = this.statusButton.GetModernImage(this.viewModel);
             if (this.fadeOutStart.HasValue)
             {
                 var opacity = (DateTime.Now - this.fadeOutStart.Value).TotalMilliseconds;
@@ -906,7 +906,7 @@ namespace LannoRex.Api.WinForms
                     using (var g = Graphics.FromImage(bitmap))
                     {
                         g.Clear(this.BackColor);
-                        this.designerData.DrawItem(this.updateTarget, g, this.carousel, new Rectangle(0, 0, this.ClientRectangle.Width, this.ClientRectangle.Height), this.Enabled, this.Focused, this.mouseDown || this.isKeyDown, this.isMouseOverControl, this.IsRightToLeftForMe());
+                        this.statusButton.DrawItem(this.viewModel, g, this.carousel, new Rectangle(0, 0, this.ClientRectangle.Width, this.ClientRectangle.Height), this.Enabled, this.Focused, this.mouseDown || this.isKeyDown, this.isMouseOverControl, this.IsRightToLeftForMe());
                     }
 
                     using (var bgBrush = new SolidBrush(this.BackColor))
@@ -919,7 +919,7 @@ namespace LannoRex.Api.WinForms
                 }
             }
             else
-                this.designerData.DrawItem(this.updateTarget, e.Graphics, this.carousel, this.ClientRectangle, this.Enabled, this.Focused, this.mouseDown || this.isKeyDown, this.isMouseOverControl, this.IsRightToLeftForMe());
+                this.statusButton.DrawItem(this.viewModel, e.Graphics, this.carousel, this.ClientRectangle, this.Enabled, this.Focused, this.mouseDown || this.isKeyDown, this.isMouseOverControl, this.IsRightToLeftForMe());
 
             base.OnPaint(e);
         }
@@ -979,7 +979,7 @@ namespace LannoRex.Api.WinForms
                 this.UpdateController != null &&
                 this.UpdateController.CurrentUpdate == null &&
                 this.UpdateController.ControllerState == DisplayStyle.Idle &&
-                this.updateTarget.State == UpdateState2.NoUpdateAvailable &&
+                this.viewModel.State == UpdateState2.NoUpdateAvailable &&
                 this.recheckTimer != null)
             {
                 this.recheckTimer.Start();
@@ -1032,7 +1032,7 @@ namespace LannoRex.Api.WinForms
             if (recheckTimer.Tag != this.recheckObject)
                 return;
 
-            if (this.updateTarget.State == UpdateState2.NoUpdateAvailable || this.updateTarget.State == UpdateState2.Idle)
+            if (this.viewModel.State == UpdateState2.NoUpdateAvailable || this.viewModel.State == UpdateState2.Idle)
                 ((IUpdateApplication)this).StartCheck();
         }
 
@@ -1052,9 +1052,9 @@ namespace LannoRex.Api.WinForms
             if (this.autoHideTimer == null)
                 return;
 
-            var status = this.updateTarget.State;
+            var status = this.viewModel.State;
             if (status != UpdateState2.Checking && status != UpdateState2.Downloading &&
-                this.updateTarget.LastError == null && !DesignModeDetector.IsInDesignMode(this))
+                this.viewModel.LastError == null && !DesignModeDetector.IsInDesignMode(this))
                 this.autoHideTimer.Start();
         }
 
@@ -1104,7 +1104,7 @@ namespace LannoRex.Api.WinForms
 
         private void OnFadeOutTimerTick(object? sender, EventArgs e)
         {
-            if (this.fadeOutStart.HasValue && this.Visible && !this.designer.IsVisible && !this.isMouseOverControl)
+            if (this.fadeOutStart.HasValue && this.Visible && !this.formHost.IsVisible && !this.isMouseOverControl)
             {
                 var intSeconds = (DateTime.Now - this.fadeOutStart.Value).TotalMilliseconds;
                 if (intSeconds < FadeSpeed)
@@ -1143,13 +1143,13 @@ namespace LannoRex.Api.WinForms
 
                 if (this.clickAction == UpdateControlClickAction.Update)
                 {
-                    if (this.updateTarget.Controller is { IsBusy: false })
+                    if (this.viewModel.Controller is { IsBusy: false })
                     {
-                        if (this.updateTarget.State == UpdateState2.Idle)
+                        if (this.viewModel.State == UpdateState2.Idle)
                             ((IUpdateApplication)this).StartCheck();
-                        else if (this.updateTarget.State == UpdateState2.ReadyToApply)
+                        else if (this.viewModel.State == UpdateState2.ReadyToApply)
                             ((IUpdateApplication)this).ApplyUpdate();
-                        else if (this.updateTarget.LastError != null)
+                        else if (this.viewModel.LastError != null)
                             ((IUpdateApplication)this).StartCheck();
                     }
                 }
@@ -1193,15 +1193,15 @@ namespace LannoRex.Api.WinForms
 
         void IUpdateApplication.ShowDetails()
         {
-            if (!this.designer.IsVisible)
-                this.designer.ShowAt(this.FindForm(), this.RectangleToScreen(this.ClientRectangle));
+            if (!this.formHost.IsVisible)
+                this.formHost.ShowAt(this.FindForm(), this.RectangleToScreen(this.ClientRectangle));
         }
 
         void IUpdateApplication.StartCheck()
         {
             var controller = this.UpdateController;
             if (controller != null && controller.ControllerState == DisplayStyle.Idle && !controller.IsDisposed)
-                this.updateTarget.StartCheck();
+                this.viewModel.StartCheck();
         }
 
         void IUpdateApplication.Cancel()

@@ -18,9 +18,9 @@ namespace LannoRex.Api.WinForms
 
         private const int MillisecondsPerMinute = 60000;
 
-        private UpdateViewModel userInterface;
-        private StatusButton visualAppearance;
-        private FormHost visualBehavior;
+        private UpdateViewModel viewModel;
+        private StatusButton statusButton;
+        private FormHost formHost;
         private UpdateContextMenu2 contextMenu;
         private System.Windows.Forms.NotifyIcon iconNotifyArea;
         private LannoRex.Api.Wpf.UpdateControlClickAction clickAction;
@@ -31,7 +31,7 @@ namespace LannoRex.Api.WinForms
         private bool visible;
         private bool hideWhenUpToDate;
         private ApplyUpdateOptions applyUpdateOptions;
-        private IDictionary appInstanceInfo;
+        private IDictionary initialSharedProperties;
         private string applicationName;
 
         private bool isInitializing;
@@ -52,10 +52,10 @@ namespace LannoRex.Api.WinForms
         {
             this.applicationName = string.Empty;
 
-            this.userInterface = new UpdateViewModel();
-            this.visualAppearance = new StatusButton();
-            this.visualBehavior = new FormHost(this.userInterface, this.visualAppearance, this);
-            this.contextMenu = new UpdateContextMenu2(this.userInterface, this);
+            this.viewModel = new UpdateViewModel();
+            this.statusButton = new StatusButton();
+            this.formHost = new FormHost(this.viewModel, this.statusButton, this);
+            this.contextMenu = new UpdateContextMenu2(this.viewModel, this);
 
             this.iconNotifyArea = new System.Windows.Forms.NotifyIcon();
             this.icon = new Carousel<Icon>(this);
@@ -76,7 +76,7 @@ namespace LannoRex.Api.WinForms
             this.UpdateNotifyAreaIconAppearance();
 
             this.Visible = true; // apply 'Visible'
-            this.userInterface.PropertyChanged += this.HandleUserInterfacePropertyChanged;
+            this.viewModel.PropertyChanged += this.HandleViewModelPropertyChanged;
         }
 
         #endregion // Constructors
@@ -89,8 +89,8 @@ namespace LannoRex.Api.WinForms
             {
                 // Dispose managed resources
 
-                this.userInterface.PropertyChanged -= this.HandleUserInterfacePropertyChanged;
-                this.visualBehavior.Dispose();
+                this.viewModel.PropertyChanged -= this.HandleViewModelPropertyChanged;
+                this.formHost.Dispose();
                 this.icon.Dispose();
                 this.contextMenu.Dispose();
                 this.iconNotifyArea.Dispose();
@@ -105,18 +105,18 @@ namespace LannoRex.Api.WinForms
 
         #region Event handlers
 
-        private void HandleUserInterfacePropertyChanged(object sender, PropertyChangedEventArgs e)
+        private void HandleViewModelPropertyChanged(object sender, PropertyChangedEventArgs e)
         {
             this.UpdateNotifyAreaIconAppearance();
 
             if (e.PropertyName == "UpdateState")
             {
-                if (this.userInterface.LastError == null && this.userInterface.State == UpdateState2.ReadyToApply)
+                if (this.viewModel.LastError == null && this.viewModel.State == UpdateState2.ReadyToApply)
                     this.OnWasUpdated();
-                else if (this.userInterface.CanApplyUpdate())
+                else if (this.viewModel.CanApplyUpdate())
                 {
-                    if (this.visualBehavior.IsVisible)
-                        this.visualBehavior.Close();
+                    if (this.formHost.IsVisible)
+                        this.formHost.Close();
                     this.iconNotifyArea.Visible = false;
                 }
                 else
@@ -139,7 +139,7 @@ namespace LannoRex.Api.WinForms
         private void UpdateNotifyAreaIconAppearance()
         {
             this.UpdateToolTip();
-            this.icon.CurrentFrames = this.visualAppearance.GetClassicIcon(this.userInterface);
+            this.icon.CurrentFrames = this.statusButton.GetClassicIcon(this.viewModel);
             this.iconNotifyArea.Icon = this.icon.CurrentFrame;
             this.UpdateIconVisibility();
         }
@@ -153,7 +153,7 @@ namespace LannoRex.Api.WinForms
         {
             bool canShowBalloonNotification = 
                 this.ShowBalloonNotifications
-                && !this.visualBehavior.IsVisible;
+                && !this.formHost.IsVisible;
 
             if (canShowBalloonNotification)
             {
@@ -200,41 +200,41 @@ namespace LannoRex.Api.WinForms
                 primaryText =
                     this.applicationName
                     + Environment.NewLine
-                    + this.visualAppearance.GetStatusText(this.userInterface, false);
+                    + this.statusButton.GetStatusText(this.viewModel, false);
             }
             else 
             {
-                primaryText = this.visualAppearance.GetStatusText(this.userInterface, false);
+                primaryText = this.statusButton.GetStatusText(this.viewModel, false);
             }
 
-            if (this.userInterface.LastError != null)
+            if (this.viewModel.LastError != null)
                 primaryText += Environment.NewLine + Properties.Resources.UpdateNotifyIconDisplay_UpdateAvailable;
 
             if (primaryText.Length > 64 /* NotifyIcon.Text */)
             {
                 if (!String.IsNullOrEmpty(this.applicationName))
-                    primaryText = this.applicationName + Environment.NewLine + this.visualAppearance.GetAltStatusText(this.userInterface, false);
+                    primaryText = this.applicationName + Environment.NewLine + this.statusButton.GetAltStatusText(this.viewModel, false);
                 else
-                    primaryText = this.visualAppearance.GetAltStatusText(this.userInterface, false);
+                    primaryText = this.statusButton.GetAltStatusText(this.viewModel, false);
 
-                if (this.userInterface.LastError != null)
+                if (this.viewModel.LastError != null)
                     primaryText += Environment.NewLine + Properties.Resources.UpdateNotifyIconDisplay_Available;
 
                 if (primaryText.Length > 64 /* NotifyIcon.Text */)
                 {
-                    primaryText = this.visualAppearance.GetStatusText(this.userInterface, true);
+                    primaryText = this.statusButton.GetStatusText(this.viewModel, true);
 
                     if (primaryText.Length > 64 /* NotifyIcon.Text */)
                     {
-                        primaryText = this.visualAppearance.GetAltStatusText(this.userInterface, true);
+                        primaryText = this.statusButton.GetAltStatusText(this.viewModel, true);
 
                         if (primaryText.Length > 64 /* NotifyIcon.Text */)
                         {
-                            primaryText = StatusButton.BuildStatusText(this.userInterface, true, null, null);
+                            primaryText = StatusButton.BuildStatusText(this.viewModel, true, null, null);
 
                             if (primaryText.Length > 64 /* NotifyIcon.Text */)
                             {
-                                primaryText = StatusButton.BuildAltStatusText(this.userInterface, true, null, null);
+                                primaryText = StatusButton.BuildAltStatusText(this.viewModel, true, null, null);
 
                                 if (primaryText.Length > 64 /* NotifyIcon.Text */)
                                     primaryText = string.Empty;
@@ -318,22 +318,22 @@ namespace LannoRex.Api.WinForms
         {
             get
             {
-                return this.visualBehavior.SummaryText;
+                return this.formHost.SummaryText;
             }
             set
             {
-                this.visualBehavior.SummaryText = value;
+                this.formHost.SummaryText = value;
             }
         }
 
         private bool ShouldSerializeSummaryCustomText()
         {
-            return !String.IsNullOrEmpty(this.visualBehavior.SummaryText);
+            return !String.IsNullOrEmpty(this.formHost.SummaryText);
         }
 
         private void ResetSummaryCustomText()
         {
-            this.visualBehavior.SummaryText = null;
+            this.formHost.SummaryText = null;
         }
 
         [LocalizedCategory("Category_Appearance")]
@@ -342,22 +342,22 @@ namespace LannoRex.Api.WinForms
         {
             get
             {
-                return this.visualBehavior.SummaryHtml;
+                return this.formHost.SummaryHtml;
             }
             set
             {
-                this.visualBehavior.SummaryHtml = value;
+                this.formHost.SummaryHtml = value;
             }
         }
 
         private bool ShouldSerializeSummaryCustomHtml()
         {
-            return !String.IsNullOrEmpty(this.visualBehavior.SummaryHtml);
+            return !String.IsNullOrEmpty(this.formHost.SummaryHtml);
         }
 
         private void ResetSummaryCustomHtml()
         {
-            this.visualBehavior.SummaryHtml = null;
+            this.formHost.SummaryHtml = null;
         }
 
         [LocalizedCategory("Category_Appearance")]
@@ -366,23 +366,23 @@ namespace LannoRex.Api.WinForms
         {
             get
             {
-                return this.visualAppearance.ReadyToApplyIconFrames.GetFrame(0);
+                return this.statusButton.ReadyToApplyIconFrames.GetFrame(0);
             }
             set
             {
-                this.visualAppearance.ReadyToApplyIcon = value;
+                this.statusButton.ReadyToApplyIcon = value;
                 this.UpdateNotifyAreaIconAppearance();
             }
         }
 
         private bool ShouldSerializeReadyToApplyIcon()
         {
-            return this.visualAppearance.ReadyToApplyIcon != null;
+            return this.statusButton.ReadyToApplyIcon != null;
         }
 
         private void ResetReadyToApplyIcon()
         {
-            this.visualAppearance.ReadyToApplyIcon = null;
+            this.statusButton.ReadyToApplyIcon = null;
             this.UpdateNotifyAreaIconAppearance();
         }
 
@@ -392,23 +392,23 @@ namespace LannoRex.Api.WinForms
         {
             get
             {
-                return this.visualAppearance.NoUpdateIconFrames.GetFrame(0);
+                return this.statusButton.NoUpdateIconFrames.GetFrame(0);
             }
             set
             {
-                this.visualAppearance.NoUpdateIcon = value;
+                this.statusButton.NoUpdateIcon = value;
                 this.UpdateNotifyAreaIconAppearance();
             }
         }
 
         private bool ShouldSerializeNoUpdateIcon()
         {
-            return this.visualAppearance.NoUpdateIcon != null;
+            return this.statusButton.NoUpdateIcon != null;
         }
 
         private void ResetNoUpdateIcon()
         {
-            this.visualAppearance.NoUpdateIcon = null;
+            this.statusButton.NoUpdateIcon = null;
             this.UpdateNotifyAreaIconAppearance();
         }
 
@@ -418,23 +418,23 @@ namespace LannoRex.Api.WinForms
         {
             get
             {
-                return this.visualAppearance.ReadyToApplyLargeFrames.GetFrame(0);
+                return this.statusButton.ReadyToApplyLargeFrames.GetFrame(0);
             }
             set
             {
-                this.visualAppearance.ReadyToApplyImageLarge = value;
-                this.visualBehavior.Refresh();
+                this.statusButton.ReadyToApplyImageLarge = value;
+                this.formHost.Refresh();
             }
         }
 
         private bool ShouldSerializeReadyToApplyImageLarge()
         {
-            return this.visualAppearance.ReadyToApplyImageLarge != null;
+            return this.statusButton.ReadyToApplyImageLarge != null;
         }
 
         private void ResetReadyToApplyImageLarge()
         {
-            this.visualAppearance.ReadyToApplyImageLarge = null;
+            this.statusButton.ReadyToApplyImageLarge = null;
         }
 
         [LocalizedCategory("Category_Appearance")]
@@ -443,24 +443,24 @@ namespace LannoRex.Api.WinForms
         {
             get
             {
-                return this.visualAppearance.NoUpdateLargeFrames.GetFrame(0);
+                return this.statusButton.NoUpdateLargeFrames.GetFrame(0);
             }
             set
             {
-                this.visualAppearance.NoUpdateImageLarge = value;
-                this.visualBehavior.Refresh();
+                this.statusButton.NoUpdateImageLarge = value;
+                this.formHost.Refresh();
             }
         }
 
         private bool ShouldSerializeNoUpdateImageLarge()
         {
-            return this.visualAppearance.NoUpdateImageLarge != null;
+            return this.statusButton.NoUpdateImageLarge != null;
         }
 
         private void ResetNoUpdateImageLarge()
         {
-            this.visualAppearance.NoUpdateImageLarge = null;
-            this.visualBehavior.Refresh();
+            this.statusButton.NoUpdateImageLarge = null;
+            this.formHost.Refresh();
         }
 
         [LocalizedCategory("Category_Appearance")]
@@ -469,26 +469,26 @@ namespace LannoRex.Api.WinForms
         {
             get
             {
-                return this.visualAppearance.ReadyToApplyCustomText;
+                return this.statusButton.ReadyToApplyCustomText;
             }
             set
             {
-                this.visualAppearance.ReadyToApplyCustomText = value;
+                this.statusButton.ReadyToApplyCustomText = value;
                 this.UpdateNotifyAreaIconAppearance();
-                this.visualBehavior.Refresh();
+                this.formHost.Refresh();
             }
         }
 
         private bool ShouldSerializeReadyToApplyCustomText()
         {
-            return !String.IsNullOrEmpty(this.visualAppearance.ReadyToApplyCustomText);
+            return !String.IsNullOrEmpty(this.statusButton.ReadyToApplyCustomText);
         }
 
         private void ResetReadyToApplyCustomText()
         {
-            this.visualAppearance.ReadyToApplyCustomText = null;
+            this.statusButton.ReadyToApplyCustomText = null;
             this.UpdateNotifyAreaIconAppearance();
-            this.visualBehavior.Refresh();
+            this.formHost.Refresh();
         }
 
         [LocalizedCategory("Category_Appearance")]
@@ -497,26 +497,26 @@ namespace LannoRex.Api.WinForms
         {
             get
             {
-                return this.visualAppearance.NoUpdateCustomText;
+                return this.statusButton.NoUpdateCustomText;
             }
             set
             {
-                this.visualAppearance.NoUpdateCustomText = value;
+                this.statusButton.NoUpdateCustomText = value;
                 this.UpdateNotifyAreaIconAppearance();
-                this.visualBehavior.Refresh();
+                this.formHost.Refresh();
             }
         }
 
         private bool ShouldSerializeNoUpdateCustomText()
         {
-            return !String.IsNullOrEmpty(this.visualAppearance.NoUpdateCustomText);
+            return !String.IsNullOrEmpty(this.statusButton.NoUpdateCustomText);
         }
 
         private void ResetNoUpdateCustomText()
         {
-            this.visualAppearance.NoUpdateCustomText = null;
+            this.statusButton.NoUpdateCustomText = null;
             this.UpdateNotifyAreaIconAppearance();
-            this.visualBehavior.Refresh();
+            this.formHost.Refresh();
         }
 
         [LocalizedCategory("Category_Behavior")]
@@ -590,11 +590,11 @@ namespace LannoRex.Api.WinForms
         {
             get
             {
-                return this.visualBehavior.ExpandedLayout;
+                return this.formHost.ExpandedLayout;
             }
             set
             {
-                this.visualBehavior.ExpandedLayout = value;
+                this.formHost.ExpandedLayout = value;
             }
         }
 
@@ -642,11 +642,11 @@ namespace LannoRex.Api.WinForms
         {
             get
             {
-                return this.userInterface.Controller;
+                return this.viewModel.Controller;
             }
             set
             {
-                this.userInterface.Controller = value;
+                this.viewModel.Controller = value;
 
                 this.StartAutoCheck();
             }
@@ -658,9 +658,9 @@ namespace LannoRex.Api.WinForms
         {
             get
             {
-                if (this.appInstanceInfo == null)
-                    this.appInstanceInfo = new Hashtable();
-                return this.appInstanceInfo;
+                if (this.initialSharedProperties == null)
+                    this.initialSharedProperties = new Hashtable();
+                return this.initialSharedProperties;
             }
         }
 
@@ -760,14 +760,14 @@ namespace LannoRex.Api.WinForms
                 return;
 
             bool isHideByDefault =
-                this.userInterface.State == UpdateState2.TerminatingInstance
-                && this.userInterface.Controller != null
-                && (this.userInterface.Controller.ApplyOptions & LannoRex.Api.ApplyUpdateOptions.NoShutdown) == 0;
+                this.viewModel.State == UpdateState2.TerminatingInstance
+                && this.viewModel.Controller != null
+                && (this.viewModel.Controller.ApplyOptions & LannoRex.Api.ApplyUpdateOptions.NoShutdown) == 0;
 
             this.iconNotifyArea.Visible =
                 !isHideByDefault
                 && this.visible
-                && (!this.hideWhenUpToDate || this.userInterface.State != UpdateState2.NoUpdateAvailable);
+                && (!this.hideWhenUpToDate || this.viewModel.State != UpdateState2.NoUpdateAvailable);
         }
 
         private void StartAutoCheck()
@@ -796,7 +796,7 @@ namespace LannoRex.Api.WinForms
             if (!this.isInitializing
                 && !DesignModeDetector.IsInDesignMode(this)
                 && this.autoStart
-                && this.UpdateController != null && this.UpdateController.CurrentUpdate == null && this.UpdateController.ControllerState == DisplayStyle.Idle && this.userInterface.State == UpdateState2.NoUpdateAvailable && this.autoStart
+                && this.UpdateController != null && this.UpdateController.CurrentUpdate == null && this.UpdateController.ControllerState == DisplayStyle.Idle && this.viewModel.State == UpdateState2.NoUpdateAvailable && this.autoStart
                 && this.recheckTimer != null)
             {
                 this.recheckTimer.Start();
@@ -834,8 +834,8 @@ namespace LannoRex.Api.WinForms
             System.Windows.Forms.Timer t = (System.Windows.Forms.Timer)sender;
             if (t.Tag == this.recheckTimerCookie)
             {
-                if (this.userInterface.State ==  UpdateState2.NoUpdateAvailable
-                    || this.userInterface.State == UpdateState2.Idle)
+                if (this.viewModel.State ==  UpdateState2.NoUpdateAvailable
+                    || this.viewModel.State == UpdateState2.Idle)
                     ((IUpdateApplication)this).StartCheck();
             }
         }
@@ -857,20 +857,20 @@ namespace LannoRex.Api.WinForms
 
             if (this.clickAction == Wpf.UpdateControlClickAction.Update)
             {
-                if (this.userInterface.Controller != null && !this.userInterface.Controller.IsBusy)
+                if (this.viewModel.Controller != null && !this.viewModel.Controller.IsBusy)
                 {
-                    if (this.userInterface.State == UpdateState2.Idle)
+                    if (this.viewModel.State == UpdateState2.Idle)
                         application.StartCheck();
-                    else if (this.userInterface.State == UpdateState2.ReadyToApply)
+                    else if (this.viewModel.State == UpdateState2.ReadyToApply)
                         application.ApplyUpdate();
-                    else if (this.userInterface.LastError != null)
+                    else if (this.viewModel.LastError != null)
                         application.StartCheck();
                 }
             }
             else if (this.clickAction ==  Wpf.UpdateControlClickAction.ShowDetailsForm)
             {
-                if (this.visualBehavior.IsVisible)
-                    this.visualBehavior.Close();
+                if (this.formHost.IsVisible)
+                    this.formHost.Close();
                 else
                     application.ShowDetails();
             }
@@ -957,9 +957,9 @@ namespace LannoRex.Api.WinForms
 
         void IUpdateApplication.ShowDetails()
         {
-            if (!this.visualBehavior.IsVisible)
+            if (!this.formHost.IsVisible)
             {
-                var w = this.visualBehavior;
+                var w = this.formHost;
 
                 w.TopMost = true;
 
@@ -1074,7 +1074,7 @@ namespace LannoRex.Api.WinForms
                 && this.UpdateController.ControllerState == DisplayStyle.Idle
                 && !this.UpdateController.IsDisposed)
             {
-                this.userInterface.StartCheck();
+                this.viewModel.StartCheck();
             }
         }
 
@@ -1097,17 +1097,17 @@ namespace LannoRex.Api.WinForms
                     if (this.iconNotifyArea != null)
                         this.iconNotifyArea.Visible = false;
 
-                IDictionary appInstanceInfoArg = this.appInstanceInfo;
-                if (appInstanceInfoArg != null)
+                IDictionary sharedPropertiesArg = this.initialSharedProperties;
+                if (sharedPropertiesArg != null)
                 {
-                    if (appInstanceInfoArg.Count == 0)
-                        appInstanceInfoArg = null; // no point providing an empty dictionary
+                    if (sharedPropertiesArg.Count == 0)
+                        sharedPropertiesArg = null; // no point providing an empty dictionary
                 }
                 try
                 {
                     this.UpdateController.ApplyUpdateCore(
                         this.applyUpdateOptions,
-                        appInstanceInfoArg,
+                        sharedPropertiesArg,
                         true);
                 }
                 catch (System.InvalidOperationException)
