@@ -126,11 +126,11 @@ internal class HttpDownloader : UpdateDownloader2
         }
         return 0L;
     }
-    private static void AddHeaders(WebRequest ru, System.Net.WebHeaderCollection? headers)
+    private static void AddHeaders(WebRequest request, System.Net.WebHeaderCollection? headers)
     {
         if (headers == null) return;
 
-        HttpWebRequest? http = ru as HttpWebRequest;
+        HttpWebRequest? http = request as HttpWebRequest;
 
         foreach (string key in headers.Keys)
         {
@@ -144,7 +144,7 @@ internal class HttpDownloader : UpdateDownloader2
             }
             else
             {
-                ru.Headers.Add(key, headers[key]);
+                request.Headers.Add(key, headers[key]);
             }
         }
     }

@@ -508,14 +508,14 @@ internal class DesignTimeDescriptionProvider : TypeDescriptionProvider
         private static object syncLock = new object();
         private static Dictionary<string, bool> typeCache = new Dictionary<string, bool>();
 
-        IServiceProvider? dtp;
+        IServiceProvider? site;
         internal DesignTimeTypeDescriptor(ICustomTypeDescriptor parent, IComponent control)
             : base(parent)
         {
             if (control is null)
                 return;
 
-            this.dtp = control.Site;
+            this.site = control.Site;
         }
 
         public override AttributeCollection GetAttributes()
@@ -534,9 +534,9 @@ internal class DesignTimeDescriptionProvider : TypeDescriptionProvider
                         if (!typeCache.ContainsKey(dsa.DesignerTypeName))
                         {
                             ITypeResolutionService? trs = null;
-                            if (this.dtp is not null)
+                            if (this.site is not null)
                             {
-                                trs = this.dtp.GetService(typeof(ITypeResolutionService)) as ITypeResolutionService;
+                                trs = this.site.GetService(typeof(ITypeResolutionService)) as ITypeResolutionService;
                             }
                             else
                             {

@@ -16,13 +16,13 @@ internal class  UpdateDialog  : Form
 		/// </summary>
 		/// <param name="controller">The UpdateController instance that will be associated with this form.</param>
 		/// <param name="level">The ErrorDisplayLevel value representing the error display level for this form.</param>
-		/// <param name="restartLater">The value passed on to the controller when the update check begins.</param>
-		public UpdateDialog(UpdateController controller, ErrorDisplayLevel level, bool restartLater)
+		/// <param name="offlineCheck">The value passed on to the controller when the update check begins.</param>
+		public UpdateDialog(UpdateController controller, ErrorDisplayLevel level, bool offlineCheck)
 		{
 			if(controller == null) throw new ArgumentNullException(ResourceStrings.GetString("",60544));
 			InitializeComponent();
 
-			this.restartLater = restartLater;
+			this.offlineCheck = offlineCheck;
 
 			_currentVersion.Text =
 				_currentVersionLabel.Text =
@@ -54,7 +54,7 @@ internal class  UpdateDialog  : Form
 		protected override void OnShown(EventArgs e)
 		{
 			base.OnShown(e);
-			controller.BeginCheckForUpdate(restartLater);
+			controller.BeginCheckForUpdate(offlineCheck);
 			ApplyVisualStyle();
 		}
 
@@ -124,12 +124,12 @@ internal class  UpdateDialog  : Form
             }
 
             if (!string.IsNullOrEmpty(content))
-                _brandingImageLink.ShowHtml(content);
+                _notesViewer.ShowHtml(content);
             else
-                _brandingImageLink.ShowMessage(title);
+                _notesViewer.ShowMessage(title);
 
 			
-			int extra_height = _extra_info_panel.Height + _extra_info_panel.Top - _current_version_label.Bottom;
+			int extra_height = _extra_info_panel.Height + _extra_info_panel.Top - _separatorLine.Bottom;
 
             SetBounds(0, Top - extra_height / 2, 0, Height + extra_height, BoundsSpecified.Y | BoundsSpecified.Height);
 
@@ -183,11 +183,11 @@ internal class  UpdateDialog  : Form
             else
             {
                 if (!string.IsNullOrEmpty(content))
-                    _brandingImageLink.ShowHtml(content);
+                    _notesViewer.ShowHtml(content);
                 else
-                    _brandingImageLink.ShowMessage(title);
+                    _notesViewer.ShowMessage(title);
 
-                int extra_height = _extra_info_panel.Height + _extra_info_panel.Top - _current_version_label.Bottom;
+                int extra_height = _extra_info_panel.Height + _extra_info_panel.Top - _separatorLine.Bottom;
 
                 SetBounds(0, Top - extra_height / 2, 0, Height + extra_height, BoundsSpecified.Y | BoundsSpecified.Height);
 
@@ -303,9 +303,9 @@ internal class  UpdateDialog  : Form
 			this.label2 = new System.Windows.Forms.Label();
 			this._errorMessageLabel = new System.Windows.Forms.TextBox();
 			this.label1 = new System.Windows.Forms.Label();
-			this._current_version_label = new System.Windows.Forms.Label();
+			this._separatorLine = new System.Windows.Forms.Label();
 			this._errorDetail_Button = new DetailsToggle();
-			this._brandingImageLink = new HtmlViewerControl();
+			this._notesViewer = new HtmlViewerControl();
 			this._header_panel.SuspendLayout();
 			this._changePanel.SuspendLayout();
 			this._extra_info_panel.SuspendLayout();
@@ -405,7 +405,7 @@ internal class  UpdateDialog  : Form
 			// 
 			// _extra_info_panel
 			// 
-			this._extra_info_panel.Controls.Add(this._brandingImageLink);
+			this._extra_info_panel.Controls.Add(this._notesViewer);
 			resources.ApplyResources(this._extra_info_panel, "_extra_info_panel");
 			this._extra_info_panel.Name = "_extra_info_panel";
 			// 
@@ -436,11 +436,11 @@ internal class  UpdateDialog  : Form
 			resources.ApplyResources(this.label1, "label1");
 			this.label1.Name = "label1";
 			// 
-			// _current_version_label
+			// _separatorLine
 			// 
-			this._current_version_label.BackColor = System.Drawing.SystemColors.ControlLight;
-			resources.ApplyResources(this._current_version_label, "_current_version_label");
-			this._current_version_label.Name = "_current_version_label";
+			this._separatorLine.BackColor = System.Drawing.SystemColors.ControlLight;
+			resources.ApplyResources(this._separatorLine, "_current_version_label");
+			this._separatorLine.Name = "_current_version_label";
 			// 
 			// _errorDetail_Button
 			// 
@@ -448,17 +448,17 @@ internal class  UpdateDialog  : Form
 			this._errorDetail_Button.Name = "_errorDetail_Button";
 			this._errorDetail_Button.ExpandedChanged += new System.EventHandler(this.HandleShowErrorDetail);
 			// 
-			// _brandingImageLink
+			// _notesViewer
 			// 
-			resources.ApplyResources(this._brandingImageLink, "_brandingImageLink");
-			this._brandingImageLink.Name = "_brandingImageLink";
+			resources.ApplyResources(this._notesViewer, "_brandingImageLink");
+			this._notesViewer.Name = "_brandingImageLink";
 			// 
 			// UpdateDialog
 			// 
 			resources.ApplyResources(this, "$this");
 			this.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Dpi;
 			this.Controls.Add(this._errorDetail_Button);
-			this.Controls.Add(this._current_version_label);
+			this.Controls.Add(this._separatorLine);
 			this.Controls.Add(this._header_panel);
 			this.Controls.Add(this._updateButton);
 			this.Controls.Add(this._cancelButton);
@@ -485,14 +485,14 @@ internal class  UpdateDialog  : Form
 		#region Private Fields
 		UpdateController controller;
 		ErrorDisplayLevel level;
-		bool restartLater;
+		bool offlineCheck;
 		bool cancelled = false;
 		Label _currentVersionLabel;
 		Label _dateLabel;
 		Label _dateTitleLabel;
 		Label _extra_info_label;
-		Label _current_version_label;
-		HtmlViewerControl _brandingImageLink;
+		Label _separatorLine;
+		HtmlViewerControl _notesViewer;
 		Panel _extra_info_panel;
 		Label _headerLabel;
 		Label _headerSecondLabel;

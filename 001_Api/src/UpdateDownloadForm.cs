@@ -42,7 +42,7 @@ internal class UpdateDownloadForm : Form
 
     private System.ComponentModel.IContainer components = null;
 
-    public UpdateDownloadForm(UpdateController uc, ErrorDisplayLevel mel)
+    public UpdateDownloadForm(UpdateController uc, ErrorDisplayLevel errorDisplayLevel)
     {
         if (uc == null)
         {
@@ -53,7 +53,7 @@ internal class UpdateDownloadForm : Form
         this.CancelButton = buttonCancel;
         this.labelDownloadProgress.Text = string.Empty;
         this.UpdateController = uc;
-        this.ErrorDisplayLevel = mel;
+        this.ErrorDisplayLevel = errorDisplayLevel;
         this.UpdateController.DownloadProgressInternal += UpdateController_DownloadUpdateProgressChanged;
         this.UpdateController.DownloadUpdateCompletedInternal += UpdateController_DownloadUpdateCompleted;
     }

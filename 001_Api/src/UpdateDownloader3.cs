@@ -182,22 +182,22 @@ internal class UpdateDownloader3 : UpdateDownloader2
         var package = addr.Substring(
             addr.LastIndexOf(Path.AltDirectorySeparatorChar.ToString(), StringComparison.OrdinalIgnoreCase) +
             1);
-        var op = UrlProbeCache.GetCachedEntry(path);
-        if (op == null)
+        var urlEntry = UrlProbeCache.GetCachedEntry(path);
+        if (urlEntry == null)
         {
             throw new InvalidOperationException("invalid package provided");
         }
-        var target = new Uri(String.Format(CultureInfo.InvariantCulture, ResourceStrings.GetString("", 58800), op.BaseUrl));
+        var target = new Uri(String.Format(CultureInfo.InvariantCulture, ResourceStrings.GetString("", 58800), urlEntry.BaseUrl));
         var webRequest = (HttpWebRequest)WebRequest.Create(target);
         AddCustomHeaders(webRequest, customWebRequestHeaders);
         webRequest.Headers.Add(@"X-UserAgent", ApplicationId.ToString());
         webRequest.Headers.Add(@"X-ClientAccessKey", package);
-        webRequest.Headers.Add(@"X-ClientAccessToken", op.RelativePath);
-        if (op.Version < new Version(ResourceStrings.GetString("", 62456)))
+        webRequest.Headers.Add(@"X-ClientAccessToken", urlEntry.RelativePath);
+        if (urlEntry.Version < new Version(ResourceStrings.GetString("", 62456)))
         {
             webRequest.Headers.Add(@"X-ClientVersion", this.xUserAgent);
         }
-        else if (op.Version >= new Version(ResourceStrings.GetString("", 62456)))
+        else if (urlEntry.Version >= new Version(ResourceStrings.GetString("", 62456)))
         {
             webRequest.Headers.Add(@"X-ClientVersion", this.userAgent);
             webRequest.Headers.Add(@"X-SessionId", this.xUserAgent);

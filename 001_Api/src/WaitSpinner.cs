@@ -5,8 +5,8 @@ using System.Windows.Forms;
 
 internal class WaitSpinner : Control, IControlInvoker
 {
-    private const int start_Dot = 20;
-    private const float start_Opacity = 0.15F;
+    private const int FrameCount = 20;
+    private const float RingThickness = 0.15F;
     private const float mid_Gradient = 0.5F;
 
     private class SpinnerFrame : IEquatable<SpinnerFrame>
@@ -40,24 +40,24 @@ internal class WaitSpinner : Control, IControlInvoker
         }
     }
 
-    private Carousel<SpinnerFrame> _colorTimer;
+    private Carousel<SpinnerFrame> _frameCarousel;
 
     public WaitSpinner()
     {
-        SpinnerFrame[] dArr;
+        SpinnerFrame[] frames;
 
         SetStyle(ControlStyles.SupportsTransparentBackColor | ControlStyles.AllPaintingInWmPaint | ControlStyles.OptimizedDoubleBuffer, true);
         BackColor = Color.Transparent;
-        dArr = new SpinnerFrame[start_Dot];
-        for (int i = 0; i < start_Dot; i++)
+        frames = new SpinnerFrame[FrameCount];
+        for (int i = 0; i < FrameCount; i++)
         {
-            var v = i / (float)start_Dot;
-            dArr[i] = new SpinnerFrame((float)(360f * v));
+            var v = i / (float)FrameCount;
+            frames[i] = new SpinnerFrame((float)(360f * v));
         }
 
-        _colorTimer = new Carousel<SpinnerFrame>(this);
-        _colorTimer.FrameChanged += ColorTimer_Tick;
-        _colorTimer.CurrentFrames = new FrameSet<SpinnerFrame>(dArr, 50);
+        _frameCarousel = new Carousel<SpinnerFrame>(this);
+        _frameCarousel.FrameChanged += FrameCarousel_FrameChanged;
+        _frameCarousel.CurrentFrames = new FrameSet<SpinnerFrame>(frames, 50);
 
     }
 
@@ -66,12 +66,12 @@ internal class WaitSpinner : Control, IControlInvoker
 
         if (disposing)
         {
-            _colorTimer.Dispose();
+            _frameCarousel.Dispose();
         }
         base.Dispose(disposing);
     }
 
-    private void ColorTimer_Tick(object? sender, FrameChangedArgs<SpinnerFrame> e)
+    private void FrameCarousel_FrameChanged(object? sender, FrameChangedArgs<SpinnerFrame> e)
     {
         Invalidate();
     }
@@ -105,18 +105,18 @@ internal class WaitSpinner : Control, IControlInvoker
             gp.AddEllipse(r);
 
             using GraphicsPath gp1 = new GraphicsPath();
-            gp.AddEllipse(r.X + (r.Width * start_Opacity),
-            r.Y + (r.Height * start_Opacity),
-            r.Width - (r.Width * start_Opacity * 2),
-            r.Height - (r.Height * start_Opacity * 2));
+            gp.AddEllipse(r.X + (r.Width * RingThickness),
+            r.Y + (r.Height * RingThickness),
+            r.Width - (r.Width * RingThickness * 2),
+            r.Height - (r.Height * RingThickness * 2));
             pe.Graphics.SetClip(gp, CombineMode.Replace);
             pe.Graphics.SetClip(gp1, CombineMode.Exclude);
 
             pe.Graphics.TranslateTransform(xx, yy);
-            if (_colorTimer.CurrentFrame != null)
+            if (_frameCarousel.CurrentFrame != null)
             {
 
-                pe.Graphics.RotateTransform(_colorTimer.CurrentFrame.Angle, MatrixOrder.Prepend);
+                pe.Graphics.RotateTransform(_frameCarousel.CurrentFrame.Angle, MatrixOrder.Prepend);
 
             }
 

@@ -11,15 +11,15 @@ namespace LannoRex.Api
 #pragma warning disable CS1591 // Kein XML-Kommentar für öffentlich sichtbaren Typ oder Element.
 	internal class ValueEventArgs : EventArgs
 	{
-		private int _val;
+		private int _value;
 
-		public ValueEventArgs(int val)
+		public ValueEventArgs(int value)
 		{
-			_val = (int)val;
+			_value = (int)value;
 		}
 		public int Value
 		{
-			get { return _val; }
+			get { return _value; }
 		}
 	}
 	internal class ApplyUpdateOptionsPanel : UserControl
@@ -338,13 +338,13 @@ namespace LannoRex.Api
 			IWindowsFormsEditorService editorService = (IWindowsFormsEditorService)provider.GetService(typeof(IWindowsFormsEditorService));
 			if (editorService != null)
 			{
-				bool b = false;
+				bool useHostAssemblyVersion = false;
 				if (context != null)
 				{
 					if (context.Instance is UpdateController controller)
-						b = controller.UseHostAssemblyVersion;
+						useHostAssemblyVersion = controller.UseHostAssemblyVersion;
 				}
-				var control = new VersionInputControl((System.Version)value, b);
+				var control = new VersionInputControl((System.Version)value, useHostAssemblyVersion);
 				editorService.DropDownControl(control);
 				return control.CurrentVersion;
 			}

@@ -25,7 +25,7 @@ public class LastUpdate
 
 		string subKeyName = string.Format(CultureInfo.InvariantCulture, ResourceStrings.GetString("aye", 63222), applicationId);
 
-		var cfuTime = DateTime.MinValue;
+		var machineCompletedTime = DateTime.MinValue;
 		try
 		{
 			using (var key = RegistryKeyWrapper.LocalMachine.OpenSubKey(subKeyName, false))
@@ -36,7 +36,7 @@ public class LastUpdate
 					{
 						string valueString = key.GetValue(ResourceStrings.GetString("cpai", 59436), null, RegistryValueOptions.DoNotExpandEnvironmentNames) as string;
 						if (!string.IsNullOrEmpty(valueString))
-							cfuTime = XmlConvert.ToDateTime(valueString, XmlDateTimeSerializationMode.Utc);
+							machineCompletedTime = XmlConvert.ToDateTime(valueString, XmlDateTimeSerializationMode.Utc);
 					}
 					catch (SecurityException) { }
 					catch (IOException) { }
@@ -50,7 +50,7 @@ public class LastUpdate
 		catch (SecurityException) { }
 		catch (UnauthorizedAccessException) { }
 
-		var cuTime = DateTime.MinValue;
+		var userCompletedTime = DateTime.MinValue;
 		try
 		{
 			using (RegistryKey key = Registry.CurrentUser.OpenSubKey(subKeyName))
@@ -61,7 +61,7 @@ public class LastUpdate
 					{
 						string valueString = key.GetValue(ResourceStrings.GetString("cpai", 59436), null, RegistryValueOptions.DoNotExpandEnvironmentNames) as string;
 						if (!string.IsNullOrEmpty(valueString))
-							cuTime = XmlConvert.ToDateTime(valueString, XmlDateTimeSerializationMode.Utc);
+							userCompletedTime = XmlConvert.ToDateTime(valueString, XmlDateTimeSerializationMode.Utc);
 					}
 					catch (SecurityException) { }
 					catch (IOException) { }
@@ -75,18 +75,18 @@ public class LastUpdate
 		catch (SecurityException) { }
 		catch (UnauthorizedAccessException) { }
 
-		var updater = new LastUpdate(applicationId);
-		if (cuTime >= cfuTime && cuTime > DateTime.MinValue)
+		var lastUpdate = new LastUpdate(applicationId);
+		if (userCompletedTime >= machineCompletedTime && userCompletedTime > DateTime.MinValue)
 		{
-			updater.completedTime = cuTime;
-			updater.ReadDetails(new StoreRoot(Registry.CurrentUser), subKeyName);
-			return updater;
+			lastUpdate.completedTime = userCompletedTime;
+			lastUpdate.ReadDetails(new StoreRoot(Registry.CurrentUser), subKeyName);
+			return lastUpdate;
 		}
-		else if (cfuTime > DateTime.MinValue)
+		else if (machineCompletedTime > DateTime.MinValue)
 		{
-			updater.completedTime = cfuTime;
-			updater.ReadDetails(new StoreRoot(RegistryKeyWrapper.LocalMachine), subKeyName);
-			return updater;
+			lastUpdate.completedTime = machineCompletedTime;
+			lastUpdate.ReadDetails(new StoreRoot(RegistryKeyWrapper.LocalMachine), subKeyName);
+			return lastUpdate;
 		}
 		return null;
 	}

@@ -41,7 +41,7 @@ namespace LannoRex.Api
                     }
                     lastTimestamp = line.Timestamp.Value;
                     int? depth = line.Depth;
-                    if (!line.IsContinuation)
+                    if (!line.IsLegacyFormat)
                     {
                         for (int index = sections.Count; index < depth.Value; index++)
                         {
@@ -253,19 +253,19 @@ namespace LannoRex.Api
             private DateTime? timestamp;
             private int? depth;
             private string text;
-            private bool isContinuation;
+            private bool isLegacyFormat;
             public LogLine(string line, DateTime lastModified)
             {
                 if (line.Length >= 28)
                 {
                     string timestampText = line.Substring(0, 24);
-                    if (DateTime.TryParseExact(timestampText, ResourceStrings.GetString("", 62493), CultureInfo.InvariantCulture, DateTimeStyles.AssumeLocal, out DateTime val))
+                    if (DateTime.TryParseExact(timestampText, ResourceStrings.GetString("", 62493), CultureInfo.InvariantCulture, DateTimeStyles.AssumeLocal, out DateTime parsedTimestamp))
                     {
-                        int num = line.IndexOf(ResourceStrings.GetString("", 61900));
-                        if (num >= 26)
+                        int textMarkerIndex = line.IndexOf(ResourceStrings.GetString("", 61900));
+                        if (textMarkerIndex >= 26)
                         {
                             bool onlySpaces = true;
-                            for (int index = 24; index < num; index++)
+                            for (int index = 24; index < textMarkerIndex; index++)
                             {
                                 if (line[index] != ' ')
                                 {
@@ -275,9 +275,9 @@ namespace LannoRex.Api
                             }
                             if (onlySpaces)
                             {
-                                this.depth = new int?((num - 24) / 2 - 1);
-                                this.timestamp = new DateTime?(val);
-                                this.text = line.Substring(num + 2);
+                                this.depth = new int?((textMarkerIndex - 24) / 2 - 1);
+                                this.timestamp = new DateTime?(parsedTimestamp);
+                                this.text = line.Substring(textMarkerIndex + 2);
                                 return;
                             }
                         }
@@ -289,38 +289,38 @@ namespace LannoRex.Api
                 }
                 this.text = line;
             }
-            public bool IsContinuation => this.isContinuation;
+            public bool IsLegacyFormat => this.isLegacyFormat;
             public bool HasTimestamp => this.timestamp.HasValue && this.depth.HasValue;
             public DateTime? Timestamp => this.timestamp;
             public int? Depth => this.depth;
             public string Text => this.text;
             private bool TryParseLegacy(string str, DateTime lastModified)
             {
-                int num = -1;
-                DateTime? val = null;
-                int num2;
-                while ((num2 = IndexOfOrEnd(str, ' ', num + 1)) != -1)
+                int timestampEnd = -1;
+                DateTime? parsedTime = null;
+                int prefixEnd;
+                while ((prefixEnd = IndexOfOrEnd(str, ' ', timestampEnd + 1)) != -1)
                 {
-                    string val2 = str.Substring(0, num2);
-                    if (DateTime.TryParse(val2, CultureInfo.CurrentCulture, DateTimeStyles.AssumeLocal, out var parsed))
+                    string prefix = str.Substring(0, prefixEnd);
+                    if (DateTime.TryParse(prefix, CultureInfo.CurrentCulture, DateTimeStyles.AssumeLocal, out var parsed))
                     {
-                        val = parsed;
+                        parsedTime = parsed;
                     }
                     else
                     {
                         break;
                     }
-                    num = num2;
+                    timestampEnd = prefixEnd;
                 }
-                if (!val.HasValue)
+                if (!parsedTime.HasValue)
                 {
                     return false;
                 }
-                string val3 = str.Substring(num);
+                string remainder = str.Substring(timestampEnd);
                 int spaces = 0;
-                for (; spaces < val3.Length; spaces++)
+                for (; spaces < remainder.Length; spaces++)
                 {
-                    if (val3[spaces] != ' ')
+                    if (remainder[spaces] != ' ')
                     {
                         break;
                     }
@@ -330,23 +330,23 @@ namespace LannoRex.Api
                     return false;
                 }
                 this.depth = new int?((spaces - 1) / 2);
-                this.timestamp = new DateTime?(new DateTime(lastModified.Date.Ticks + val.Value.TimeOfDay.Ticks));
-                this.text = val3.Substring(spaces);
-                this.isContinuation = true;
+                this.timestamp = new DateTime?(new DateTime(lastModified.Date.Ticks + parsedTime.Value.TimeOfDay.Ticks));
+                this.text = remainder.Substring(spaces);
+                this.isLegacyFormat = true;
                 return true;
             }
-            private static int IndexOfOrEnd(string str, char ch, int sp)
+            private static int IndexOfOrEnd(string str, char ch, int startIndex)
             {
-                if (sp >= str.Length)
+                if (startIndex >= str.Length)
                 {
                     return -1;
                 }
-                int num3 = str.IndexOf(ch, sp);
-                if (num3 == -1)
+                int index = str.IndexOf(ch, startIndex);
+                if (index == -1)
                 {
                     return str.Length;
                 }
-                return num3;
+                return index;
             }
         }
     }

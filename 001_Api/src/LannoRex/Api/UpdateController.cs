@@ -1310,9 +1310,9 @@ namespace LannoRex.Api {
                         }
 
                         if (ex != null) {
-                            using (ErrorDialog emb = new ErrorDialog(message, ex, errorDisplayLevel)) {
-                                prepareDialogBoxOwner(emb, dialogOwner);
-                                emb.ShowDialog(dialogOwner);
+                            using (ErrorDialog errorDialog = new ErrorDialog(message, ex, errorDisplayLevel)) {
+                                prepareDialogBoxOwner(errorDialog, dialogOwner);
+                                errorDialog.ShowDialog(dialogOwner);
                             }
                         }
                     }
