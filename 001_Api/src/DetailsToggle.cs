@@ -188,8 +188,7 @@ internal class DetailsToggle : Control
     {
         base.OnMouseMove(e);
         bool inside = new Rectangle(Point.Empty, base.ClientSize).Contains(e.X, e.Y);
-        bool changed = inside != hot;
-        if (changed)
+        if (inside != hot)
         {
             hot = inside;
             UpdateCurrentBitmap();
@@ -222,15 +221,13 @@ internal class DetailsToggle : Control
     protected override void OnKeyDown(KeyEventArgs e)
     {
         base.OnKeyDown(e);
-        bool isSpace = e.KeyCode == Keys.Space;
-        if (isSpace)
+        if (e.KeyCode == Keys.Space)
         {
             spacePressed = true;
         }
         else
         {
-            bool isNotEnter = e.KeyCode != Keys.Return;
-            if (isNotEnter)
+            if (e.KeyCode != Keys.Return)
             {
                 return;
             }
@@ -242,15 +239,13 @@ internal class DetailsToggle : Control
     protected override void OnKeyUp(KeyEventArgs e)
     {
         base.OnKeyUp(e);
-        bool isSpace = e.KeyCode == Keys.Space;
-        if (isSpace)
+        if (e.KeyCode == Keys.Space)
         {
             spacePressed = false;
         }
         else
         {
-            bool isNotEnter = e.KeyCode != Keys.Return;
-            if (isNotEnter)
+            if (e.KeyCode != Keys.Return)
             {
                 return;
             }
@@ -316,8 +311,7 @@ internal class DetailsToggle : Control
                 }
             }
         }
-        bool unchanged = currentBitmap == bitmap;
-        if (!unchanged)
+        if (currentBitmap != bitmap)
         {
             currentBitmap = bitmap;
             Invalidate();

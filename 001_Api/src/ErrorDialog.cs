@@ -77,8 +77,7 @@ internal class ErrorDialog : Form
         if (detailsToggle.ddt)
         {
             //Calculate the extra Detail height needed before showing
-            int expandedheight = Height + detailsPanel.Height;
-            Height = expandedheight;
+            Height = Height + detailsPanel.Height;
             detailsPanel.Visible = true;
         }
         else

@@ -13,9 +13,7 @@ internal static class ExceptionFormatter
         int indentationOffset = 1;
         while (anEx.InnerException != null)
         {
-            Exception innerException = anEx.InnerException;
-
-            anEx = innerException;
+            anEx = anEx.InnerException;
 
             exceptionMessage.AppendLine();
             exceptionMessage.Append(' ', 2 * indentationOffset++);

@@ -53,9 +53,7 @@ internal static class HtmlTextFormatter
 
     public static int MeasureTextLength(UpdateCatalog catalog)
     {
-        string hypertext = GetFormattedText(catalog);
-
-        return hypertext.Length;
+        return GetFormattedText(catalog).Length;
     }
 
     public static string GetFormattedText(UpdateCatalog catalog)

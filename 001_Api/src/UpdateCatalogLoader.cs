@@ -81,10 +81,7 @@ internal class UpdateCatalogLoader
 
 	internal UpdateCatalog GetCatalog()
 	{
-		UpdateCatalog catalogInfo;
-
-		catalogInfo = catalog;
-		if ((catalogInfo == null) ||
+		if ((catalog == null) ||
 			(updateController.Version != catalogVersion))
 		{
 			catalogVersion = updateController.Version;
@@ -745,10 +742,7 @@ internal class UpdateCatalogLoader
 		attribute = node.Attributes[name];
 		if (attribute != null)
 		{
-			string versionString;
-
-			versionString = attribute.Value;
-			return TryParseVersion(versionString, out value);
+			return TryParseVersion(attribute.Value, out value);
 		}
 
 		value = null;

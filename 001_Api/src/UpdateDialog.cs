@@ -263,8 +263,7 @@ internal class  UpdateDialog  : Form
 		{
 			if (_errorDetail_Button.Expanded == true)
 			{
-				int h = this.Height + _errorDetail.Height;
-				base.Height = h;
+				base.Height = this.Height + _errorDetail.Height;
 				_errorDetail.Visible = true;
 			}
 			else

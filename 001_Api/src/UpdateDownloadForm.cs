@@ -136,8 +136,7 @@ internal class UpdateDownloadForm : Form
     {
         if (e.Error != null)
         {
-            Exception ex = e.Error;
-            ShowError(ex);
+            ShowError(e.Error);
         }
         else if ((e.Cancelled) || (this.UserCancelledDownload))
         {

@@ -255,8 +255,7 @@ internal class UpdateDownloader3 : UpdateDownloader2
 
     private static string CleanVersionInfo(string info)
     {
-        info = info.Replace("Product=1, Install=", "");
-        return info;
+        return info.Replace("Product=1, Install=", "");
     }
 
     private static void FillLastUpdateHeaderItems(HttpWebRequest request, TextReader reader, string msg)

@@ -20,8 +20,7 @@ internal class UrlProbeCache
     private static string trimURL(string appBase)
     {
         appBase = appBase.TrimEnd(new char[] { '/' });
-        string url = string.Format(System.Globalization.CultureInfo.InvariantCulture, "{0}/", new Object[] { appBase });
-        return url;
+        return string.Format(System.Globalization.CultureInfo.InvariantCulture, "{0}/", new Object[] { appBase });
     }
 
     internal static UrlEntry? GetCachedEntry(string appBase)

@@ -29,9 +29,7 @@ internal class VersionTypeConverter : TypeConverter
         string text = value as string;
         if (text != null)
         {
-            Version version = new Version(text);
-
-            return version;
+            return new Version(text);
         }
 
         return base.ConvertFrom(context, culture, value);

@@ -15,7 +15,7 @@ namespace LannoRex.Api
 
 		public ValueEventArgs(int value)
 		{
-			_value = (int)value;
+			_value = value;
 		}
 		public int Value
 		{
@@ -39,7 +39,7 @@ namespace LannoRex.Api
 		{
 			InitializeComponent();
 
-			_applyUpdateOptions = (ApplyUpdateOptions)applyUpdateOptions;
+			_applyUpdateOptions = applyUpdateOptions;
 			UpdateControls();
 		}
 

@@ -94,7 +94,7 @@ namespace LannoRex.Api
                     {
                         if (list[1] == ResourceStrings.GetString("", 62117))
                         {
-                            this.elevationType = new UpdateElevationType?(ParseElevationType(str));
+                            this.elevationType = ParseElevationType(str);
                         }
                         else if (list[1] == ResourceStrings.GetString("", 63295))
                         {
@@ -148,17 +148,17 @@ namespace LannoRex.Api
             }
             if (str == ResourceStrings.GetString("", 61380))
             {
-                this.result = new UpdateResult?(UpdateResult.Success);
+                this.result = UpdateResult.Success;
                 return;
             }
             if (str == ResourceStrings.GetString("", 63049))
             {
-                this.result = new UpdateResult?(UpdateResult.Failure);
+                this.result = UpdateResult.Failure;
                 return;
             }
             if (str == ResourceStrings.GetString("", 62302))
             {
-                this.result = new UpdateResult?(UpdateResult.Cancellation);
+                this.result = UpdateResult.Cancellation;
             }
         }
         private void ProcessLegacyLine(string str, int depth)
@@ -177,17 +177,17 @@ namespace LannoRex.Api
             }
             if (depth == 0 && str == ResourceStrings.GetString("", 58177))
             {
-                this.result = new UpdateResult?(UpdateResult.Success);
+                this.result = UpdateResult.Success;
                 return;
             }
             if (depth == 0 && str == ResourceStrings.GetString("", 59107))
             {
-                this.result = new UpdateResult?(UpdateResult.Failure);
+                this.result = UpdateResult.Failure;
                 return;
             }
             if (depth == 0 && str == ResourceStrings.GetString("", 63422))
             {
-                this.result = new UpdateResult?(UpdateResult.Cancellation);
+                this.result = UpdateResult.Cancellation;
             }
         }
         private static Guid ParseGuid(string str)
@@ -275,8 +275,8 @@ namespace LannoRex.Api
                             }
                             if (onlySpaces)
                             {
-                                this.depth = new int?((textMarkerIndex - 24) / 2 - 1);
-                                this.timestamp = new DateTime?(parsedTimestamp);
+                                this.depth = (textMarkerIndex - 24) / 2 - 1;
+                                this.timestamp = parsedTimestamp;
                                 this.text = line.Substring(textMarkerIndex + 2);
                                 return;
                             }
@@ -329,8 +329,8 @@ namespace LannoRex.Api
                 {
                     return false;
                 }
-                this.depth = new int?((spaces - 1) / 2);
-                this.timestamp = new DateTime?(new DateTime(lastModified.Date.Ticks + parsedTime.Value.TimeOfDay.Ticks));
+                this.depth = (spaces - 1) / 2;
+                this.timestamp = new DateTime(lastModified.Date.Ticks + parsedTime.Value.TimeOfDay.Ticks);
                 this.text = remainder.Substring(spaces);
                 this.isLegacyFormat = true;
                 return true;

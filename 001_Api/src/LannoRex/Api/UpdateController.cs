@@ -692,8 +692,7 @@ namespace LannoRex.Api {
 
         internal bool IsIpcEnabled {
             get {
-                bool disableIpc = DisableControllerIpc;
-                if (disableIpc || DesignModeDetector.IsDesignMode(this)) {
+                if (DisableControllerIpc || DesignModeDetector.IsDesignMode(this)) {
                     return false;
                 }
 
@@ -2699,8 +2698,7 @@ namespace LannoRex.Api {
         }
 
         internal UpdateStartingResponse RequestUpdateStart(string exePath, string customData, int priority, object proposedResponse) {
-            UpdateStartingResponse response = HandleUpdateStarting(exePath, customData, priority, proposedResponse);
-            return response;
+            return HandleUpdateStarting(exePath, customData, priority, proposedResponse);
         }
 
         internal UpdateStartingResponse HandleUpdateStarting(string exePath, string customData, int priority, object proposedResponse) {

@@ -833,8 +833,7 @@ namespace LannoRex.Api.WinForms
         {
             using var g = Graphics.FromHwnd(IntPtr.Zero);
             this.statusButton.TextFont = this.Font;
-            var preferredSize = this.statusButton.MeasurePreferredSize(g, this.IsRightToLeftForMe());
-            return preferredSize;
+            return this.statusButton.MeasurePreferredSize(g, this.IsRightToLeftForMe());
         }
 
         protected override void OnFontChanged(EventArgs e)

@@ -66,7 +66,7 @@ namespace LannoRex.Api.WinForms
 
             this.iconNotifyArea.MouseClick += this.HandleIconNotifyAreaMouseClick;
             this.iconNotifyArea.BalloonTipClicked += this.HandleIconNotifyAreaBalloonTipClicked;
-            this.iconNotifyArea.ContextMenuStrip = (System.Windows.Forms.ContextMenuStrip)this.contextMenu;
+            this.iconNotifyArea.ContextMenuStrip = this.contextMenu;
 
             this.autoStart = true;
             this.showBalloonNotifications = true;
