@@ -185,19 +185,19 @@ internal sealed class PackageEntry {
 
     private int DataLength {
         get {
-            return 28 + this.Utf8NameBytes.Length + 16 + 1 + 4;
+            return 28 + this.Utf8NameBytes.Length + HashLength + 1 + 4;
         }
     }
 
     private int LastVersionDataLength {
         get {
-            return 28 + this.Utf8NameBytes.Length + 16 + 1;
+            return 28 + this.Utf8NameBytes.Length + HashLength + 1;
         }
     }
 
     private int VeryOldVersionDataLength {
         get {
-            return 28 + this.Utf8NameBytes.Length + 16;
+            return 28 + this.Utf8NameBytes.Length + HashLength;
         }
     }
 
@@ -322,8 +322,8 @@ internal sealed class PackageEntry {
         } catch (ArgumentOutOfRangeException ex) {
             throw new InvalidOperationException(Resources.ArchiveReadFailed, ex);
         }
-        _itemMD5Hash = reader.ReadBytes(16);
-        if (_itemMD5Hash.Length < 16)
+        _itemMD5Hash = reader.ReadBytes(HashLength);
+        if (_itemMD5Hash.Length < HashLength)
             throw new InvalidOperationException(Resources.ArchiveReadFailed);
         int nameLength = reader.ReadInt32();
         if (nameLength < 0)

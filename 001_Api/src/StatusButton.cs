@@ -310,10 +310,10 @@ internal sealed class StatusButton {
 		var strings = m_displayMode == ControllerDisplayMode.LongTextAndTimer || m_displayMode == ControllerDisplayMode.LongTextOnly ? (String[])s_longStatusTexts.Clone() : (String[])s_shortStatusTexts.Clone();
 
 		if(!String.IsNullOrEmpty(m_readyToApplyCustomText))
-			strings[4] = strings[7] = m_readyToApplyCustomText;
+			strings[(Int32)UpdateState2.ReadyToApply] = strings[7] = m_readyToApplyCustomText;
 
 		if(!String.IsNullOrEmpty(m_noUpdateCustomText))
-			strings[2] = m_noUpdateCustomText;
+			strings[(Int32)UpdateState2.NoUpdateAvailable] = m_noUpdateCustomText;
 
 		Int32 width = 0;
 		Int32 height = 16;

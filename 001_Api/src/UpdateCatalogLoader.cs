@@ -306,7 +306,7 @@ internal class UpdateCatalogLoader
 			}
 		}
 
-		return 8;
+		return HtmlTextFormatter.FontSize;
 	}
 
 	private string ReadCaption()

@@ -464,7 +464,7 @@ namespace LannoRex.Api.WinForms
                 if (value != this.RecheckDelayMinutes)
                 {
 #pragma warning disable CA1508 // Avoid dead conditional code
-                    if (value < 0 || value > 35791)
+                    if (value < 0 || value > Int32.MaxValue / RecheckDelayTimeScale)
                     {
                         throw new ArgumentOutOfRangeException(nameof(value), value, String.Format(CultureInfo.CurrentCulture, Resources.RecheckDelayMinutes_MaxValueExceeded, Int32.MaxValue / RecheckDelayTimeScale));
                     }

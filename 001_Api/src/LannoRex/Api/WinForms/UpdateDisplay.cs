@@ -475,7 +475,7 @@ namespace LannoRex.Api.WinForms
             get
             {
                 if (this.recheckTimer != null)
-                    return this.recheckTimer.Interval / (1000 * 60);
+                    return this.recheckTimer.Interval / MillisecondsPerMinute;
                 return 0;
             }
             set
@@ -483,7 +483,7 @@ namespace LannoRex.Api.WinForms
                 if (value == this.RecheckDelayMinutes) return;
 
                 // Timer.Interval is 32-bit signed and counted in milliseconds.
-                if (value is < 0 or > int.MaxValue / 60000)
+                if (value is < 0 or > int.MaxValue / MillisecondsPerMinute)
                     throw new ArgumentOutOfRangeException(nameof(value), value, string.Format(CultureInfo.CurrentCulture, Resources.csh, int.MaxValue / MillisecondsPerMinute));
 
                 if (value == 0)
@@ -502,7 +502,7 @@ namespace LannoRex.Api.WinForms
                     }
                     else
                         this.StopRecheckTimer();
-                    this.recheckTimer.Interval = value * 60000;
+                    this.recheckTimer.Interval = value * MillisecondsPerMinute;
                     this.StartRecheckTimerIfNeeded();
                 }
             }
@@ -519,7 +519,7 @@ namespace LannoRex.Api.WinForms
             get
             {
                 if (this.autoHideTimer != null)
-                    return this.autoHideTimer.Interval / 1000;
+                    return this.autoHideTimer.Interval / MillisecondsPerSecond;
                 return 0;
             }
             set
@@ -527,7 +527,7 @@ namespace LannoRex.Api.WinForms
                 if (value == this.AutoHideDelaySeconds) return;
 
                 // Timer.Interval is 32-bit signed and counted in milliseconds.
-                if (value is < 0 or > int.MaxValue / 1000)
+                if (value is < 0 or > int.MaxValue / MillisecondsPerSecond)
                     throw new ArgumentOutOfRangeException(nameof(value), value, string.Format(CultureInfo.CurrentCulture, Resources.csh, int.MaxValue / MillisecondsPerSecond));
 
                 if (value == 0)
@@ -546,7 +546,7 @@ namespace LannoRex.Api.WinForms
                     }
                     else
                         this.StopAutoHideTimer();
-                    this.autoHideTimer.Interval = value * 1000;
+                    this.autoHideTimer.Interval = value * MillisecondsPerSecond;
                     this.StartAutoHideTimerIfNeeded();
                 }
             }
