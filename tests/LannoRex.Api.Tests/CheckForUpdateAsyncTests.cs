@@ -7,7 +7,7 @@ using Xunit;
 
 namespace LannoRex.Api.Tests
 {
-    // Job 2: CheckForUpdateAsync()/CheckForUpdateTaskAsync() with CheckForUpdateCompleted, and CancelAsync().
+    // CheckForUpdateAsync()/CheckForUpdateTaskAsync() with CheckForUpdateCompleted, and CancelAsync().
     public class CheckForUpdateAsyncTests : IClassFixture<UpdateServer>
     {
         private readonly UpdateServer server;

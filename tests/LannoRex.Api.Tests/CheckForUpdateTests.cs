@@ -3,7 +3,7 @@ using Xunit;
 
 namespace LannoRex.Api.Tests
 {
-    // Job 1: CheckForUpdate() against the local update server.
+    // CheckForUpdate() against the local update server.
     public class CheckForUpdateTests : IClassFixture<UpdateServer>
     {
         private readonly UpdateServer server;

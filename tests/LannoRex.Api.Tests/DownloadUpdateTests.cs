@@ -5,7 +5,7 @@ using Xunit;
 
 namespace LannoRex.Api.Tests
 {
-    // Job 3: downloading a published package the way UpdateController.downloadInternal does it
+    // downloading a published package the way UpdateController.downloadInternal does it
     // (createDownloader: UpdateDownloader2.Create in ScaleMode.Full over http), verifying its signature, reading it.
     public class DownloadUpdateTests : IClassFixture<UpdateServer>
     {
