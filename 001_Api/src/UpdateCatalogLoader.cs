@@ -447,7 +447,7 @@ internal class UpdateCatalogLoader
 		string signature;
 		XmlAttribute attribute;
 		bool force;
-		bool autorun;
+		bool isTestUpdate;
 		UpdateElevationType? elevationType;
 		long sizeInBytes;
 		string customData;
@@ -513,14 +513,14 @@ internal class UpdateCatalogLoader
 		attribute = node.Attributes[ResourceStrings.GetString("", 59226)];
 		if (attribute != null)
 		{
-			if (!bool.TryParse(attribute.Value ?? string.Empty, out autorun))
+			if (!bool.TryParse(attribute.Value ?? string.Empty, out isTestUpdate))
 			{
-				autorun = false;
+				isTestUpdate = false;
 			}
 		}
 		else
 		{
-			autorun = false;
+			isTestUpdate = false;
 		}
 
 		attribute = node.Attributes[ResourceStrings.GetString("", 57730)];
@@ -691,7 +691,7 @@ internal class UpdateCatalogLoader
 			installerLocation,
 			applicationId,
 			installerList.ToArray(),
-			autorun,
+			isTestUpdate,
 			force,
 			elevationType);
 	}

@@ -262,7 +262,7 @@ internal class UpdateIpcHub
         }
     }
 
-    public static Dictionary<int, object> NotifyOtherInstances(UpdateController controller, Guid hostId, string description, int priority, object argument)
+    public static Dictionary<int, object> NotifyOtherInstances(UpdateController controller, Guid hostId, string customData, int priority, object proposedResponse)
     {
         lock (_manLock)
         {
@@ -338,9 +338,9 @@ internal class UpdateIpcHub
                     ProductId = hostId,
                     Revision = currentProcessId,
                     Title = currentProcessFile,
-                    Description = description,
+                    Description = customData,
                     Priority = priority,
-                    Response = (UpdateStartingResponse)argument
+                    Response = (UpdateStartingResponse)proposedResponse
                 });
                 client.Stop();
             }
@@ -369,7 +369,7 @@ internal class UpdateIpcHub
                 UpdateController other = provider.Controller;
                 if (provider.InstanceId == hostId && other != null && !ReferenceEquals(other, controller) && other.IsIpcEnabled)
                 {
-                    UpdateStartingResponse updateResult = other.HandleUpdateStarting(currentProcessFile, description, priority, argument);
+                    UpdateStartingResponse updateResult = other.HandleUpdateStarting(currentProcessFile, customData, priority, proposedResponse);
                     CombineStartingResponse(updateResult, ref cancelActionResult);
                     hasSomeResponse = true;
                 }

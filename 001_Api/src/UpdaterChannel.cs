@@ -41,9 +41,9 @@ internal sealed class UpdaterChannel
     public Guid ApplicationId { get; }
     public byte[] EncryptedSerData { get; }
 
-    public void AddUpdate(string downloadedFilePath, string installerName, string installerLocation, Version version, string summary, string customData)
+    public void AddUpdate(string downloadedFilePath, string signature, string installerLocation, Version version, string summary, string customData)
     {
-        updates.Add(new object[] { downloadedFilePath, installerName, installerLocation, version, summary, customData });
+        updates.Add(new object[] { downloadedFilePath, signature, installerLocation, version, summary, customData });
     }
 
     public IDisposable Open(string portName, out int port)
