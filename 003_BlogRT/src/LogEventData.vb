@@ -241,11 +241,11 @@ Public Class LogEventData
                     If eventRecord.Properties.Count > 1 Then
                         Return eventRecord.Properties(1).Value.ToString()
                     End If
-                ' Account lockout keeps the user name at index 3, unlike the other account events.
+                ' Account lockout keeps the user name at index 0, unlike the other account events.
                 Case "4740"
-                    ' Evento 4740 (Account Locked): Nome utente è alla quarta posizione
-                    If eventRecord.Properties.Count > 3 Then
-                        Return eventRecord.Properties(3).Value.ToString()
+                    ' Evento 4740 (Account Locked): Nome utente è alla prima posizione
+                    If eventRecord.Properties.Count > 0 Then
+                        Return eventRecord.Properties(0).Value.ToString()
                     End If
                 ' Same index as the group above. It is kept as its own Case for the
                 ' account-management IDs.
@@ -353,13 +353,12 @@ Public Class LogEventData
                     ' same branch.
                     Select Case nomeProprieta
                         Case "accountname"
-                            ' Count > 0 always holds here because of the early return on zero
-                            ' properties.
-                            If props.Count > 0 Then Return props(0).Value?.ToString()
-                        Case "accountdomain"
+                            ' Index 0 holds the SID; the user name follows at index 1.
                             If props.Count > 1 Then Return props(1).Value?.ToString()
-                        Case "logonid"
+                        Case "accountdomain"
                             If props.Count > 2 Then Return props(2).Value?.ToString()
+                        Case "logonid"
+                            If props.Count > 3 Then Return props(3).Value?.ToString()
                     End Select
                 Case 4624
                     Select Case nomeProprieta
@@ -370,15 +369,17 @@ Public Class LogEventData
                         Case "logonid"
                             If props.Count > 7 Then Return props(7).Value?.ToString()
                     End Select
-                ' 4688 and 4689 share one index map. The creator's account is at 1–3 and the
-                ' target's at 9–12.
+                ' 4688 and 4689 share the creator's account at 1–3; 4689 keeps its process at 5–6,
+                ' and 4688 has the target's account at 9–12.
                 Case 4688, 4689
                     ' Gestione proprietà per 4688 e 4689
                     Select Case nomeProprieta
                         Case "processid"
-                            If props.Count > 7 Then Return props(7).Value?.ToString()
+                            If eventRecord.Id = 4689 AndAlso props.Count > 5 Then Return props(5).Value?.ToString()
+                            If eventRecord.Id <> 4689 AndAlso props.Count > 7 Then Return props(7).Value?.ToString()
                         Case "processname"
-                            If props.Count > 13 Then Return props(13).Value?.ToString()
+                            If eventRecord.Id = 4689 AndAlso props.Count > 6 Then Return props(6).Value?.ToString()
+                            If eventRecord.Id <> 4689 AndAlso props.Count > 13 Then Return props(13).Value?.ToString()
                         Case "accountdomain"
                             If props.Count > 2 Then Return props(2).Value?.ToString()
                         Case "accountname"

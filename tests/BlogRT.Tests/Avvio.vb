@@ -44,6 +44,8 @@ Public Class Avvio
         Logoff("300", Date.UtcNow.AddMinutes(-60))
         Logoff("301", Date.UtcNow.AddMinutes(-10))
         Scrivi("Security", Evento(4625, Fallito4625, "An account failed to log on.", rid:="302", quando:=Date.UtcNow.AddMinutes(-5), task:=12544))
+        Scrivi("Security", Evento(4740, {"luigi", "PC01", "S-1-5-21-1-1002", "S-1-5-18", "PC01$", "WORKGROUP", "0x3e7"}, "A user account was locked out.",
+            rid:="303", quando:=Date.UtcNow.AddMinutes(-5), task:=13824))
         File.WriteAllText(Path.Combine(Base, "eventlog", "Security", Nome & ".xml"), "")
 
         principale = New Thread(AddressOf Main.Main) With {.IsBackground = True}

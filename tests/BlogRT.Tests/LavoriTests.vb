@@ -58,6 +58,11 @@ Public Class LavoriTests
     End Sub
 
     <Fact>
+    Public Sub Security_catch_up_account_lockout_names_the_locked_out_user()
+        Assert.Equal(Cry("luigi"), E.Campo(E.Trova("RT--S-", "RecordId", "303"), "User"))
+    End Sub
+
+    <Fact>
     Public Sub Security_live_file_access_without_UserId_in_a_files_ini_folder_is_written()
         E.Scrivi("Security", E.Evento(4663, {"S-1-5-21-1-1001", "mario", "PC01", "0x1a2b3c", "Security", "File", "C:\Dati\conti.xlsx", "0x1f4",
             "%%4417", "0x2", "0x2b8", "C:\Windows\notepad.exe", "S:AI"}, "An attempt was made to access an object.", rid:="521", task:=12800))
