@@ -382,8 +382,8 @@ Partial Public Class Main
                         .SupportUrl = Globals.IfNull(mObjU("InstalledOn"), ""),
                         .InstallDate = Globals.IfNull(mObjU("InstalledOn"), ""),
                         .Severity = "",
-                        .IsInstalled = Globals.IfNull(mObjU("InstallState"), ""),
-                        .IsDownloaded = Globals.IfNull(mObjU("InstallState"), ""),
+                        .IsInstalled = "True",
+                        .IsDownloaded = "True",
                         .UpdateId = Globals.IfNull(mObjU("HotFixID"), "")
                         }
                     Updates.Add(updateInfo)
