@@ -225,10 +225,10 @@ Partial Public Class Main
                     xmldoc.WriteTo(xmltext)
                 End Using
 
-            Catch ioEx As System.IO.IOException When currentRetry < retryCount ' Gestione specifica per l'IOException
+            Catch ioEx As System.IO.IOException When currentRetry < retryCount - 1 ' Gestione specifica per l'IOException
                 ' A busy file gets at most three attempts in all, one second apart, so the caller
-                ' can wait about three seconds. Continue Do jumps to the Loop While test, and once
-                ' currentRetry reaches 3 the loop ends there.
+                ' can wait about two seconds. Continue Do jumps to the Loop While test, and the
+                ' third IOException is not caught here, so the handler below logs it.
                 currentRetry += 1
                 Threading.Thread.Sleep(delay)
                 Continue Do
@@ -330,12 +330,12 @@ Partial Public Class Main
                 xmldoc.DocumentElement.AppendChild(newnode)
 
                 xmldoc.PreserveWhitespace = True
-                Dim xmltext As New Xml.XmlTextWriter(filename, System.Text.Encoding.Unicode)
-                xmldoc.WriteTo(xmltext)
-                xmltext.Close()
-            Catch ioEx As System.IO.IOException When currentRetry < retryCount ' Gestione specifica per l'IOException
-                ' Same limit as VaieCripta: three attempts in all, with a one-second pause after
-                ' each IOException.
+                Using xmltext As New Xml.XmlTextWriter(filename, System.Text.Encoding.Unicode)
+                    xmldoc.WriteTo(xmltext)
+                End Using
+            Catch ioEx As System.IO.IOException When currentRetry < retryCount - 1 ' Gestione specifica per l'IOException
+                ' Same limit as VaieCripta: three attempts in all, one second apart, and the third
+                ' IOException is logged below.
                 currentRetry += 1
                 Threading.Thread.Sleep(delay)
                 Continue Do
@@ -481,11 +481,11 @@ Partial Public Class Main
 
             xmldoc.PreserveWhitespace = True
 
-            Dim xmltext As New Xml.XmlTextWriter(filename, System.Text.Encoding.Unicode)
+            Using xmltext As New Xml.XmlTextWriter(filename, System.Text.Encoding.Unicode)
 
-            xmldoc.WriteTo(xmltext)
+                xmldoc.WriteTo(xmltext)
 
-            xmltext.Close()
+            End Using
 
         Catch ex As Exception
             ScriviTxt("ERR| ScriviProgrammaXML: " & ex.Message, "RegInfo")
@@ -545,11 +545,11 @@ Partial Public Class Main
 
             xmldoc.PreserveWhitespace = True
 
-            Dim xmltext As New Xml.XmlTextWriter(filename, System.Text.Encoding.Unicode)
+            Using xmltext As New Xml.XmlTextWriter(filename, System.Text.Encoding.Unicode)
 
-            xmldoc.WriteTo(xmltext)
+                xmldoc.WriteTo(xmltext)
 
-            xmltext.Close()
+            End Using
 
         Catch ex As Exception
             ScriviTxt("ERR| ScriviUpdateXML: " & ex.Message, "RegInfo")

@@ -176,9 +176,9 @@ Partial Public Class Main
             myDoc.DocumentElement.AppendChild(ChildElement)
 
             myDoc.PreserveWhitespace = True
-            Dim writer As New Xml.XmlTextWriter(temppathxml, System.Text.Encoding.Unicode)
-            myDoc.WriteTo(writer)
-            writer.Close()
+            Using writer As New Xml.XmlTextWriter(temppathxml, System.Text.Encoding.Unicode)
+                myDoc.WriteTo(writer)
+            End Using
             ' Files are written in tmp and only then placed in out, so out receives a file only
             ' after it is complete. File.Move throws when the target exists, so an existing result
             ' is overwritten by Copy and then the tmp copy is deleted.

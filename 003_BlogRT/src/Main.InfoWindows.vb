@@ -68,9 +68,9 @@ Partial Public Class Main
             doc.PreserveWhitespace = True
 
             ' The whole document is rewritten in UTF-16 on every call.
-            Dim Fl As XmlTextWriter = New XmlTextWriter(filename, System.Text.Encoding.Unicode)
-            doc.WriteTo(Fl)
-            Fl.Close()
+            Using Fl As XmlTextWriter = New XmlTextWriter(filename, System.Text.Encoding.Unicode)
+                doc.WriteTo(Fl)
+            End Using
             ScriviTxt("INFO| WriteInfoWindows: " & nome & " - " & so & " - > " & filename, "RegInfo")
         Catch ex As Exception
             ScriviTxt("ERR| ScriviInfoWindows: " & ex.Message, "RegInfo")

@@ -190,7 +190,7 @@ Partial Public Class Main
                 Using xmltext As New Xml.XmlTextWriter(filename, System.Text.Encoding.Unicode)
                     xmldoc.WriteTo(xmltext)
                 End Using
-            Catch ioEx As System.IO.IOException When currentRetry < retryCount
+            Catch ioEx As System.IO.IOException When currentRetry < retryCount - 1
                 currentRetry += 1
                 Threading.Thread.Sleep(delay)
                 Continue Do
