@@ -7,6 +7,7 @@ Imports Blog.Localizer.Traduzioni
 ''' </summary>
 Public Class UpdateManager
     Private WithEvents controller As UpdateController
+    Private restartScheduled As Boolean
 
     Public Sub New()
         ' config.xml (UpdatePublicKeyToken, UpdateApplicationId, UpdateLocation) overrides these defaults.
@@ -26,7 +27,7 @@ Public Class UpdateManager
         controller.EnableOfflineUpdates = False
 
         ' Crea una directory temporanea personalizzata e aggiorna le variabili TEMP
-        Dim tempPath As String = "C:\Temp\LannoRexUpdate"
+        Dim tempPath As String = System.IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), "LannoRexUpdate")
         If Not System.IO.Directory.Exists(tempPath) Then
             System.IO.Directory.CreateDirectory(tempPath)
         End If
@@ -40,8 +41,9 @@ Public Class UpdateManager
 
     Public Sub CheckForUpdates()
         Try
-            ' Each call adds another handler, so the completion handler runs once per
-            ' subscription.
+            ' Any earlier subscription is removed first, so the completion handler runs once per
+            ' completion.
+            RemoveHandler controller.CheckForUpdateCompleted, AddressOf Controller_CheckForUpdateCompleted
             AddHandler controller.CheckForUpdateCompleted, AddressOf Controller_CheckForUpdateCompleted
             controller.CheckForUpdateAsync()
 
@@ -64,6 +66,7 @@ Public Class UpdateManager
                 Dim update_controller As UpdateController = CType(sender, UpdateController)
                 If update_controller.CurrentUpdate IsNot Nothing Then
                     ScriviTxt("INFO| " + Traduci("rt.update.versione", m_LinguaAttiva) + update_controller.CurrentUpdate.Version.ToString(), "RegLannoRex")
+                    RemoveHandler update_controller.DownloadUpdateCompleted, AddressOf Controller_DownloadUpdateCompleted
                     AddHandler update_controller.DownloadUpdateCompleted, AddressOf Controller_DownloadUpdateCompleted
                     update_controller.DownloadUpdateAsync()
 
@@ -80,16 +83,19 @@ Public Class UpdateManager
     End Sub
 
     ''' <summary>
-    ''' A Return inside the Try still runs Finally, so the service is restarted even after a failed
-    ''' download.
+    ''' A Return inside the Try still runs Finally, but the service is restarted there only after a
+    ''' successful download whose external restart could not be scheduled.
     ''' </summary>
     Private Sub Controller_DownloadUpdateCompleted(sender As Object, e As System.ComponentModel.AsyncCompletedEventArgs)
+        Dim downloaded As Boolean = False
+        restartScheduled = False
         Try
             ' 1. Verifica errori durante il download
             If e.Error IsNot Nothing Then
                 ScriviTxt("ERR| " + Traduci("rt.errore.download", m_LinguaAttiva) + e.Error.Message, "RegLannoRex")
                 Return
             End If
+            downloaded = True
 
             ' The restart is scheduled before ApplyUpdate, so it is launched even if applying
             ' throws.
@@ -109,7 +115,9 @@ Public Class UpdateManager
 
         Finally
             ' 5. Riavvia il servizio
-            RestartBlogService()
+            If downloaded AndAlso Not restartScheduled Then
+                RestartBlogService()
+            End If
         End Try
     End Sub
 
@@ -132,9 +140,9 @@ Public Class UpdateManager
             .WindowStyle = ProcessWindowStyle.Hidden
         }
 
-            ' Start does not wait for cmd, so ApplyUpdate and the Finally restart run during the
-            ' 10-second delay, and the service may be cycled twice.
+            ' Start does not wait for cmd, so ApplyUpdate runs during the 10-second delay.
             Process.Start(proc)
+            restartScheduled = True
 
         Catch ex As Exception
             ScriviTxt("ERR| BlogServiceRT scheduled restart error: " + ex.Message, "RegLannoRex")
