@@ -208,6 +208,7 @@ Partial Public Class Traduzioni
 <log.F603 it=""Evento F603"" en=""Event F603""/>
 <log.F604 it=""Evento F604"" en=""Event F604""/>
 <log.F605 it=""Evento F605"" en=""Event F605""/>
+<log.F606 it=""Evento F606"" en=""Event F606""/>
 <log.F607 it=""Evento F607"" en=""Event F607""/>
 <log.F608 it=""Evento F608"" en=""Event F608""/>
 <log.F609 it=""Evento F609"" en=""Event F609""/>
@@ -218,6 +219,7 @@ Partial Public Class Traduzioni
 <log.F614 it=""Evento F614"" en=""Event F614""/>
 <log.F615 it=""Evento F615"" en=""Event F615""/>
 <log.F616 it=""Evento F616"" en=""Event F616""/>
+<log.F618 it=""Evento F618"" en=""Event F618""/>
 <log.F619 it=""Evento F619"" en=""Event F619""/>
 <main.logoff.acremoto it=""Logoff: Remoto"" en=""Logoff: Remote""/>
 <main.logoff.acutente it=""Logoff: Interattivo"" en=""Logoff: Interactive""/>

@@ -1053,7 +1053,7 @@ Public Class TransEvents
         End If
         If istanceId.ToString = "F606" Then
             cercaanonimi = True
-            name = Traduzioni.Traduci("log.A606", m_LinguaAttiva)
+            name = Traduzioni.Traduci("log.F606", m_LinguaAttiva)
         End If
         If istanceId.ToString = "F607" Then
             cercaanonimi = True
@@ -1097,7 +1097,7 @@ Public Class TransEvents
         End If
         If istanceId.ToString = "F618" Then
             cercaanonimi = True
-            name = Traduzioni.Traduci("log.A618", m_LinguaAttiva)
+            name = Traduzioni.Traduci("log.F618", m_LinguaAttiva)
         End If
         If istanceId.ToString = "F619" Then
             cercaanonimi = True

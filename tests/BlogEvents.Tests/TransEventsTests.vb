@@ -49,6 +49,7 @@ Public Class TransEventsTests
         Assert.Equal("Logoff: Remote", TransEvents.CercaNomeLog("", "Security", 0, "4634", 10))
         Assert.Equal("True", TransEvents.CercaNomeLog("", "Security", 1, "4624", 10))
         Assert.Equal("False", TransEvents.CercaNomeLog("", "Security", 1, "4624", 3))
+        Assert.Equal("Event F606", TransEvents.CercaNomeLog("", "Security", 0, "F606"))
         ' Nothing known: the log's own name, or the file name of a log read from a file.
         Assert.Equal("Security", TransEvents.CercaNomeLog("", "Security", 0, "1"))
         Assert.Equal("Log imported from file: old.evtx", TransEvents.CercaNomeLog("", "C:\logs\old.evtx", 0, "1"))
