@@ -82,6 +82,7 @@ Public Class Blog
             ' WaitOne returns True as soon as OnStop sets the event, which ends the loop.
             ' Otherwise it times out after 60 s and a check runs.
             While Not serviceStopEvent.WaitOne(60000) 'aspetta un minuto
+              Try
                 Dim AppDirectory As String = AppContext.BaseDirectory
 
                 StartProcessIfNotRunning(AppDirectory, "BlogRT.exe", "RT AutoStart")
@@ -95,10 +96,13 @@ Public Class Blog
                     StartProcessIfNotRunning(AppDirectory, "RTUpdater.exe", "RT Updater Start")
                     iCiclo = 0
                 End If
+              Catch ex As System.Exception
+                Globals.ScriviTxt("ServiceLoop: " & ex.Message)
+              End Try
             End While
         Catch ex As System.Exception
-            ' The Catch sits outside the While, so any exception ends all further checks until the
-            ' service is restarted.
+            ' Exceptions inside the While are logged per iteration; only one from the initial
+            ' tasks reaches this Catch.
             Globals.ScriviTxt("ServiceLoop: " & ex.Message)
         End Try
     End Sub
