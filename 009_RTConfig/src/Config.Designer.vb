@@ -105,7 +105,7 @@ Partial Class Config
         'ConfigPorta
         '
         Me.ConfigPorta.Location = New System.Drawing.Point(103, 89)
-        Me.ConfigPorta.Maximum = New Decimal(New Integer() {51200, 0, 0, 0})
+        Me.ConfigPorta.Maximum = New Decimal(New Integer() {65535, 0, 0, 0})
         Me.ConfigPorta.Name = "ConfigPorta"
         Me.ConfigPorta.Size = New System.Drawing.Size(86, 20)
         Me.ConfigPorta.TabIndex = 1

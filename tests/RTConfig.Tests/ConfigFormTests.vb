@@ -72,7 +72,7 @@ Public Class ConfigFormTests
     End Sub
 
     <Fact>
-    Public Sub SaveWritesSettingsAndClosesAndClampsPortToMaximum()
+    Public Sub SaveWritesSettingsAndClosesAndKeepsAHighPort()
         Globals.WizFinito = False
         Dim f As New Config()
         Ctl(Of TextBox)(f, "ConfigIP").Text = "127.0.0.1"
@@ -89,7 +89,7 @@ Public Class ConfigFormTests
         GetType(Button).GetMethod("OnClick", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(Ctl(Of Button)(f, "BtnSalva"), {EventArgs.Empty})
         Assert.True(f.IsDisposed)
         Assert.Equal("127.0.0.1", Saved("IPserver"))
-        Assert.Equal("51200", Saved("PortaServer"))
+        Assert.Equal("60000", Saved("PortaServer"))
         Assert.Equal("True", Saved("AbilitaEnergy"))
         Assert.Equal("True", Saved("WizFinito"))
     End Sub
