@@ -375,11 +375,11 @@ Public Class LogEventData
                     ' Gestione proprietà per 4688 e 4689
                     Select Case nomeProprieta
                         Case "processid"
-                            If eventRecord.Id = 4689 AndAlso props.Count > 5 Then Return props(5).Value?.ToString()
-                            If eventRecord.Id <> 4689 AndAlso props.Count > 7 Then Return props(7).Value?.ToString()
+                            Dim p As Integer = If(eventRecord.Id = 4689, 5, 7)
+                            If props.Count > p Then Return props(p).Value?.ToString()
                         Case "processname"
-                            If eventRecord.Id = 4689 AndAlso props.Count > 6 Then Return props(6).Value?.ToString()
-                            If eventRecord.Id <> 4689 AndAlso props.Count > 13 Then Return props(13).Value?.ToString()
+                            Dim p As Integer = If(eventRecord.Id = 4689, 6, 13)
+                            If props.Count > p Then Return props(p).Value?.ToString()
                         Case "accountdomain"
                             If props.Count > 2 Then Return props(2).Value?.ToString()
                         Case "accountname"
