@@ -7,7 +7,6 @@ Imports Blog.Localizer.Traduzioni
 ''' </summary>
 Public Class UpdateManager
     Private WithEvents controller As UpdateController
-    Private restartScheduled As Boolean
 
     Public Sub New()
         ' config.xml (UpdatePublicKeyToken, UpdateApplicationId, UpdateLocation) overrides these defaults.
@@ -88,7 +87,7 @@ Public Class UpdateManager
     ''' </summary>
     Private Sub Controller_DownloadUpdateCompleted(sender As Object, e As System.ComponentModel.AsyncCompletedEventArgs)
         Dim downloaded As Boolean = False
-        restartScheduled = False
+        Dim restartScheduled As Boolean = False
         Try
             ' 1. Verifica errori durante il download
             If e.Error IsNot Nothing Then
@@ -105,7 +104,7 @@ Public Class UpdateManager
             Dim update_controller As UpdateController = CType(sender, UpdateController)
 
             ' 3. Pianifica il riavvio del servizio (principale soluzione)
-            ScheduleBlogServiceRestart()
+            restartScheduled = ScheduleBlogServiceRestart()
 
             ' 4. Applica l'aggiornamento
             update_controller.ApplyUpdate()
@@ -122,7 +121,7 @@ Public Class UpdateManager
     End Sub
 
     ' Pianifica il riavvio del servizio esternamente
-    Private Sub ScheduleBlogServiceRestart()
+    Private Function ScheduleBlogServiceRestart() As Boolean
         Try
             Dim systemDir As String = Environment.GetFolderPath(Environment.SpecialFolder.System)
             Dim cmdPath As String = System.IO.Path.Combine(systemDir, "cmd.exe")
@@ -142,12 +141,13 @@ Public Class UpdateManager
 
             ' Start does not wait for cmd, so ApplyUpdate runs during the 10-second delay.
             Process.Start(proc)
-            restartScheduled = True
+            Return True
 
         Catch ex As Exception
             ScriviTxt("ERR| BlogServiceRT scheduled restart error: " + ex.Message, "RegLannoRex")
+            Return False
         End Try
-    End Sub
+    End Function
 
     ' Riavvia il servizio
     Private Sub RestartBlogService()
