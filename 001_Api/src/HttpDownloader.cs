@@ -323,7 +323,7 @@ internal class HttpDownloader : UpdateDownloader2
         {
             if (wr is HttpWebRequest httpReq)
             {
-                httpReq.AddRange((int)initialOffset);
+                httpReq.AddRange(initialOffset);
             }
             else if (wr is FtpWebRequest ftpReq)
             {

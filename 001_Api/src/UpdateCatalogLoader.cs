@@ -467,7 +467,10 @@ internal class UpdateCatalogLoader
 		if (attribute != null)
 		{
 			versionString = attribute.Value ?? string.Empty;
-			TryParseVersion(versionString, out version);
+			if (!TryParseVersion(versionString, out version))
+			{
+				return null;
+			}
 		}
 		else
 		{

@@ -525,7 +525,7 @@ internal class DesignTimeDescriptionProvider : TypeDescriptionProvider
             foreach (Attribute attr in baseAttrs)
             {
                 DesignerAttribute? dsa = attr as DesignerAttribute;
-                if (dsa is not null && dsa.DesignerBaseTypeName.StartsWith("System.Windows.Forms.Design.", StringComparison.Ordinal))
+                if (dsa is not null && dsa.DesignerBaseTypeName.StartsWith("System.ComponentModel.Design.IDesigner", StringComparison.Ordinal))
                 {
                     lock (syncLock)
                     {

@@ -72,8 +72,8 @@ internal class UpdateDownloader3 : UpdateDownloader2
             WebRequest req = CreateWebRequest(addr);
             req.Method = "HEAD";
             // the GetResponse() will throw an exception, if the file does not exists
-            WebResponse resp = req.GetResponse();
-            return true;
+            using (req.GetResponse())
+                return true;
         }
         catch (WebException)
         {

@@ -65,7 +65,7 @@ Partial Public Class Main
         Finally
             ' Runs on success and on error alike, so the next run always starts its window at the
             ' end of this run. The value must stay in a form ConvertiData can parse back.
-            DataRiferimento = Now.ToString("dd/MM/yyyy HH:mm:ss")
+            DataRiferimento = Now.ToString()
             ScriviTxt("INFO| " & Traduzioni.Traduci("taskmachine.chisuratask", m_LinguaAttiva) & MacchinaCorrente, "Reg")
             IsLoading = False
         End Try

@@ -195,7 +195,7 @@ Public Class Config
                     Dim procInfo As ProcessStartInfo = New ProcessStartInfo
                     procInfo.UseShellExecute = False
                     procInfo.FileName = "sc.exe"
-                    procInfo.Arguments = "create BLogServiceRT binPath=""" & servicePath & """ start= auto"
+                    procInfo.Arguments = "create BLogServiceRT binPath= """ & servicePath & """ start= auto"
                     Process.Start(procInfo)
 
                     ' Process.Start does not wait, so the fixed pause gives the create command

@@ -109,6 +109,13 @@ namespace LannoRex.Api.Tests
         }
 
         [Fact]
+        public void CopiedCommandLineStartsAfterAQuotedProgramPathWithSpaces()
+        {
+            MethodInfo arguments = typeof(UpdateController).GetMethod("getCommandLineArgumentsExceptProgram", BindingFlags.NonPublic | BindingFlags.Static);
+            Assert.Equal("/x \"a b\"", arguments.Invoke(null, new object[] { "\"C:\\Program Files\\Host.exe\" /x \"a b\"" }));
+        }
+
+        [Fact]
         public void ApplyAndValidateStopAtTheKeyCheck()
         {
             var controller = AppliedUpdate.NewController(Guid.NewGuid(), applied.PublicKey);

@@ -55,6 +55,11 @@ namespace LannoRex.Api.Tests
                 Assert.Equal(File.ReadAllBytes(package), File.ReadAllBytes(update.DownloadedFilePath));
                 Assert.NotEmpty(progress);
                 Assert.Equal(new FileInfo(package).Length, progress[progress.Count - 1].BytesDownloaded);
+                // a package another program holds open for reading still verifies
+                using (File.Open(update.DownloadedFilePath, FileMode.Open, FileAccess.Read, FileShare.Read))
+                    Assert.True(SignatureVerifier.VerifySignature(update.DownloadedFilePath, signature, server.PublicKeyXml));
+                // notes published as plain text only reach the HTML the dialogs show
+                Assert.Contains("notes", update.SimpleSummaryHtml);
 
                 string unpacked = Path.Combine(server.Root, "unpacked");
                 using (var reader = new IndexedStreamReader(File.OpenRead(update.DownloadedFilePath)))

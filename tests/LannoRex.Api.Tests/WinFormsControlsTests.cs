@@ -1,5 +1,6 @@
 using System;
 using System.ComponentModel;
+using System.ComponentModel.Design;
 using System.Diagnostics;
 using System.Drawing;
 using System.Drawing.Design;
@@ -191,6 +192,11 @@ namespace LannoRex.Api.Tests
             Assert.Equal(ApplyUpdateOptions.NoUpdateWindow, edited);
             edited = (ApplyUpdateOptions)Edit(display, options, ApplyUpdateOptions.None, c => Find<RadioButton>(c, "rbNoAppShutdown").Checked = true);
             Assert.Equal(ApplyUpdateOptions.NoShutdown | ApplyUpdateOptions.WaitForCompletion, edited);
+
+            // a designer that the designer host cannot load gives way to the plain control designer
+            var sited = new UpdateDisplay { Site = new UnresolvingSite() };
+            Assert.Contains(TypeDescriptor.GetAttributes(sited).OfType<DesignerAttribute>(),
+                a => a.DesignerTypeName == "System.Windows.Forms.Design.ControlDesigner, System.Design");
         });
 
         private static object Edit(object instance, PropertyDescriptor property, object value, Action<Control> user)
@@ -285,6 +291,23 @@ namespace LannoRex.Api.Tests
             public void DropDownControl(Control control) => user(control);
             public void CloseDropDown() { }
             public DialogResult ShowDialog(Form dialog) => DialogResult.Cancel;
+        }
+
+        // A designer host's site whose type resolution finds no type.
+        private sealed class UnresolvingSite : ISite, ITypeResolutionService
+        {
+            public IComponent Component => null;
+            public IContainer Container => null;
+            public bool DesignMode => true;
+            public string Name { get; set; }
+            public object GetService(Type serviceType) => serviceType == typeof(ITypeResolutionService) ? this : null;
+            public Assembly GetAssembly(AssemblyName name) => null;
+            public Assembly GetAssembly(AssemblyName name, bool throwOnError) => null;
+            public Type GetType(string name) => null;
+            public Type GetType(string name, bool throwOnError) => null;
+            public Type GetType(string name, bool throwOnError, bool ignoreCase) => null;
+            public void ReferenceAssembly(AssemblyName name) { }
+            public string GetPathOfAssembly(AssemblyName name) => null;
         }
 
         // Takes connections and never answers, so a check stays busy.

@@ -86,7 +86,7 @@ namespace LannoRex.Api
                     var signatureBytes = Convert.FromBase64String(signature);
 
                     byte[] hash;
-                    using (var stream = File.Open(filePath, FileMode.Open))
+                    using (var stream = File.Open(filePath, FileMode.Open, FileAccess.Read, FileShare.Read))
                     {
                         using (var sha1 = new SHA1CryptoServiceProvider())
                         {
@@ -105,7 +105,7 @@ namespace LannoRex.Api
 
         internal static byte[] ComputeFileHash(string filePath)
         {
-            using (var stream = File.Open(filePath, FileMode.Open))
+            using (var stream = File.Open(filePath, FileMode.Open, FileAccess.Read, FileShare.Read))
             {
                 using (var sha1 = new SHA1CryptoServiceProvider())
                 {

@@ -1900,7 +1900,7 @@ namespace LannoRex.Api {
 
             int indexOfArgsStart;
             if (commandLineIncludingProgram[0] == '"') {
-                Regex findRegex = new Regex(@"(?:\s+|$)", RegexOptions.CultureInvariant);
+                Regex findRegex = new Regex(@"""(?:\s+|$)", RegexOptions.CultureInvariant);
                 Match afterClosingQuote = findRegex.Match(commandLineIncludingProgram, 1);
                 if (afterClosingQuote.Success) {
                     indexOfArgsStart = afterClosingQuote.Index + 1;

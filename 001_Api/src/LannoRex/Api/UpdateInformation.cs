@@ -102,7 +102,9 @@ namespace LannoRex.Api {
                     return _summaryHtml;
                 } else {
                     if (_htmlSummary == null) {
-                        _htmlSummary = "<html><body>" + _summaryHtml + "</body></html>";
+                        var builder = new StringBuilder("<html><body>");
+                        HtmlTextFormatter.AppendEncodedWithBreaks(_summary, builder);
+                        _htmlSummary = builder.Append("</body></html>").ToString();
                     }
                     return _htmlSummary;
                 }
@@ -130,7 +132,9 @@ namespace LannoRex.Api {
                 }
 
                 if (_htmlHistoricalSummary == null) {
-                    _htmlHistoricalSummary = "<html><body>" + _historicalSummaryHtml + "</body></html>";
+                    var builder = new StringBuilder("<html><body>");
+                    HtmlTextFormatter.AppendEncodedWithBreaks(_historicalSummary, builder);
+                    _htmlHistoricalSummary = builder.Append("</body></html>").ToString();
                 }
                 return _htmlHistoricalSummary;
             }

@@ -26,18 +26,17 @@ namespace VELTEFENRunner.Commands
                     // a fresh one built.
                     if (_imageWindow != null && _imageWindow.IsClosed == true)
                         _imageWindow = null;
-                    // While the viewer is still open, Show only brings it back without reloading,
-                    // so it keeps the first ticket's images.
+                    // An open viewer is reused and loaded again with the current ticket's images.
                     if (_imageWindow == null)
                     {
                         _imageWindow = new ImageViewerWindow();
-                        // The weighing screen passes true with its live weighInfo; the ticket list
-                        // passes false and null, keyed only by the selected ticket.
-                        wcfDataService.WeighInfo weighInfo = ((NavStore.CurrentViewModel as WeighScreenViewModel)).weighInfo;
-                        (_imageWindow.DataContext as ImageViewerViewModel).getData((NavStore.CurrentViewModel as WeighScreenViewModel).cli, (NavStore.CurrentViewModel as WeighScreenViewModel).TicketID, true, weighInfo);
                         _imageWindow.Topmost = true;
                         _imageWindow.WindowStartupLocation = WindowStartupLocation.CenterScreen;
                     }
+                    // The weighing screen passes true with its live weighInfo; the ticket list
+                    // passes false and null, keyed only by the selected ticket.
+                    wcfDataService.WeighInfo weighInfo = ((NavStore.CurrentViewModel as WeighScreenViewModel)).weighInfo;
+                    (_imageWindow.DataContext as ImageViewerViewModel).getData((NavStore.CurrentViewModel as WeighScreenViewModel).cli, (NavStore.CurrentViewModel as WeighScreenViewModel).TicketID, true, weighInfo);
                     _imageWindow.Show();
                 }
                 else if (NavStore.CurrentViewModel.GetType() == typeof(TicketsViewModel))
@@ -47,10 +46,10 @@ namespace VELTEFENRunner.Commands
                     if (_imageWindow == null)
                     {
                         _imageWindow = new ImageViewerWindow();
-                        (_imageWindow.DataContext as ImageViewerViewModel).getData((NavStore.CurrentViewModel as TicketsViewModel).cli, (NavStore.CurrentViewModel as TicketsViewModel).SelectedItem.TicketOid, false, null);
                         _imageWindow.Topmost = true;
                         _imageWindow.WindowStartupLocation = WindowStartupLocation.CenterScreen;
                     }
+                    (_imageWindow.DataContext as ImageViewerViewModel).getData((NavStore.CurrentViewModel as TicketsViewModel).cli, (NavStore.CurrentViewModel as TicketsViewModel).SelectedItem.TicketOid, false, null);
                     _imageWindow.Show();
                 }
             }
