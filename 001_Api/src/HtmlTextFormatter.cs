@@ -274,7 +274,7 @@ internal static class HtmlTextFormatter
         lastWritten = end - 1;
     }
 
-    private static string GetHtml(string html)
+    public static string GetHtml(string html)
     {
         return HtmlStart + html + HtmlEnd;
     }

@@ -85,14 +85,7 @@ namespace LannoRex.Api
 
                     var signatureBytes = Convert.FromBase64String(signature);
 
-                    byte[] hash;
-                    using (var stream = File.Open(filePath, FileMode.Open, FileAccess.Read, FileShare.Read))
-                    {
-                        using (var sha1 = new SHA1CryptoServiceProvider())
-                        {
-                            hash = sha1.ComputeHash(stream);
-                        }
-                    }
+                    byte[] hash = ComputeFileHash(filePath);
                     return rsa.VerifyHash(hash, CryptoConfig.MapNameToOID("SHA1"), signatureBytes);
                 }
             }

@@ -102,9 +102,7 @@ namespace LannoRex.Api {
                     return _summaryHtml;
                 } else {
                     if (_htmlSummary == null) {
-                        var builder = new StringBuilder("<html><body>");
-                        HtmlTextFormatter.AppendEncodedWithBreaks(_summary, builder);
-                        _htmlSummary = builder.Append("</body></html>").ToString();
+                        _htmlSummary = textToHtml(_summary);
                     }
                     return _htmlSummary;
                 }
@@ -132,9 +130,7 @@ namespace LannoRex.Api {
                 }
 
                 if (_htmlHistoricalSummary == null) {
-                    var builder = new StringBuilder("<html><body>");
-                    HtmlTextFormatter.AppendEncodedWithBreaks(_historicalSummary, builder);
-                    _htmlHistoricalSummary = builder.Append("</body></html>").ToString();
+                    _htmlHistoricalSummary = textToHtml(_historicalSummary);
                 }
                 return _htmlHistoricalSummary;
             }
@@ -293,6 +289,13 @@ namespace LannoRex.Api {
 
         private string _htmlSummary;
         private string _htmlHistoricalSummary;
+
+        // a plain-text summary as an HTML page: encoded, its line breaks kept
+        private static string textToHtml(string text) {
+            var builder = new StringBuilder();
+            HtmlTextFormatter.AppendEncodedWithBreaks(text, builder);
+            return HtmlTextFormatter.GetHtml(builder.ToString());
+        }
 
         internal void ComposeSummaries(UpdateCatalog catalog) {
             if (catalog.HasHighlights && String.IsNullOrEmpty(_summaryHtml) && !String.IsNullOrEmpty(_summary)) {
