@@ -121,14 +121,6 @@ internal class DetailsToggle : Control
         }
     }
 
-    internal bool ddt => Expanded;
-
-    internal event EventHandler ddu
-    {
-        add => ExpandedChanged += value;
-        remove => ExpandedChanged -= value;
-    }
-
     protected override void OnGotFocus(EventArgs e)
     {
         base.OnGotFocus(e);

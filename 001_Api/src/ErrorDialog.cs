@@ -74,7 +74,7 @@ internal class ErrorDialog : Form
 
     private void UpdateDetailsVisibility()
     {
-        if (detailsToggle.ddt)
+        if (detailsToggle.Expanded)
         {
             //Calculate the extra Detail height needed before showing
             Height = Height + detailsPanel.Height;
@@ -192,7 +192,7 @@ internal class ErrorDialog : Form
 
         resources.ApplyResources(this.detailsToggle, "aza");
         this.detailsToggle.Name = "aza";
-        this.detailsToggle.ddu += this.DetailsToggle_Changed;
+        this.detailsToggle.ExpandedChanged += this.DetailsToggle_Changed;
 
         this.buttonPanel.Controls.Add(this.closeButton);
         this.buttonPanel.Controls.Add(this.detailsToggle);

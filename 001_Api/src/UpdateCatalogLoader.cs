@@ -410,7 +410,7 @@ internal class UpdateCatalogLoader
 
 				return Encoding.UTF8.GetString(decompressed.ToArray());
 			}
-			catch (FormatException)
+			catch (Exception ex) when (ex is FormatException || ex is InvalidDataException || ex is IOException)
 			{
 				return value;
 			}
@@ -631,7 +631,7 @@ internal class UpdateCatalogLoader
 
 				if (attribute != null)
 				{
-					retries = bool.Parse(attribute.Value);
+					bool.TryParse(attribute.Value, out retries);
 				}
 				else
 				{

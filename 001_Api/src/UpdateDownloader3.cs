@@ -128,7 +128,7 @@ internal class UpdateDownloader3 : UpdateDownloader2
             {
                 try
                 {
-                    if (offset < totalOnlineLength)
+                    if (totalOnlineLength == -1 || offset < totalOnlineLength)
                     {
                         length = DownloadFile(url, credentials, stream, offset, totalOnlineLength);
                     }
@@ -333,7 +333,7 @@ internal class UpdateDownloader3 : UpdateDownloader2
                     if (offset > 0)
                     {
                         var webRequest = (HttpWebRequest)request;
-                        webRequest.AddRange((int)offset);
+                        webRequest.AddRange(offset);
                     }
 
                     var totalLength = 0L;
@@ -468,7 +468,7 @@ internal class UpdateDownloader3 : UpdateDownloader2
     // the header type first and then set the value of this header.
     private static void SetWebHeaderValue(HttpWebRequest req, string hdrType, string value)
     {
-        switch (hdrType)
+        switch (hdrType.ToLowerInvariant())
         {
             case "accept":
                 req.Accept = value;

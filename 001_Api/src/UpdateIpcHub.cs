@@ -195,13 +195,16 @@ internal class UpdateIpcHub
             string channelName = GetHostChannelName(request.ProductId, request.Revision);
 
             UpdateStartingResponse cancelActionResult = UpdateStartingResponse.Unknown;
-            foreach (ControllerRegistration registration in _controllers)
+            lock (_controllers)
             {
-                UpdateController controller = registration.Controller;
-                if (controller != null && registration.InstanceId == request.ProductId)
+                foreach (ControllerRegistration registration in _controllers)
                 {
-                    UpdateStartingResponse updateResult = controller.RequestUpdateStart(request.Title, request.Description, request.Priority, request.Response);
-                    CombineStartingResponse(updateResult, ref cancelActionResult);
+                    UpdateController controller = registration.Controller;
+                    if (controller != null && registration.InstanceId == request.ProductId)
+                    {
+                        UpdateStartingResponse updateResult = controller.RequestUpdateStart(request.Title, request.Description, request.Priority, request.Response);
+                        CombineStartingResponse(updateResult, ref cancelActionResult);
+                    }
                 }
             }
 

@@ -78,7 +78,7 @@ internal class WaitSpinner : Control, IControlInvoker
 
     bool IControlInvoker.Visible => base.Visible;
 
-    bool IControlInvoker.CanInvoke => true;
+    bool IControlInvoker.CanInvoke => base.IsHandleCreated;
 
     bool IControlInvoker.HasBeenDisposed => base.IsDisposed;
 

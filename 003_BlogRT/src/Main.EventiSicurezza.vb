@@ -204,8 +204,9 @@ Partial Public Class Main
             evento.ccat = "File System"
             evento.NomeLog = "Login: File Access"
             Dim filePath As String = GetPropertySafe(record.Properties, 6, evento.IdEvento)
-            Dim processPath As String = GetPropertySafe(record.Properties, 11, evento.IdEvento)
-            Dim accessmask As String = GetPropertySafe(record.Properties, 8, evento.IdEvento)
+            ' A 4656 holds its access list at 9 and its process at 15.
+            Dim processPath As String = GetPropertySafe(record.Properties, If(evento.IdEvento = "4656", 15, 11), evento.IdEvento)
+            Dim accessmask As String = GetPropertySafe(record.Properties, If(evento.IdEvento = "4656", 9, 8), evento.IdEvento)
             If filePath <> "" Then evento.Origine = filePath
             If processPath <> "" Then evento.ProcessoNome = processPath
             ' The test is case sensitive. Any path in this device form is treated as removable
@@ -283,12 +284,12 @@ Partial Public Class Main
         End Try
     End Function
     ''' <summary>
-    ''' Returns an empty string when formatting throws, so one unformattable record does not abort
-    ''' the handler.
+    ''' Returns an empty string when formatting throws or finds no description, so one unformattable
+    ''' record does not abort the handler.
     ''' </summary>
     Private Shared Function TryGetDescription(record As EventRecord) As String
         Try
-            Return record.FormatDescription()
+            Return If(record.FormatDescription(), "")
         Catch ex As Exception
             Dim eventId As String = SafeGet(Function() record.Id.ToString(), "??", "TryGetDescription")
             Globals.ScriviTxt($"ERR| FormatDescription fallita (EventID={eventId}): {ex.Message}", "RegSecurity")

@@ -26,7 +26,7 @@ Partial Public Class Main
             ' SystemTime in an event XPath filter is UTC, so the local reference time is converted
             ' and suffixed with "Z". The comparison is strict, so an event stamped exactly at the
             ' reference instant is not read.
-            Dim dataiso As String = date1.ToUniversalTime.ToString("yyyy-MM-ddTHH:mm:ss.fff") & "Z"
+            Dim dataiso As String = date1.ToUniversalTime.ToString("yyyy-MM-ddTHH:mm:ss.fff", Globalization.CultureInfo.InvariantCulture) & "Z"
 
             Dim queryid As String = "0"
             Dim queryname As String = "Security"
@@ -451,8 +451,9 @@ Partial Public Class Main
                         ' keep whatever was read before the exception.
                         Try
                             Folder = eventLogRecord.Properties(6).Value.ToString()
-                            TipoTarget = eventLogRecord.Properties(11).Value.ToString()
-                            nometarget = eventLogRecord.Properties(8).Value.ToString.TrimEnd
+                            ' A 4656 holds its access list at 9 and its process at 15.
+                            TipoTarget = eventLogRecord.Properties(If(EventId = "4656", 15, 11)).Value.ToString()
+                            nometarget = eventLogRecord.Properties(If(EventId = "4656", 9, 8)).Value.ToString.TrimEnd
                         Catch ex As Exception
                             Folder = ""
                             ScriviTxt("Error Properties(6): " & ex.Message, "Reg")

@@ -51,11 +51,9 @@ Partial Public Class Main
                                 ddd = GetStringaLeft(ddd, " ")
                                 Dim hhmm As String = Microsoft.VisualBasic.Right(pData, 12)
                                 hhmm = GetStringa(hhmm, ".")
-                                ' Only lines that match a marker are converted with CType. If this
-                                ' text is not a valid date, the InvalidCastException gets past the
-                                ' inner Catch, which handles only MalformedLineException. The
-                                ' outer Catch then ends the procedure and clears m_run, and the
-                                ' log is neither moved to out nor archived.
+                                ' Only lines that match a marker are converted with CType. A line
+                                ' whose text is not a valid date is logged and skipped, as a
+                                ' malformed line is.
                                 Dim pDataPrec As String = yr & "-" & mm & "-" & ddd & " " & hhmm
 
                                 Dim NewLine As String = GetStringaLeft(MyCurrentLine, ">").TrimStart
@@ -103,15 +101,15 @@ Partial Public Class Main
                                     End If
                                 End If
                                 m_cntSplash = m_cntSplash + 1
-                                ' Cancelling only leaves the read loop. Events already written are
-                                ' still moved to out, and the log is still archived and deleted
-                                ' below.
+                                ' Cancelling leaves the read loop. Events already written are
+                                ' still moved to out, and the log is kept (not archived below), so
+                                ' its unread entries are read on the next run.
                                 If cts.Token.IsCancellationRequested Then
                                     ScriviTxt("IsCancellationRequested", "RegRemote")
                                     m_run = False
                                     Exit Do
                                 End If
-                            Catch ex As FileIO.MalformedLineException
+                            Catch ex As Exception When TypeOf ex Is FileIO.MalformedLineException OrElse TypeOf ex Is InvalidCastException
                                 ScriviTxt("ERR| SplashTop: " & ex.Message, "RegRemote")
                             End Try
                         Loop
@@ -129,6 +127,7 @@ Partial Public Class Main
                     End Using
 
                     Try
+                        If cts.Token.IsCancellationRequested Then Exit Try
                         ' The parts are joined with no separators or padding. Day 5, month 3, hour
                         ' 9, minute 7 and second 2 give 5, 3, the four-digit year, 9, 7 and 2 run
                         ' together. Two runs within one second produce the same name.
@@ -252,7 +251,7 @@ Partial Public Class Main
                                     m_run = False
                                     Exit Do
                                 End If
-                            Catch ex As FileIO.MalformedLineException
+                            Catch ex As Exception When TypeOf ex Is FileIO.MalformedLineException OrElse TypeOf ex Is InvalidCastException
                                 ScriviTxt("ERR| SplashTop: " & ex.Message, "RegRemote")
                             End Try
                         Loop
@@ -268,6 +267,7 @@ Partial Public Class Main
                     End Using
 
                     Try
+                        If cts.Token.IsCancellationRequested Then Exit Try
                         Dim datefile As String = Date.Now.Day & Date.Now.Month & Date.Now.Year & Date.Now.Hour & Date.Now.Minute & Date.Now.Second
                         Dim dirarchivio As String = GetStringa(m_pathSplashTopRemote, ".")
                         ' Five characters are cut here before Archivio is appended, against ten
@@ -372,13 +372,14 @@ Partial Public Class Main
                                         m_run = False
                                         Exit Do
                                     End If
-                                Catch ex As FileIO.MalformedLineException
+                                Catch ex As Exception When TypeOf ex Is FileIO.MalformedLineException OrElse TypeOf ex Is InvalidCastException
                                     ScriviTxt("ERR| Iperius: " & ex.Message, "RegRemote")
                                 End Try
                             Loop
                         End Using
 
                         Try
+                            If cts.Token.IsCancellationRequested Then Exit Try
                             Dim datefile As String = Date.Now.Day & Date.Now.Month & Date.Now.Year & Date.Now.Hour & Date.Now.Minute & Date.Now.Second
                             Dim dirarchivio As String = m_pathIperiusRemote & "\Archivio\"
                             If Not Directory.Exists(dirarchivio) Then
@@ -458,22 +459,21 @@ Partial Public Class Main
                                         flag = 0
                                     End If
                                     Dim millisecondi As String = Date.Now.Millisecond.ToString
-                                    ' A start value that does not convert to Date throws
-                                    ' InvalidCastException past the inner Catch. The outer Catch
-                                    ' then stops processing for all remaining profiles, and this
-                                    ' Connections.txt is not renamed; the sessions already written
-                                    ' still reach out\ (Finally).
+                                    ' A start value that does not convert to Date is logged and
+                                    ' the line skipped, as a malformed line is.
                                     ScriviXml("TV", utenteRemoto, "8", pc, m_PC, user, CType(pDataIn, Date), testo, "Login: TeamViewer Remote", 1, flag, user, password, millisecondi, "", -1, tempxml)
                                     If cts.Token.IsCancellationRequested Then
                                         ScriviTxt("WARN| IsCancellationRequested", "RegRemote")
                                         m_run = False
                                         Exit Do
                                     End If
-                                Catch ex As FileIO.MalformedLineException
+                                Catch ex As Exception When TypeOf ex Is FileIO.MalformedLineException OrElse TypeOf ex Is InvalidCastException
                                     ScriviTxt("ERR| TeamViewer Remote: " & ex.Message, "RegRemote")
                                 End Try
                             Loop
+                            parser.Close()
                             Try
+                                If cts.Token.IsCancellationRequested Then Exit Try
                                 Dim datefile As String = Date.Now.Day & Date.Now.Month & Date.Now.Year & Date.Now.Hour & Date.Now.Minute & Date.Now.Second
                                 ' The renamed copy stays in the same folder. Copy does not
                                 ' overwrite, so a second run within the same second fails here and

@@ -63,13 +63,25 @@ Public Class LavoriTests
     End Sub
 
     <Fact>
-    Public Sub Security_live_file_access_without_UserId_in_a_files_ini_folder_is_written()
+    Public Sub Security_live_file_access_without_UserId_or_description_in_a_files_ini_folder_is_written()
         E.Scrivi("Security", E.Evento(4663, {"S-1-5-21-1-1001", "mario", "PC01", "0x1a2b3c", "Security", "File", "C:\Dati\conti.xlsx", "0x1f4",
             "%%4417", "0x2", "0x2b8", "C:\Windows\notepad.exe", "S:AI"}, "An attempt was made to access an object.", rid:="521", task:=12800))
         Dim item = E.Trova("RT--S-", "RecordId", "521")
         Assert.Equal(Cry("Login: File Access"), E.Campo(item, "Name"))
         Assert.Equal(Cry("C:\Dati\conti.xlsx"), E.Campo(item, "Source"))
         Assert.Equal(Cry("File System"), E.Campo(item, "Category"))
+        ' A 4656 has its access list at 9 and its process at 15: explorer's list-directory request is dropped.
+        Dim richiesta = Function(rid As String, processo As String) E.Evento(4656, {"S-1-5-21-1-1001", "mario", "PC01", "0x1a2b3c", "Security", "File",
+            "C:\Dati", "0x0", "{00000000-0000-0000-0000-000000000000}", "%%1538", "-", "0x1", "-", "0", "0x2b8", processo},
+            "A handle to an object was requested.", rid:=rid, task:=12800)
+        ' A record with no description is still written.
+        Dim senza = E.Evento(4663, {"S-1-5-21-1-1001", "mario", "PC01", "0x1a2b3c", "Security", "File", "C:\Dati\senza.txt", "0x1f4",
+            "%%4417", "0x2", "0x2b8", "C:\Windows\notepad.exe", "S:AI"}, "", rid:="524", task:=12800)
+        senza.Elements().Last().Remove()
+        E.Scrivi("Security", richiesta("522", "C:\Windows\explorer.exe"), richiesta("523", "C:\Windows\notepad.exe"), senza)
+        Assert.NotNull(E.Trova("RT--S-", "RecordId", "523"))
+        Assert.Equal(Cry("C:\Dati\senza.txt"), E.Campo(E.Trova("RT--S-", "RecordId", "524"), "Source"))
+        Assert.Null(E.Trova("RT--S-", "RecordId", "522", attesa:=1))
     End Sub
 
     <Fact>

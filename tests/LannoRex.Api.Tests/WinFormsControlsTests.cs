@@ -120,6 +120,13 @@ namespace LannoRex.Api.Tests
                 Assert.True(close.Visible);
                 close.PerformClick();
                 Assert.Equal(1, closeRequests);
+
+                // At its collapsed minimum, the control grows to the expanded one when the summary is shown.
+                details.ShowUpdateSummary = false;
+                details.Size = new Size(10, 10);
+                var collapsed = details.Size;
+                details.ShowUpdateSummary = true;
+                Assert.True(details.Height > collapsed.Height, collapsed + " to " + details.Size);
             }
         });
 
@@ -135,6 +142,11 @@ namespace LannoRex.Api.Tests
                     tray.ClickAction = action;
                     Assert.Equal(action, tray.ClickAction);
                 }
+                // Null clears the menu; null again gives the default menu back.
+                tray.ContextMenuStrip = null;
+                Assert.Null(tray.ContextMenuStrip);
+                tray.ContextMenuStrip = null;
+                Assert.NotNull(tray.ContextMenuStrip);
                 tray.ShowDetailsPopup();
                 var popup = Application.OpenForms.Cast<Form>().Single(f => f.GetType().Name == "ContentForm");
                 Pump(() => false, 300);

@@ -198,7 +198,7 @@ namespace LannoRex.Api.WinForms
             var oldHeight = this.Height;
             var newHeight = this.minimumExtendedSize.Height;
 
-            if (oldHeight > newHeight || this.Width > this.minimumExtendedSize.Width)
+            if (oldHeight < newHeight || this.Width < this.minimumExtendedSize.Width)
             {
                 this.SetBounds(this.Left, this.Top, Math.Max(this.Width, this.minimumExtendedSize.Width), Math.Max(this.Height, this.minimumExtendedSize.Height), BoundsSpecified.Size);
                 this.Invalidate();

@@ -679,6 +679,7 @@ namespace LannoRex.Api.WinForms
                 if (value == null && this.iconNotifyArea.ContextMenuStrip == null)
                 {
                     this.iconNotifyArea.ContextMenuStrip = this.contextMenu;
+                    return;
                 }
                 else if (value != null && this.iconNotifyArea.ContextMenuStrip == this.contextMenu)
                 {

@@ -9,8 +9,8 @@ namespace LannoRex.Api.Wpf.Converters {
                 return System.Windows.DependencyProperty.UnsetValue;
             }
             UpdateState state = (UpdateState)System.Enum.ToObject(typeof(UpdateState), values[0]);
-            string readyText = values[1].ToString();
-            string noUpdateText = values[2].ToString();
+            string readyText = values[1]?.ToString();
+            string noUpdateText = values[2]?.ToString();
             string text = string.Empty;
             switch (state) {
             case UpdateState.Idle:
